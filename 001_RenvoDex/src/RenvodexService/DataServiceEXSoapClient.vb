@@ -1,0 +1,918 @@
+Namespace RenvodexService
+    
+    ''' <summary>
+    ''' Client proxy for the DataServiceEXSoap contract. Each operation appears twice. One form
+    ''' takes and returns request and response wrapper objects. The other is an overload that builds
+    ''' the request from its parameters and returns only the result field. Apart from HelloWorld and
+    ''' Test_Login, every call takes an InterLinkCredentials object first and passes it on
+    ''' unchanged. As with any ClientBase, a channel that faults after a communication error cannot
+    ''' make further calls, so replace the instance rather than retry on it.
+    ''' </summary>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "4.0.0.0"),  _
+     System.Diagnostics.DebuggerStepThroughAttribute()>  _
+    Public Class DataServiceEXSoapClient
+        Inherits System.ServiceModel.ClientBase(Of RenvoDex.RenvodexService.DataServiceEXSoap)
+        Implements RenvoDex.RenvodexService.DataServiceEXSoap
+        
+        ''' <summary>
+        ''' Takes the endpoint for the DataServiceEXSoap contract from application configuration.
+        ''' WCF throws if there is no such endpoint, or if there is more than one and none is chosen
+        ''' by name.
+        ''' </summary>
+        Public Sub New()
+            MyBase.New
+        End Sub
+        
+        ''' <summary>
+        ''' The name must match the name attribute of an endpoint element in configuration;
+        ''' otherwise construction throws.
+        ''' </summary>
+        Public Sub New(ByVal endpointConfigurationName As String)
+            MyBase.New(endpointConfigurationName)
+        End Sub
+        
+        ''' <summary>
+        ''' The configured binding and behaviors are kept, and only the address is replaced by
+        ''' remoteAddress.
+        ''' </summary>
+        Public Sub New(ByVal endpointConfigurationName As String, ByVal remoteAddress As String)
+            MyBase.New(endpointConfigurationName, remoteAddress)
+        End Sub
+        
+        ''' <summary>
+        ''' Same as the string overload, but the address is given as an EndpointAddress, which can
+        ''' also carry an identity and headers.
+        ''' </summary>
+        Public Sub New(ByVal endpointConfigurationName As String, ByVal remoteAddress As System.ServiceModel.EndpointAddress)
+            MyBase.New(endpointConfigurationName, remoteAddress)
+        End Sub
+        
+        ''' <summary>
+        ''' Needs no configuration entry. The binding must match the one the service exposes, or
+        ''' calls fail at the first request.
+        ''' </summary>
+        Public Sub New(ByVal binding As System.ServiceModel.Channels.Binding, ByVal remoteAddress As System.ServiceModel.EndpointAddress)
+            MyBase.New(binding, remoteAddress)
+        End Sub
+        
+        ''' <summary>
+        ''' The only operation here with no parameters and no credentials.
+        ''' </summary>
+        Public Function HelloWorld() As String Implements RenvoDex.RenvodexService.DataServiceEXSoap.HelloWorld
+            Return MyBase.Channel.HelloWorld
+        End Function
+        
+        ''' <summary>
+        ''' Takes a client id and password directly instead of an InterLinkCredentials object. The
+        ''' outcome is reported only as a Boolean.
+        ''' </summary>
+        Public Function Test_Login(ByVal intClientID As Integer, ByVal sPassword As String) As Boolean Implements RenvoDex.RenvodexService.DataServiceEXSoap.Test_Login
+            Return MyBase.Channel.Test_Login(intClientID, sPassword)
+        End Function
+        
+        ''' <summary>
+        ''' The prefixed name means Test_Connection on this class is only the overload below. Code
+        ''' holding a DataServiceEXSoap reference still sees this member as Test_Connection. The
+        ''' same split applies to every prefixed member in this class, and each of them is an
+        ''' operation whose overload takes only the credentials.
+        ''' </summary>
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function RenvodexService_DataServiceEXSoap_Test_Connection(ByVal request As RenvoDex.RenvodexService.Test_ConnectionRequest) As RenvoDex.RenvodexService.Test_ConnectionResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.Test_Connection
+            Return MyBase.Channel.Test_Connection(request)
+        End Function
+        
+        ''' <summary>
+        ''' A False result and a transport failure are different outcomes: a failure on the channel
+        ''' surfaces as an exception, not as False.
+        ''' </summary>
+        Public Function Test_Connection(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials) As Boolean
+            Dim inValue As RenvoDex.RenvodexService.Test_ConnectionRequest = New RenvoDex.RenvodexService.Test_ConnectionRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            ' The cast sends the call through the interface. The message-form implementation is
+            ' exposed on this class only under the prefixed name, and no class member named
+            ' Test_Connection accepts a Test_ConnectionRequest. Without the cast the request
+            ' object could not reach it.
+            Dim retVal As RenvoDex.RenvodexService.Test_ConnectionResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).Test_Connection(inValue)
+            Return retVal.Test_ConnectionResult
+        End Function
+        
+        ''' <summary>
+        ''' This message form keeps the operation name and sits beside an overload with different
+        ''' parameters, so both are public under one name. EditorBrowsable Advanced only hides it
+        ''' from default member listings; it still compiles and can be called.
+        ''' </summary>
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function Update_ClientAccount(ByVal request As RenvoDex.RenvodexService.Update_ClientAccountRequest) As RenvoDex.RenvodexService.Update_ClientAccountResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.Update_ClientAccount
+            Return MyBase.Channel.Update_ClientAccount(request)
+        End Function
+        
+        ''' <summary>
+        ''' The stDataError array is the only result. This code neither inspects it nor throws on
+        ''' its contents, so the caller has to check it.
+        ''' </summary>
+        Public Function Update_ClientAccount(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal oClientAccount As RenvoDex.RenvodexService.stClientAccount) As RenvoDex.RenvodexService.stDataError()
+            Dim inValue As RenvoDex.RenvodexService.Update_ClientAccountRequest = New RenvoDex.RenvodexService.Update_ClientAccountRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.oClientAccount = oClientAccount
+            Dim retVal As RenvoDex.RenvodexService.Update_ClientAccountResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).Update_ClientAccount(inValue)
+            Return retVal.Update_ClientAccountResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function RenvodexService_DataServiceEXSoap_Get_ClientAccount(ByVal request As RenvoDex.RenvodexService.Get_ClientAccountRequest) As RenvoDex.RenvodexService.Get_ClientAccountResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.Get_ClientAccount
+            Return MyBase.Channel.Get_ClientAccount(request)
+        End Function
+        
+        Public Function Get_ClientAccount(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials) As RenvoDex.RenvodexService.stClientAccount
+            Dim inValue As RenvoDex.RenvodexService.Get_ClientAccountRequest = New RenvoDex.RenvodexService.Get_ClientAccountRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            Dim retVal As RenvoDex.RenvodexService.Get_ClientAccountResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).Get_ClientAccount(inValue)
+            Return retVal.Get_ClientAccountResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function RenvodexService_DataServiceEXSoap_List_BillingPeriods(ByVal request As RenvoDex.RenvodexService.List_BillingPeriodsRequest) As RenvoDex.RenvodexService.List_BillingPeriodsResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_BillingPeriods
+            Return MyBase.Channel.List_BillingPeriods(request)
+        End Function
+        
+        Public Function List_BillingPeriods(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials) As RenvoDex.RenvodexService.stNameValue()
+            Dim inValue As RenvoDex.RenvodexService.List_BillingPeriodsRequest = New RenvoDex.RenvodexService.List_BillingPeriodsRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            Dim retVal As RenvoDex.RenvodexService.List_BillingPeriodsResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_BillingPeriods(inValue)
+            Return retVal.List_BillingPeriodsResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_Customers(ByVal request As RenvoDex.RenvodexService.List_CustomersRequest) As RenvoDex.RenvodexService.List_CustomersResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_Customers
+            Return MyBase.Channel.List_Customers(request)
+        End Function
+        
+        ''' <summary>
+        ''' boolActive is sent as given, so the filtering is applied remotely.
+        ''' </summary>
+        Public Function List_Customers(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal boolActive As Boolean) As RenvoDex.RenvodexService.stCustomerDetail()
+            Dim inValue As RenvoDex.RenvodexService.List_CustomersRequest = New RenvoDex.RenvodexService.List_CustomersRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.boolActive = boolActive
+            Dim retVal As RenvoDex.RenvodexService.List_CustomersResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_Customers(inValue)
+            Return retVal.List_CustomersResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_CustomersByUpdated(ByVal request As RenvoDex.RenvodexService.List_CustomersByUpdatedRequest) As RenvoDex.RenvodexService.List_CustomersByUpdatedResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_CustomersByUpdated
+            Return MyBase.Channel.List_CustomersByUpdated(request)
+        End Function
+        
+        ''' <summary>
+        ''' UpdatedFrom and UpdatedTo are stDate values and are sent as given. Nothing here checks
+        ''' their order or that they are set.
+        ''' </summary>
+        Public Function List_CustomersByUpdated(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal boolActive As Boolean, ByVal UpdatedFrom As RenvoDex.RenvodexService.stDate, ByVal UpdatedTo As RenvoDex.RenvodexService.stDate) As RenvoDex.RenvodexService.stCustomerDetail()
+            Dim inValue As RenvoDex.RenvodexService.List_CustomersByUpdatedRequest = New RenvoDex.RenvodexService.List_CustomersByUpdatedRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.boolActive = boolActive
+            inValue.UpdatedFrom = UpdatedFrom
+            inValue.UpdatedTo = UpdatedTo
+            Dim retVal As RenvoDex.RenvodexService.List_CustomersByUpdatedResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_CustomersByUpdated(inValue)
+            Return retVal.List_CustomersByUpdatedResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function RenvodexService_DataServiceEXSoap_List_OverdueCustomers(ByVal request As RenvoDex.RenvodexService.List_OverdueCustomersRequest) As RenvoDex.RenvodexService.List_OverdueCustomersResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_OverdueCustomers
+            Return MyBase.Channel.List_OverdueCustomers(request)
+        End Function
+        
+        Public Function List_OverdueCustomers(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials) As RenvoDex.RenvodexService.stOverdueCustomer()
+            Dim inValue As RenvoDex.RenvodexService.List_OverdueCustomersRequest = New RenvoDex.RenvodexService.List_OverdueCustomersRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            Dim retVal As RenvoDex.RenvodexService.List_OverdueCustomersResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_OverdueCustomers(inValue)
+            Return retVal.List_OverdueCustomersResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_OverdueCustomersByRange(ByVal request As RenvoDex.RenvodexService.List_OverdueCustomersByRangeRequest) As RenvoDex.RenvodexService.List_OverdueCustomersByRangeResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_OverdueCustomersByRange
+            Return MyBase.Channel.List_OverdueCustomersByRange(request)
+        End Function
+        
+        ''' <summary>
+        ''' Only a start date is sent; there is no end bound in this request.
+        ''' </summary>
+        Public Function List_OverdueCustomersByRange(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal DateFrom As RenvoDex.RenvodexService.stDate) As RenvoDex.RenvodexService.stOverdueCustomer()
+            Dim inValue As RenvoDex.RenvodexService.List_OverdueCustomersByRangeRequest = New RenvoDex.RenvodexService.List_OverdueCustomersByRangeRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.DateFrom = DateFrom
+            Dim retVal As RenvoDex.RenvodexService.List_OverdueCustomersByRangeResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_OverdueCustomersByRange(inValue)
+            Return retVal.List_OverdueCustomersByRangeResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function RenvodexService_DataServiceEXSoap_List_NewCustomers(ByVal request As RenvoDex.RenvodexService.List_NewCustomersRequest) As RenvoDex.RenvodexService.List_NewCustomersResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_NewCustomers
+            Return MyBase.Channel.List_NewCustomers(request)
+        End Function
+        
+        Public Function List_NewCustomers(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials) As RenvoDex.RenvodexService.stCustomerDetail()
+            Dim inValue As RenvoDex.RenvodexService.List_NewCustomersRequest = New RenvoDex.RenvodexService.List_NewCustomersRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            Dim retVal As RenvoDex.RenvodexService.List_NewCustomersResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_NewCustomers(inValue)
+            Return retVal.List_NewCustomersResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function RenvodexService_DataServiceEXSoap_List_SuspendedCustomers(ByVal request As RenvoDex.RenvodexService.List_SuspendedCustomersRequest) As RenvoDex.RenvodexService.List_SuspendedCustomersResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_SuspendedCustomers
+            Return MyBase.Channel.List_SuspendedCustomers(request)
+        End Function
+        
+        Public Function List_SuspendedCustomers(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials) As RenvoDex.RenvodexService.stSuspendedCustomer()
+            Dim inValue As RenvoDex.RenvodexService.List_SuspendedCustomersRequest = New RenvoDex.RenvodexService.List_SuspendedCustomersRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            Dim retVal As RenvoDex.RenvodexService.List_SuspendedCustomersResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_SuspendedCustomers(inValue)
+            Return retVal.List_SuspendedCustomersResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function RenvodexService_DataServiceEXSoap_List_VariationCustomers(ByVal request As RenvoDex.RenvodexService.List_VariationCustomersRequest) As RenvoDex.RenvodexService.List_VariationCustomersResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_VariationCustomers
+            Return MyBase.Channel.List_VariationCustomers(request)
+        End Function
+        
+        Public Function List_VariationCustomers(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials) As RenvoDex.RenvodexService.stVariationCustomer()
+            Dim inValue As RenvoDex.RenvodexService.List_VariationCustomersRequest = New RenvoDex.RenvodexService.List_VariationCustomersRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            Dim retVal As RenvoDex.RenvodexService.List_VariationCustomersResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_VariationCustomers(inValue)
+            Return retVal.List_VariationCustomersResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_CustomerReferences(ByVal request As RenvoDex.RenvodexService.List_CustomerReferencesRequest) As RenvoDex.RenvodexService.List_CustomerReferencesResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_CustomerReferences
+            Return MyBase.Channel.List_CustomerReferences(request)
+        End Function
+        
+        ''' <summary>
+        ''' Returns the same stCustomerReference type that Update_CustomerReferences accepts, so the
+        ''' listed items can be sent back in.
+        ''' </summary>
+        Public Function List_CustomerReferences(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal boolActive As Boolean) As RenvoDex.RenvodexService.stCustomerReference()
+            Dim inValue As RenvoDex.RenvodexService.List_CustomerReferencesRequest = New RenvoDex.RenvodexService.List_CustomerReferencesRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.boolActive = boolActive
+            Dim retVal As RenvoDex.RenvodexService.List_CustomerReferencesResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_CustomerReferences(inValue)
+            Return retVal.List_CustomerReferencesResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function Update_CustomerReferences(ByVal request As RenvoDex.RenvodexService.Update_CustomerReferencesRequest) As RenvoDex.RenvodexService.Update_CustomerReferencesResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.Update_CustomerReferences
+            Return MyBase.Channel.Update_CustomerReferences(request)
+        End Function
+        
+        ''' <summary>
+        ''' data is passed ByVal, so the caller's array is not replaced. Any revised references come
+        ''' back only in the return value, unlike Debits in Submit_DebitRequests.
+        ''' </summary>
+        Public Function Update_CustomerReferences(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal data() As RenvoDex.RenvodexService.stCustomerReference) As RenvoDex.RenvodexService.stCustomerReference()
+            Dim inValue As RenvoDex.RenvodexService.Update_CustomerReferencesRequest = New RenvoDex.RenvodexService.Update_CustomerReferencesRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.data = data
+            Dim retVal As RenvoDex.RenvodexService.Update_CustomerReferencesResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).Update_CustomerReferences(inValue)
+            Return retVal.Update_CustomerReferencesResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function RenvodexService_DataServiceEXSoap_Get_WebExpressURL(ByVal request As RenvoDex.RenvodexService.Get_WebExpressURLRequest) As RenvoDex.RenvodexService.Get_WebExpressURLResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.Get_WebExpressURL
+            Return MyBase.Channel.Get_WebExpressURL(request)
+        End Function
+        
+        ''' <summary>
+        ''' Returns the URL as a plain String, exactly as the service sent it.
+        ''' </summary>
+        Public Function Get_WebExpressURL(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials) As String
+            Dim inValue As RenvoDex.RenvodexService.Get_WebExpressURLRequest = New RenvoDex.RenvodexService.Get_WebExpressURLRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            Dim retVal As RenvoDex.RenvodexService.Get_WebExpressURLResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).Get_WebExpressURL(inValue)
+            Return retVal.Get_WebExpressURLResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function Submit_ActionRequest(ByVal request As RenvoDex.RenvodexService.Submit_ActionRequestRequest) As RenvoDex.RenvodexService.Submit_ActionRequestResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.Submit_ActionRequest
+            Return MyBase.Channel.Submit_ActionRequest(request)
+        End Function
+        
+        ''' <summary>
+        ''' Pointer is sent with the request, then overwritten with the value from the response. The
+        ''' write-back comes after the call returns, so a call that throws leaves the caller's
+        ''' variable as it was.
+        ''' </summary>
+        Public Function Submit_ActionRequest(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal oActionRequest As RenvoDex.RenvodexService.stActionRequest, ByRef Pointer As Integer) As RenvoDex.RenvodexService.stDataError()
+            Dim inValue As RenvoDex.RenvodexService.Submit_ActionRequestRequest = New RenvoDex.RenvodexService.Submit_ActionRequestRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.oActionRequest = oActionRequest
+            inValue.Pointer = Pointer
+            Dim retVal As RenvoDex.RenvodexService.Submit_ActionRequestResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).Submit_ActionRequest(inValue)
+            ' Pointer and the error array come from the same response, so they always belong to
+            ' the same submission.
+            Pointer = retVal.Pointer
+            Return retVal.Submit_ActionRequestResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_ActionRequests(ByVal request As RenvoDex.RenvodexService.List_ActionRequestsRequest) As RenvoDex.RenvodexService.List_ActionRequestsResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_ActionRequests
+            Return MyBase.Channel.List_ActionRequests(request)
+        End Function
+        
+        ''' <summary>
+        ''' Unlike List_AccountActionRequests, this call is scoped to one customer reference.
+        ''' </summary>
+        Public Function List_ActionRequests(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCustomerReference As String, ByVal boolProcessed As Boolean) As RenvoDex.RenvodexService.stActionRequest()
+            Dim inValue As RenvoDex.RenvodexService.List_ActionRequestsRequest = New RenvoDex.RenvodexService.List_ActionRequestsRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.sCustomerReference = sCustomerReference
+            inValue.boolProcessed = boolProcessed
+            Dim retVal As RenvoDex.RenvodexService.List_ActionRequestsResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_ActionRequests(inValue)
+            Return retVal.List_ActionRequestsResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_AccountActionRequests(ByVal request As RenvoDex.RenvodexService.List_AccountActionRequestsRequest) As RenvoDex.RenvodexService.List_AccountActionRequestsResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_AccountActionRequests
+            Return MyBase.Channel.List_AccountActionRequests(request)
+        End Function
+        
+        ''' <summary>
+        ''' This call takes no customer reference, only the processed flag.
+        ''' </summary>
+        Public Function List_AccountActionRequests(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal boolProcessed As Boolean) As RenvoDex.RenvodexService.stActionRequest()
+            Dim inValue As RenvoDex.RenvodexService.List_AccountActionRequestsRequest = New RenvoDex.RenvodexService.List_AccountActionRequestsRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.boolProcessed = boolProcessed
+            Dim retVal As RenvoDex.RenvodexService.List_AccountActionRequestsResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_AccountActionRequests(inValue)
+            Return retVal.List_AccountActionRequestsResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_ActionRequestsByRange(ByVal request As RenvoDex.RenvodexService.List_ActionRequestsByRangeRequest) As RenvoDex.RenvodexService.List_ActionRequestsByRangeResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_ActionRequestsByRange
+            Return MyBase.Channel.List_ActionRequestsByRange(request)
+        End Function
+        
+        ''' <summary>
+        ''' Filters by customer reference, processed flag and an stDate range together. The range
+        ''' bounds are not checked here.
+        ''' </summary>
+        Public Function List_ActionRequestsByRange(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCustomerReference As String, ByVal boolProcessed As Boolean, ByVal dDateFrom As RenvoDex.RenvodexService.stDate, ByVal dDateTo As RenvoDex.RenvodexService.stDate) As RenvoDex.RenvodexService.stActionRequest()
+            Dim inValue As RenvoDex.RenvodexService.List_ActionRequestsByRangeRequest = New RenvoDex.RenvodexService.List_ActionRequestsByRangeRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.sCustomerReference = sCustomerReference
+            inValue.boolProcessed = boolProcessed
+            inValue.dDateFrom = dDateFrom
+            inValue.dDateTo = dDateTo
+            Dim retVal As RenvoDex.RenvodexService.List_ActionRequestsByRangeResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_ActionRequestsByRange(inValue)
+            Return retVal.List_ActionRequestsByRangeResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function RenvodexService_DataServiceEXSoap_List_ActionRequestTypes(ByVal request As RenvoDex.RenvodexService.List_ActionRequestTypesRequest) As RenvoDex.RenvodexService.List_ActionRequestTypesResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_ActionRequestTypes
+            Return MyBase.Channel.List_ActionRequestTypes(request)
+        End Function
+        
+        Public Function List_ActionRequestTypes(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials) As RenvoDex.RenvodexService.stNameValue()
+            Dim inValue As RenvoDex.RenvodexService.List_ActionRequestTypesRequest = New RenvoDex.RenvodexService.List_ActionRequestTypesRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            Dim retVal As RenvoDex.RenvodexService.List_ActionRequestTypesResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_ActionRequestTypes(inValue)
+            Return retVal.List_ActionRequestTypesResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function RenvodexService_DataServiceEXSoap_List_BankAccountTypes(ByVal request As RenvoDex.RenvodexService.List_BankAccountTypesRequest) As RenvoDex.RenvodexService.List_BankAccountTypesResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_BankAccountTypes
+            Return MyBase.Channel.List_BankAccountTypes(request)
+        End Function
+        
+        Public Function List_BankAccountTypes(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials) As RenvoDex.RenvodexService.stNameValue()
+            Dim inValue As RenvoDex.RenvodexService.List_BankAccountTypesRequest = New RenvoDex.RenvodexService.List_BankAccountTypesRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            Dim retVal As RenvoDex.RenvodexService.List_BankAccountTypesResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_BankAccountTypes(inValue)
+            Return retVal.List_BankAccountTypesResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_ActionOptions(ByVal request As RenvoDex.RenvodexService.List_ActionOptionsRequest) As RenvoDex.RenvodexService.List_ActionOptionsResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_ActionOptions
+            Return MyBase.Channel.List_ActionOptions(request)
+        End Function
+        
+        ''' <summary>
+        ''' intActionType selects which options are listed. The same stNameValue shape is used by
+        ''' the other lookup lists here.
+        ''' </summary>
+        Public Function List_ActionOptions(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal intActionType As Integer) As RenvoDex.RenvodexService.stNameValue()
+            Dim inValue As RenvoDex.RenvodexService.List_ActionOptionsRequest = New RenvoDex.RenvodexService.List_ActionOptionsRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.intActionType = intActionType
+            Dim retVal As RenvoDex.RenvodexService.List_ActionOptionsResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_ActionOptions(inValue)
+            Return retVal.List_ActionOptionsResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function Delete_ActionRequest(ByVal request As RenvoDex.RenvodexService.Delete_ActionRequestRequest) As RenvoDex.RenvodexService.Delete_ActionRequestResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.Delete_ActionRequest
+            Return MyBase.Channel.Delete_ActionRequest(request)
+        End Function
+        
+        ''' <summary>
+        ''' Deletes by intFFAID. The Boolean result is the only report of whether anything was
+        ''' removed.
+        ''' </summary>
+        Public Function Delete_ActionRequest(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal intFFAID As Integer) As Boolean
+            Dim inValue As RenvoDex.RenvodexService.Delete_ActionRequestRequest = New RenvoDex.RenvodexService.Delete_ActionRequestRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.intFFAID = intFFAID
+            Dim retVal As RenvoDex.RenvodexService.Delete_ActionRequestResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).Delete_ActionRequest(inValue)
+            Return retVal.Delete_ActionRequestResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function RenvodexService_DataServiceEXSoap_Get_CompanyDetails(ByVal request As RenvoDex.RenvodexService.Get_CompanyDetailsRequest) As RenvoDex.RenvodexService.Get_CompanyDetailsResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.Get_CompanyDetails
+            Return MyBase.Channel.Get_CompanyDetails(request)
+        End Function
+        
+        Public Function Get_CompanyDetails(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials) As RenvoDex.RenvodexService.stCompanyDetails
+            Dim inValue As RenvoDex.RenvodexService.Get_CompanyDetailsRequest = New RenvoDex.RenvodexService.Get_CompanyDetailsRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            Dim retVal As RenvoDex.RenvodexService.Get_CompanyDetailsResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).Get_CompanyDetails(inValue)
+            Return retVal.Get_CompanyDetailsResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function RenvodexService_DataServiceEXSoap_List_ClientAccounts(ByVal request As RenvoDex.RenvodexService.List_ClientAccountsRequest) As RenvoDex.RenvodexService.List_ClientAccountsResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_ClientAccounts
+            Return MyBase.Channel.List_ClientAccounts(request)
+        End Function
+        
+        Public Function List_ClientAccounts(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials) As RenvoDex.RenvodexService.stAccounts()
+            Dim inValue As RenvoDex.RenvodexService.List_ClientAccountsRequest = New RenvoDex.RenvodexService.List_ClientAccountsRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            Dim retVal As RenvoDex.RenvodexService.List_ClientAccountsResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_ClientAccounts(inValue)
+            Return retVal.List_ClientAccountsResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_ClientCustomers(ByVal request As RenvoDex.RenvodexService.List_ClientCustomersRequest) As RenvoDex.RenvodexService.List_ClientCustomersResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_ClientCustomers
+            Return MyBase.Channel.List_ClientCustomers(request)
+        End Function
+        
+        ''' <summary>
+        ''' Returns stGroupCustomer elements, not stCustomerDetail as List_Customers does.
+        ''' </summary>
+        Public Function List_ClientCustomers(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal boolActive As Boolean) As RenvoDex.RenvodexService.stGroupCustomer()
+            Dim inValue As RenvoDex.RenvodexService.List_ClientCustomersRequest = New RenvoDex.RenvodexService.List_ClientCustomersRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.boolActive = boolActive
+            Dim retVal As RenvoDex.RenvodexService.List_ClientCustomersResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_ClientCustomers(inValue)
+            Return retVal.List_ClientCustomersResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function Update_Customer(ByVal request As RenvoDex.RenvodexService.Update_CustomerRequest) As RenvoDex.RenvodexService.Update_CustomerResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.Update_Customer
+            Return MyBase.Channel.Update_Customer(request)
+        End Function
+        
+        ''' <summary>
+        ''' As with Update_ClientAccount, errors come back only in the returned stDataError array,
+        ''' which this method passes through unchecked.
+        ''' </summary>
+        Public Function Update_Customer(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal oCustomerUpdate As RenvoDex.RenvodexService.stCustomerUpdate) As RenvoDex.RenvodexService.stDataError()
+            Dim inValue As RenvoDex.RenvodexService.Update_CustomerRequest = New RenvoDex.RenvodexService.Update_CustomerRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.oCustomerUpdate = oCustomerUpdate
+            Dim retVal As RenvoDex.RenvodexService.Update_CustomerResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).Update_Customer(inValue)
+            Return retVal.Update_CustomerResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function Get_Customer(ByVal request As RenvoDex.RenvodexService.Get_CustomerRequest) As RenvoDex.RenvodexService.Get_CustomerResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.Get_Customer
+            Return MyBase.Channel.Get_Customer(request)
+        End Function
+        
+        ''' <summary>
+        ''' sCustomerReference selects the customer and is sent without any check here.
+        ''' </summary>
+        Public Function Get_Customer(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCustomerReference As String) As RenvoDex.RenvodexService.stCustomerDetail
+            Dim inValue As RenvoDex.RenvodexService.Get_CustomerRequest = New RenvoDex.RenvodexService.Get_CustomerRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.sCustomerReference = sCustomerReference
+            Dim retVal As RenvoDex.RenvodexService.Get_CustomerResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).Get_Customer(inValue)
+            Return retVal.Get_CustomerResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_CustomerPayments(ByVal request As RenvoDex.RenvodexService.List_CustomerPaymentsRequest) As RenvoDex.RenvodexService.List_CustomerPaymentsResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_CustomerPayments
+            Return MyBase.Channel.List_CustomerPayments(request)
+        End Function
+        
+        ''' <summary>
+        ''' boolCurrentContract limits the listing to the current contract.
+        ''' List_CustomerPaymentsForCurrentContract takes no such flag.
+        ''' </summary>
+        Public Function List_CustomerPayments(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCustomerReference As String, ByVal boolCurrentContract As Boolean) As RenvoDex.RenvodexService.stCustomerPayment()
+            Dim inValue As RenvoDex.RenvodexService.List_CustomerPaymentsRequest = New RenvoDex.RenvodexService.List_CustomerPaymentsRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.sCustomerReference = sCustomerReference
+            inValue.boolCurrentContract = boolCurrentContract
+            Dim retVal As RenvoDex.RenvodexService.List_CustomerPaymentsResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_CustomerPayments(inValue)
+            Return retVal.List_CustomerPaymentsResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_CustomerPaymentsCleared(ByVal request As RenvoDex.RenvodexService.List_CustomerPaymentsClearedRequest) As RenvoDex.RenvodexService.List_CustomerPaymentsClearedResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_CustomerPaymentsCleared
+            Return MyBase.Channel.List_CustomerPaymentsCleared(request)
+        End Function
+        
+        ''' <summary>
+        ''' Adds the ClearedOnly flag to the parameters of List_CustomerPayments. Both flags are
+        ''' sent as given.
+        ''' </summary>
+        Public Function List_CustomerPaymentsCleared(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCustomerReference As String, ByVal boolCurrentContract As Boolean, ByVal ClearedOnly As Boolean) As RenvoDex.RenvodexService.stCustomerPayment()
+            Dim inValue As RenvoDex.RenvodexService.List_CustomerPaymentsClearedRequest = New RenvoDex.RenvodexService.List_CustomerPaymentsClearedRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.sCustomerReference = sCustomerReference
+            inValue.boolCurrentContract = boolCurrentContract
+            inValue.ClearedOnly = ClearedOnly
+            Dim retVal As RenvoDex.RenvodexService.List_CustomerPaymentsClearedResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_CustomerPaymentsCleared(inValue)
+            Return retVal.List_CustomerPaymentsClearedResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_CustomerPaymentsForCurrentContract(ByVal request As RenvoDex.RenvodexService.List_CustomerPaymentsForCurrentContractRequest) As RenvoDex.RenvodexService.List_CustomerPaymentsForCurrentContractResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_CustomerPaymentsForCurrentContract
+            Return MyBase.Channel.List_CustomerPaymentsForCurrentContract(request)
+        End Function
+        
+        Public Function List_CustomerPaymentsForCurrentContract(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCustomerReference As String) As RenvoDex.RenvodexService.stCustomerPayment()
+            Dim inValue As RenvoDex.RenvodexService.List_CustomerPaymentsForCurrentContractRequest = New RenvoDex.RenvodexService.List_CustomerPaymentsForCurrentContractRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.sCustomerReference = sCustomerReference
+            Dim retVal As RenvoDex.RenvodexService.List_CustomerPaymentsForCurrentContractResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_CustomerPaymentsForCurrentContract(inValue)
+            Return retVal.List_CustomerPaymentsForCurrentContractResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_CustomerPaymentsForCurrentContractCleared(ByVal request As RenvoDex.RenvodexService.List_CustomerPaymentsForCurrentContractClearedRequest) As RenvoDex.RenvodexService.List_CustomerPaymentsForCurrentContractClearedResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_CustomerPaymentsForCurrentContractCleared
+            Return MyBase.Channel.List_CustomerPaymentsForCurrentContractCleared(request)
+        End Function
+        
+        ''' <summary>
+        ''' Same as List_CustomerPaymentsForCurrentContract, plus the ClearedOnly flag.
+        ''' </summary>
+        Public Function List_CustomerPaymentsForCurrentContractCleared(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCustomerReference As String, ByVal ClearedOnly As Boolean) As RenvoDex.RenvodexService.stCustomerPayment()
+            Dim inValue As RenvoDex.RenvodexService.List_CustomerPaymentsForCurrentContractClearedRequest = New RenvoDex.RenvodexService.List_CustomerPaymentsForCurrentContractClearedRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.sCustomerReference = sCustomerReference
+            inValue.ClearedOnly = ClearedOnly
+            Dim retVal As RenvoDex.RenvodexService.List_CustomerPaymentsForCurrentContractClearedResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_CustomerPaymentsForCurrentContractCleared(inValue)
+            Return retVal.List_CustomerPaymentsForCurrentContractClearedResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function Transfer_Customer(ByVal request As RenvoDex.RenvodexService.Transfer_CustomerRequest) As RenvoDex.RenvodexService.Transfer_CustomerResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.Transfer_Customer
+            Return MyBase.Channel.Transfer_Customer(request)
+        End Function
+        
+        ''' <summary>
+        ''' sOperatorName is sent with the transfer. The Boolean result is the only report of
+        ''' success.
+        ''' </summary>
+        Public Function Transfer_Customer(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCustomerReference As String, ByVal intToAccountID As Integer, ByVal sOperatorName As String) As Boolean
+            Dim inValue As RenvoDex.RenvodexService.Transfer_CustomerRequest = New RenvoDex.RenvodexService.Transfer_CustomerRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.sCustomerReference = sCustomerReference
+            inValue.intToAccountID = intToAccountID
+            inValue.sOperatorName = sOperatorName
+            Dim retVal As RenvoDex.RenvodexService.Transfer_CustomerResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).Transfer_Customer(inValue)
+            Return retVal.Transfer_CustomerResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_CustomerRefunds(ByVal request As RenvoDex.RenvodexService.List_CustomerRefundsRequest) As RenvoDex.RenvodexService.List_CustomerRefundsResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_CustomerRefunds
+            Return MyBase.Channel.List_CustomerRefunds(request)
+        End Function
+        
+        Public Function List_CustomerRefunds(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCustomerReference As String) As RenvoDex.RenvodexService.stCustomerRefund()
+            Dim inValue As RenvoDex.RenvodexService.List_CustomerRefundsRequest = New RenvoDex.RenvodexService.List_CustomerRefundsRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.sCustomerReference = sCustomerReference
+            Dim retVal As RenvoDex.RenvodexService.List_CustomerRefundsResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_CustomerRefunds(inValue)
+            Return retVal.List_CustomerRefundsResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function Submit_DDR(ByVal request As RenvoDex.RenvodexService.Submit_DDRRequest) As RenvoDex.RenvodexService.Submit_DDRResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.Submit_DDR
+            Return MyBase.Channel.Submit_DDR(request)
+        End Function
+        
+        ''' <summary>
+        ''' Pointer round-trips as in Submit_ActionRequest: it is sent in, and overwritten only when
+        ''' the call returns without throwing.
+        ''' </summary>
+        Public Function Submit_DDR(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal oDDR As RenvoDex.RenvodexService.stDDR, ByRef Pointer As Integer) As RenvoDex.RenvodexService.stDataError()
+            Dim inValue As RenvoDex.RenvodexService.Submit_DDRRequest = New RenvoDex.RenvodexService.Submit_DDRRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.oDDR = oDDR
+            inValue.Pointer = Pointer
+            Dim retVal As RenvoDex.RenvodexService.Submit_DDRResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).Submit_DDR(inValue)
+            Pointer = retVal.Pointer
+            Return retVal.Submit_DDRResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_DDRByReference(ByVal request As RenvoDex.RenvodexService.List_DDRByReferenceRequest) As RenvoDex.RenvodexService.List_DDRByReferenceResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_DDRByReference
+            Return MyBase.Channel.List_DDRByReference(request)
+        End Function
+        
+        Public Function List_DDRByReference(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCustomerReference As String) As RenvoDex.RenvodexService.stDDR()
+            Dim inValue As RenvoDex.RenvodexService.List_DDRByReferenceRequest = New RenvoDex.RenvodexService.List_DDRByReferenceRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.sCustomerReference = sCustomerReference
+            Dim retVal As RenvoDex.RenvodexService.List_DDRByReferenceResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_DDRByReference(inValue)
+            Return retVal.List_DDRByReferenceResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_DDRByRange(ByVal request As RenvoDex.RenvodexService.List_DDRByRangeRequest) As RenvoDex.RenvodexService.List_DDRByRangeResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_DDRByRange
+            Return MyBase.Channel.List_DDRByRange(request)
+        End Function
+        
+        ''' <summary>
+        ''' Processed and Rejected are sent as two separate flags, so the service receives each
+        ''' combination as given.
+        ''' </summary>
+        Public Function List_DDRByRange(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal DateFrom As RenvoDex.RenvodexService.stDate, ByVal DateTo As RenvoDex.RenvodexService.stDate, ByVal Processed As Boolean, ByVal Rejected As Boolean) As RenvoDex.RenvodexService.stDDR()
+            Dim inValue As RenvoDex.RenvodexService.List_DDRByRangeRequest = New RenvoDex.RenvodexService.List_DDRByRangeRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.DateFrom = DateFrom
+            inValue.DateTo = DateTo
+            inValue.Processed = Processed
+            inValue.Rejected = Rejected
+            Dim retVal As RenvoDex.RenvodexService.List_DDRByRangeResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_DDRByRange(inValue)
+            Return retVal.List_DDRByRangeResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function RenvodexService_DataServiceEXSoap_List_DDRByAccount(ByVal request As RenvoDex.RenvodexService.List_DDRByAccountRequest) As RenvoDex.RenvodexService.List_DDRByAccountResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_DDRByAccount
+            Return MyBase.Channel.List_DDRByAccount(request)
+        End Function
+        
+        Public Function List_DDRByAccount(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials) As RenvoDex.RenvodexService.stDDR()
+            Dim inValue As RenvoDex.RenvodexService.List_DDRByAccountRequest = New RenvoDex.RenvodexService.List_DDRByAccountRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            Dim retVal As RenvoDex.RenvodexService.List_DDRByAccountResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_DDRByAccount(inValue)
+            Return retVal.List_DDRByAccountResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function Renew_DDR(ByVal request As RenvoDex.RenvodexService.Renew_DDRRequest) As RenvoDex.RenvodexService.Renew_DDRResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.Renew_DDR
+            Return MyBase.Channel.Renew_DDR(request)
+        End Function
+        
+        ''' <summary>
+        ''' The argument is an stDDRRenew, not an stDDR, but it travels in the request's oDDR field.
+        ''' Pointer round-trips as in Submit_DDR.
+        ''' </summary>
+        Public Function Renew_DDR(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal oDDR As RenvoDex.RenvodexService.stDDRRenew, ByRef Pointer As Integer) As RenvoDex.RenvodexService.stDataError()
+            Dim inValue As RenvoDex.RenvodexService.Renew_DDRRequest = New RenvoDex.RenvodexService.Renew_DDRRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.oDDR = oDDR
+            inValue.Pointer = Pointer
+            Dim retVal As RenvoDex.RenvodexService.Renew_DDRResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).Renew_DDR(inValue)
+            Pointer = retVal.Pointer
+            Return retVal.Renew_DDRResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function RenvodexService_DataServiceEXSoap_TermsAndConditions(ByVal request As RenvoDex.RenvodexService.TermsAndConditionsRequest) As RenvoDex.RenvodexService.TermsAndConditionsResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.TermsAndConditions
+            Return MyBase.Channel.TermsAndConditions(request)
+        End Function
+        
+        Public Function TermsAndConditions(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials) As String
+            Dim inValue As RenvoDex.RenvodexService.TermsAndConditionsRequest = New RenvoDex.RenvodexService.TermsAndConditionsRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            Dim retVal As RenvoDex.RenvodexService.TermsAndConditionsResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).TermsAndConditions(inValue)
+            Return retVal.TermsAndConditionsResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function Submit_DebitRequests(ByVal request As RenvoDex.RenvodexService.Submit_DebitRequestsRequest) As RenvoDex.RenvodexService.Submit_DebitRequestsResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.Submit_DebitRequests
+            Return MyBase.Channel.Submit_DebitRequests(request)
+        End Function
+        
+        ''' <summary>
+        ''' Debits is replaced, not updated in place. After the call, the caller's variable refers
+        ''' to the array from the response, and nothing is copied back into the array that was
+        ''' passed in. A call that throws leaves the caller's reference untouched. The return value
+        ''' is a separate array from a different field of the same response.
+        ''' </summary>
+        Public Function Submit_DebitRequests(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByRef Debits() As RenvoDex.RenvodexService.stDebitRequest) As RenvoDex.RenvodexService.stDebitRequest()
+            Dim inValue As RenvoDex.RenvodexService.Submit_DebitRequestsRequest = New RenvoDex.RenvodexService.Submit_DebitRequestsRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.Debits = Debits
+            Dim retVal As RenvoDex.RenvodexService.Submit_DebitRequestsResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).Submit_DebitRequests(inValue)
+            ' This must come after the call and before the return, or the caller would keep the
+            ' array it sent in.
+            Debits = retVal.Debits
+            Return retVal.Submit_DebitRequestsResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function Get_DebitRequestStatus(ByVal request As RenvoDex.RenvodexService.Get_DebitRequestStatusRequest) As RenvoDex.RenvodexService.Get_DebitRequestStatusResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.Get_DebitRequestStatus
+            Return MyBase.Channel.Get_DebitRequestStatus(request)
+        End Function
+        
+        ''' <summary>
+        ''' Same exchange as Submit_DebitRequests: Debits is sent and then swapped for the
+        ''' response's array, and the result is a second, separate array.
+        ''' </summary>
+        Public Function Get_DebitRequestStatus(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByRef Debits() As RenvoDex.RenvodexService.stDebitRequest) As RenvoDex.RenvodexService.stDebitRequest()
+            Dim inValue As RenvoDex.RenvodexService.Get_DebitRequestStatusRequest = New RenvoDex.RenvodexService.Get_DebitRequestStatusRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.Debits = Debits
+            Dim retVal As RenvoDex.RenvodexService.Get_DebitRequestStatusResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).Get_DebitRequestStatus(inValue)
+            ' The caller's array reference is replaced here only when the call returned normally.
+            Debits = retVal.Debits
+            Return retVal.Get_DebitRequestStatusResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function Validate_CreditCard(ByVal request As RenvoDex.RenvodexService.Validate_CreditCardRequest) As RenvoDex.RenvodexService.Validate_CreditCardResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.Validate_CreditCard
+            Return MyBase.Channel.Validate_CreditCard(request)
+        End Function
+        
+        ''' <summary>
+        ''' Validation happens remotely, so every check costs a round trip and sends the card number
+        ''' to the service.
+        ''' </summary>
+        Public Function Validate_CreditCard(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCardNumber As String) As Boolean
+            Dim inValue As RenvoDex.RenvodexService.Validate_CreditCardRequest = New RenvoDex.RenvodexService.Validate_CreditCardRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.sCardNumber = sCardNumber
+            Dim retVal As RenvoDex.RenvodexService.Validate_CreditCardResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).Validate_CreditCard(inValue)
+            Return retVal.Validate_CreditCardResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function Validate_BSB(ByVal request As RenvoDex.RenvodexService.Validate_BSBRequest) As RenvoDex.RenvodexService.Validate_BSBResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.Validate_BSB
+            Return MyBase.Channel.Validate_BSB(request)
+        End Function
+        
+        ''' <summary>
+        ''' The BSB number is sent as a String, so leading zeros are kept. Validation is done by the
+        ''' service, not here.
+        ''' </summary>
+        Public Function Validate_BSB(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal sBSBNumber As String) As Boolean
+            Dim inValue As RenvoDex.RenvodexService.Validate_BSBRequest = New RenvoDex.RenvodexService.Validate_BSBRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.sBSBNumber = sBSBNumber
+            Dim retVal As RenvoDex.RenvodexService.Validate_BSBResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).Validate_BSB(inValue)
+            Return retVal.Validate_BSBResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function SendMessage(ByVal request As RenvoDex.RenvodexService.SendMessageRequest) As RenvoDex.RenvodexService.SendMessageResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.SendMessage
+            Return MyBase.Channel.SendMessage(request)
+        End Function
+        
+        ''' <summary>
+        ''' The Boolean result is the only report of delivery. sMessage is sent as given.
+        ''' </summary>
+        Public Function SendMessage(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCustomerReference As String, ByVal sMessage As String) As Boolean
+            Dim inValue As RenvoDex.RenvodexService.SendMessageRequest = New RenvoDex.RenvodexService.SendMessageRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.sCustomerReference = sCustomerReference
+            inValue.sMessage = sMessage
+            Dim retVal As RenvoDex.RenvodexService.SendMessageResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).SendMessage(inValue)
+            Return retVal.SendMessageResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_ClientSettlementPaymentsForDate(ByVal request As RenvoDex.RenvodexService.List_ClientSettlementPaymentsForDateRequest) As RenvoDex.RenvodexService.List_ClientSettlementPaymentsForDateResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_ClientSettlementPaymentsForDate
+            Return MyBase.Channel.List_ClientSettlementPaymentsForDate(request)
+        End Function
+        
+        ''' <summary>
+        ''' Returns stSettlementClientPayment elements. List_SettlementPaymentsForDate returns
+        ''' stSettlementPayment for the same stDate argument.
+        ''' </summary>
+        Public Function List_ClientSettlementPaymentsForDate(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal dSettlementDate As RenvoDex.RenvodexService.stDate) As RenvoDex.RenvodexService.stSettlementClientPayment()
+            Dim inValue As RenvoDex.RenvodexService.List_ClientSettlementPaymentsForDateRequest = New RenvoDex.RenvodexService.List_ClientSettlementPaymentsForDateRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.dSettlementDate = dSettlementDate
+            Dim retVal As RenvoDex.RenvodexService.List_ClientSettlementPaymentsForDateResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_ClientSettlementPaymentsForDate(inValue)
+            Return retVal.List_ClientSettlementPaymentsForDateResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function RenvodexService_DataServiceEXSoap_List_SettlementDates(ByVal request As RenvoDex.RenvodexService.List_SettlementDatesRequest) As RenvoDex.RenvodexService.List_SettlementDatesResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_SettlementDates
+            Return MyBase.Channel.List_SettlementDates(request)
+        End Function
+        
+        ''' <summary>
+        ''' The dates come back as stDate, the same type the per-date settlement calls take, so they
+        ''' can be passed straight back in.
+        ''' </summary>
+        Public Function List_SettlementDates(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials) As RenvoDex.RenvodexService.stDate()
+            Dim inValue As RenvoDex.RenvodexService.List_SettlementDatesRequest = New RenvoDex.RenvodexService.List_SettlementDatesRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            Dim retVal As RenvoDex.RenvodexService.List_SettlementDatesResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_SettlementDates(inValue)
+            Return retVal.List_SettlementDatesResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_SettlementPaymentsForDate(ByVal request As RenvoDex.RenvodexService.List_SettlementPaymentsForDateRequest) As RenvoDex.RenvodexService.List_SettlementPaymentsForDateResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_SettlementPaymentsForDate
+            Return MyBase.Channel.List_SettlementPaymentsForDate(request)
+        End Function
+        
+        Public Function List_SettlementPaymentsForDate(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal dSettlementDate As RenvoDex.RenvodexService.stDate) As RenvoDex.RenvodexService.stSettlementPayment()
+            Dim inValue As RenvoDex.RenvodexService.List_SettlementPaymentsForDateRequest = New RenvoDex.RenvodexService.List_SettlementPaymentsForDateRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.dSettlementDate = dSettlementDate
+            Dim retVal As RenvoDex.RenvodexService.List_SettlementPaymentsForDateResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_SettlementPaymentsForDate(inValue)
+            Return retVal.List_SettlementPaymentsForDateResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_SettlementPaymentsForRange(ByVal request As RenvoDex.RenvodexService.List_SettlementPaymentsForRangeRequest) As RenvoDex.RenvodexService.List_SettlementPaymentsForRangeResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_SettlementPaymentsForRange
+            Return MyBase.Channel.List_SettlementPaymentsForRange(request)
+        End Function
+        
+        ''' <summary>
+        ''' Both bounds are stDate values. Their order is not checked here.
+        ''' </summary>
+        Public Function List_SettlementPaymentsForRange(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal dDateFrom As RenvoDex.RenvodexService.stDate, ByVal dDateTo As RenvoDex.RenvodexService.stDate) As RenvoDex.RenvodexService.stSettlementPayment()
+            Dim inValue As RenvoDex.RenvodexService.List_SettlementPaymentsForRangeRequest = New RenvoDex.RenvodexService.List_SettlementPaymentsForRangeRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.dDateFrom = dDateFrom
+            inValue.dDateTo = dDateTo
+            Dim retVal As RenvoDex.RenvodexService.List_SettlementPaymentsForRangeResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_SettlementPaymentsForRange(inValue)
+            Return retVal.List_SettlementPaymentsForRangeResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_UnClearedSettlementPayments(ByVal request As RenvoDex.RenvodexService.List_UnClearedSettlementPaymentsRequest) As RenvoDex.RenvodexService.List_UnClearedSettlementPaymentsResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_UnClearedSettlementPayments
+            Return MyBase.Channel.List_UnClearedSettlementPayments(request)
+        End Function
+        
+        ''' <summary>
+        ''' Active is the only filter sent for uncleared settlement payments.
+        ''' </summary>
+        Public Function List_UnClearedSettlementPayments(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal Active As Boolean) As RenvoDex.RenvodexService.stSettlementPayment()
+            Dim inValue As RenvoDex.RenvodexService.List_UnClearedSettlementPaymentsRequest = New RenvoDex.RenvodexService.List_UnClearedSettlementPaymentsRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.Active = Active
+            Dim retVal As RenvoDex.RenvodexService.List_UnClearedSettlementPaymentsResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_UnClearedSettlementPayments(inValue)
+            Return retVal.List_UnClearedSettlementPaymentsResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_NetRevenueForDate(ByVal request As RenvoDex.RenvodexService.List_NetRevenueForDateRequest) As RenvoDex.RenvodexService.List_NetRevenueForDateResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_NetRevenueForDate
+            Return MyBase.Channel.List_NetRevenueForDate(request)
+        End Function
+        
+        ''' <summary>
+        ''' SettlementDate here is a .NET Date. List_SettlementPaymentsForDate, Get_TaxInvoice and
+        ''' the other settlement calls take stDate, so a value from one cannot be passed to the
+        ''' other without conversion.
+        ''' </summary>
+        Public Function List_NetRevenueForDate(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal SettlementDate As Date) As RenvoDex.RenvodexService.stNetRevenue()
+            Dim inValue As RenvoDex.RenvodexService.List_NetRevenueForDateRequest = New RenvoDex.RenvodexService.List_NetRevenueForDateRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.SettlementDate = SettlementDate
+            Dim retVal As RenvoDex.RenvodexService.List_NetRevenueForDateResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_NetRevenueForDate(inValue)
+            Return retVal.List_NetRevenueForDateResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function List_NetRevenueForDateRange(ByVal request As RenvoDex.RenvodexService.List_NetRevenueForDateRangeRequest) As RenvoDex.RenvodexService.List_NetRevenueForDateRangeResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.List_NetRevenueForDateRange
+            Return MyBase.Channel.List_NetRevenueForDateRange(request)
+        End Function
+        
+        ''' <summary>
+        ''' Both bounds are .NET Date values, unlike the stDate ranges elsewhere in this class.
+        ''' Nothing here checks that the From date is not after the To date.
+        ''' </summary>
+        Public Function List_NetRevenueForDateRange(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal SettlementDateFrom As Date, ByVal SettlementDateTo As Date) As RenvoDex.RenvodexService.stNetRevenue()
+            Dim inValue As RenvoDex.RenvodexService.List_NetRevenueForDateRangeRequest = New RenvoDex.RenvodexService.List_NetRevenueForDateRangeRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.SettlementDateFrom = SettlementDateFrom
+            inValue.SettlementDateTo = SettlementDateTo
+            Dim retVal As RenvoDex.RenvodexService.List_NetRevenueForDateRangeResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).List_NetRevenueForDateRange(inValue)
+            Return retVal.List_NetRevenueForDateRangeResult
+        End Function
+        
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Public Function Get_TaxInvoice(ByVal request As RenvoDex.RenvodexService.Get_TaxInvoiceRequest) As RenvoDex.RenvodexService.Get_TaxInvoiceResponse Implements RenvoDex.RenvodexService.DataServiceEXSoap.Get_TaxInvoice
+            Return MyBase.Channel.Get_TaxInvoice(request)
+        End Function
+        
+        ''' <summary>
+        ''' For one settlement date the result is an array of stTaxInvoice, not a single invoice.
+        ''' </summary>
+        Public Function Get_TaxInvoice(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal SettlementDate As RenvoDex.RenvodexService.stDate) As RenvoDex.RenvodexService.stTaxInvoice()
+            Dim inValue As RenvoDex.RenvodexService.Get_TaxInvoiceRequest = New RenvoDex.RenvodexService.Get_TaxInvoiceRequest()
+            inValue.InterLinkCredentials = InterLinkCredentials
+            inValue.SettlementDate = SettlementDate
+            Dim retVal As RenvoDex.RenvodexService.Get_TaxInvoiceResponse = CType(Me,RenvoDex.RenvodexService.DataServiceEXSoap).Get_TaxInvoice(inValue)
+            Return retVal.Get_TaxInvoiceResult
+        End Function
+        
+    End Class
+    
+End Namespace
