@@ -1,0 +1,24 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using Xunit;
+
+namespace CsTests
+{
+    public class ZTUpdater1Tests
+    {
+        [Fact]
+        public void WrongArgumentCountIsLoggedAsFailedUpdate()
+        {
+            // The updater logs under <Program Files>/Ixmenex; on Mono Program Files is "", so the folder is taken from the working directory.
+            var dir = Path.Combine(Path.GetTempPath(), "ztupdater-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(Path.Combine(dir, "Ixmenex"));
+            var exe = Path.Combine(Path.GetDirectoryName(typeof(ZTUpdater1Tests).Assembly.Location), "ZTUpdater1.exe");
+            var psi = new ProcessStartInfo("mono", "\"" + exe + "\" only-one-argument") { WorkingDirectory = dir, UseShellExecute = false };
+            using (var p = Process.Start(psi)) { Assert.True(p.WaitForExit(60000)); }
+            var log = File.ReadAllText(Path.Combine(dir, "Ixmenex", "ZTUpdaterLog.txt"));
+            Assert.Contains("UPDATE FAILED: args.length <> 3", log);
+            Assert.Contains("Completed", log);
+        }
+    }
+}
