@@ -116,7 +116,7 @@ Public Class RenvodexLive
         Dim ddr As New Ddr
         With ddr
             .AccountName = psDdr.AccountName
-            .AccountName = psDdr.AccountName
+            .AccountNumber = psDdr.AccountNumber
             ' CType maps by underlying value, so the service values and Ddr.AccountTypes must keep
             ' the same numbers.
             .AccountType = CType(psDdr.AccountType, Ddr.AccountTypes)

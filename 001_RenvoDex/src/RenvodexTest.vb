@@ -103,7 +103,7 @@ Public Class RenvodexTest
         Dim ddr As New Ddr
         With ddr
             .AccountName = psDdr.AccountName
-            .AccountName = psDdr.AccountName
+            .AccountNumber = psDdr.AccountNumber
             ' Casts by underlying value, so both enums must keep matching numbers.
             .AccountType = CType(psDdr.AccountType, Ddr.AccountTypes)
             .Address = psDdr.Address

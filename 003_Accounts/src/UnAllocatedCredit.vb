@@ -70,7 +70,7 @@ Public Class UnAllocatedCredit
     End Function
 
     Private Shared Function GetPpcMethodId() As Guid
-        Dim result = PaymentMethod.GetOneByMethod(PaymentMethod.Methods.Payment_Plan_Credit)
+        Dim result = PaymentMethod.GetOneByMethod(PaymentMethod.Methods.PrePaidCredit)
         Return result.PaymentMethodID
     End Function
 End Class

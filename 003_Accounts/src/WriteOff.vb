@@ -16,7 +16,7 @@ Public Class WriteOff
 
         Ledger = New Ledger With {.LedgerDate = writeOffDate, .PatientID = patientId,
         .PatientsCareProgramID = pcpId, .DoctorID = doctorId, .UserID = Properties.CurrentUserId,
-        .ProductID = Product.GetSystemProduct(Product.SystemProducts.Write_Off).ProductID,
+        .ProductID = Product.GetSystemProduct(Product.SystemProducts.WriteOff).ProductID,
         .ParentID = parentId}
 
         ' Ledger and payment are saved before the link record, which takes their IDs.
@@ -24,7 +24,7 @@ Public Class WriteOff
 
         Payment = New Payment With {.Amount = amount, .Date = writeOffDate,
             .ParentID = parentId,
-            .PaymentMethodID = PaymentMethod.GetOneByMethod(PaymentMethod.Methods.Write_Off).PaymentMethodID
+            .PaymentMethodID = PaymentMethod.GetOneByMethod(PaymentMethod.Methods.WriteOff).PaymentMethodID
         }
 
         Payment.Save(True)
@@ -33,7 +33,7 @@ Public Class WriteOff
             .LedgerID = Ledger.LedgerID,
             .PaymentID = Payment.PaymentID,
             .PaidAmount = amount,
-            .PaymentNo = SystemSettings.GetNextPaymentNo(SystemSettings.PaymentPrefixes.Write_Off)
+            .PaymentNo = SystemSettings.GetNextPaymentNo(SystemSettings.PaymentPrefixes.WRI)
         }
         Lpj.Save(True)
 

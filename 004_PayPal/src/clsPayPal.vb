@@ -12,7 +12,7 @@ Public Class clsPayPal
 
 #Region "Properties"
 
-    Private PPEndpoint As String = "https://svcs.paypal.com/AdaptivePayments/"
+    Private PPEndpoint As String = If(Configuration.ConfigurationManager.AppSettings("PPEndpoint"), "https://svcs.paypal.com/AdaptivePayments/")
     Private PPUserID As String = "YOUR_API_USERNAME"
     Private PPPassword As String = "YOUR_API_PASSWORD"
     Private PPSignature As String = "YOUR_API_SIGNATURE"
@@ -304,8 +304,7 @@ Public Class clsPayPal
         cryptoDES.IV = New Byte(7) {}
         ' Encode and decode must derive the key and IV identically. Any change to key or
         ' derivation leaves stored PPFeesOwed values undecodable.
-        Dim pdb As New PasswordDeriveBytes(key, New Byte() {})
-        cryptoDES.Key = pdb.CryptDeriveKey("RC2", "MD5", 128, New Byte(7) {})
+        cryptoDES.Key = MD5.Create().ComputeHash(Encoding.UTF8.GetBytes(key))
 
         Dim buffer As Byte() = Convert.FromBase64String(value)
         Dim ms As New MemoryStream(value.Length)
@@ -329,9 +328,8 @@ Public Class clsPayPal
         Dim cryptoDES As New TripleDESCryptoServiceProvider
 
         cryptoDES.IV = New Byte(7) {}
-        Dim pdb As New PasswordDeriveBytes(key, New Byte() {})
         ' This derivation must match TripleDESDecode exactly.
-        cryptoDES.Key = pdb.CryptDeriveKey("RC2", "MD5", 128, New Byte(7) {})
+        cryptoDES.Key = MD5.Create().ComputeHash(Encoding.UTF8.GetBytes(key))
 
         Dim ms As New MemoryStream(value.Length * 2 - 1)
         Dim cs As New CryptoStream(ms, cryptoDES.CreateEncryptor(), CryptoStreamMode.Write)
@@ -789,7 +787,7 @@ Public Class clsPayPal
                 End Select
             Case Else
                 With Response
-                    Select Case Request("error(0).Id")
+                    Select Case Request("error(0).errorId")
                         Case Nothing
                             .StatusNotes = String.Format("PayPal Re-Check FAILED. Details: {0}", NVCtoString(Request))
                             .Status = PP_PaymentDetailsStatus.FAILED.ToString

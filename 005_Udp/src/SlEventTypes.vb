@@ -28,4 +28,9 @@ Public Enum SlEventTypes
     UpdateTransport = 22
     Test = 23
     PatientMessages = 24
+    AddRecord = 25
+    CheckForItemsToProcess = 26
+    SlSaveCardSuccess = 27
+    SlUpdateLedger = 28
+    velbeDexPayment = 29
 End Enum

@@ -9,7 +9,7 @@ Imports PubnubApi
 Public Module UdpSave
     Public Sub DoUdpSave(Of T As {New, ObjectCrud(Of T)})(arg As T)
         ' Created or Modified depends on whether an original is set.
-        Dim s = If(arg.Original() Is Nothing, ChangeSet.States.Created, ChangeSet.States.Modified)
+        Dim s = If(arg.Original() Is Nothing, ChangeSet.States.Added, ChangeSet.States.Modified)
         ' Details are taken before Save so the state and changed fields describe the record before
         ' saving.
         Dim o = GetOcd(arg, s)
@@ -30,7 +30,7 @@ Public Module UdpSave
                         Select Case s
                             Case ChangeSet.States.Deleted
                                 Return SaveTypes.Delete
-                            Case ChangeSet.States.Created
+                            Case ChangeSet.States.Added
                                 Return SaveTypes.Create
                             Case ChangeSet.States.Modified
                                 Return SaveTypes.Update
@@ -65,7 +65,7 @@ Public Module UdpSave
                     Case ChangeSet.States.Deleted
                         Dim deleted = DatabaseUtils.NewOfType(Of T)(cs.Deleted)
                         SendUdpDeleted(deleted)
-                    Case ChangeSet.States.Created
+                    Case ChangeSet.States.Added
                         Dim created = DatabaseUtils.NewOfType(Of T)(cs.Modified)
                         created.SetOriginal(DatabaseUtils.NewOfType(Of T)(cs.Modified))
                         SendUdpCreateUpdate(created, s)

@@ -2,7 +2,7 @@ Imports System.Threading
 Imports System.Threading.Tasks
 
 Module AsyncHelper
-    Private ReadOnly _taskFactory _
+    Private ReadOnly _taskFactory As TaskFactory _
         = New TaskFactory(CancellationToken.None,
                           TaskCreationOptions.None,
                           TaskContinuationOptions.None,

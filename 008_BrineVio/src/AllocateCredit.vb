@@ -58,7 +58,7 @@ Public Class AllocateCredit
                         lpjCMD.Parameters.Add("@LedgerID", SqlDbType.UniqueIdentifier).Value = r.Item("LedgerID")
                         lpjCMD.Parameters.Add("@PaymentID", SqlDbType.UniqueIdentifier).Value = newPaymentId
                         lpjCMD.Parameters.Add("@ProviderID", SqlDbType.Int).Value = 0
-                        lpjCMD.Parameters.Add("@PaymentNo", SqlDbType.VarChar, 50).Value = SystemSettings.GetNextPaymentNo(SystemSettings.PaymentPrefixes.Credit)
+                        lpjCMD.Parameters.Add("@PaymentNo", SqlDbType.VarChar, 50).Value = SystemSettings.GetNextPaymentNo(SystemSettings.PaymentPrefixes.PRE)
                         lpjCMD.Parameters.Add("@PaidAmount", SqlDbType.Money).Value = availableLineCredit
                         lpjCMD.ExecuteNonQuery()
 

@@ -271,7 +271,7 @@ Public Class ZTPayments
                         .Ledgers = ObjectCrud(Of Ledger).GetList($"NeedsToPayID = '{ntp.NeedstoPayID}'"),
                         .Amount = ntp.Amount,
                         .BankAccountId = ntp.ZTPaymentAccount,
-                        .PaymentPrefix = SystemSettings.PaymentPrefixes.VelbeDex,
+                        .PaymentPrefix = SystemSettings.PaymentPrefixes.ZER,
                         .Last4 = StringProcessing.MyTrim(ntp.CCNumber, 4, True),
                         .CardExpiry = CcExpiryAsDate(ntp.CCExpiryMonth, ntp.CCExpiryYear),
                         .Source = "VelbeDex Service",
@@ -565,7 +565,7 @@ Public Class ZTPayments
                 ' set to the 1900-01-01 placeholder.
                 .ZtRetryCount = 0
                 .ZtNextRetryAt = New Date(1900, 1, 1)
-                .SetStatus(NeedsToPay.Statuses.Completed)
+                .SetStatus(NeedsToPay.Statuses.Success)
                 .Save()
             End With
             LogInVelbeDexTrials(ntp.NeedstoPayID, "NeedsToPay table updated.", ZtMessageTypes.DbUpdate, "NeedsToPay", "1")
@@ -635,15 +635,15 @@ Public Class ZTPayments
                 If paId = "" Then
                     preValidationIssues.Add("No PayPal PreApproval agreement has been created.")
                 Else
-                    ' An agreement that is not Active is refreshed from PayPal and then checked
-                    ' again. If it is still not Active, or the refresh reported an error, the
+                    ' An agreement that is not Approved is refreshed from PayPal and then checked
+                    ' again. If it is still not Approved, or the refresh reported an error, the
                     ' agreement is treated as lacking credit.
                     Dim paStatus = pp.CheckPAStatus(paId, spzt.PaymentAmount)
-                    If paStatus <> PayPal.PPPreAuthStatus.Active Then
+                    If paStatus <> PayPal.PPPreAuthStatus.Approved Then
                         Dim e = pp.UpdatePADetails(paId) ' Check status from PayPal
                         If e <> "" Then preValidationIssues.Add($"Unable to check PayPal agreement status: {e}")
                     End If
-                    If preValidationIssues.Count = 0 AndAlso pp.CheckPAStatus(paId, spzt.PaymentAmount) = PayPal.PPPreAuthStatus.Active Then
+                    If preValidationIssues.Count = 0 AndAlso pp.CheckPAStatus(paId, spzt.PaymentAmount) = PayPal.PPPreAuthStatus.Approved Then
                         With cc
                             .CardNumber = paId
                             .CardName = patient.FullName
@@ -928,7 +928,7 @@ Public Class ZTPayments
                 Number = ntp.OrderNumber
                 PreviouslyIssued = True
                 ' An existing order counts as paid only when the record is already Completed.
-                IsPaid = (ntp.GetStatus() = NeedsToPay.Statuses.Completed)
+                IsPaid = (ntp.GetStatus() = NeedsToPay.Statuses.Success)
             End If
         End Sub
 

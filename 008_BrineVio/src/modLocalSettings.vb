@@ -33,7 +33,7 @@ Public Module modLocalSettings
     Public ZTTransFrequency As Integer
     Public ZTCCExpiryNotification As Integer
 
-    Public CurrentIxmenexSku As DAL.Models.SlClient.IxmenexSku
+    Public CurrentIxmenexSku As DAL.IxmenexSKU
 
     Private _service As ZTPService
 

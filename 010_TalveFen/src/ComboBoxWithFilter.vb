@@ -61,6 +61,11 @@ Public Class ComboBoxWithFilter
                 Return
             End If
 
+            ' A view of its own, with the same sort, keeps the filter off the table's DefaultView,
+            ' which the caller's list and every other control bound to the table share.
+            Dim view = TryCast(bs.List, DataView)
+            If view IsNot Nothing Then bs.DataSource = New DataView(view.Table, "", view.Sort, DataViewRowState.CurrentRows)
+
             If Not String.IsNullOrEmpty(existingFilter) Then
                 ' For example, "Active = 1" and "Region = 'N'" become "Active = 1 AND Region =
                 ' 'N'".

@@ -25,8 +25,9 @@ Public Class DataGridViewComboBoxWithFilterColumn
             Return MyBase.CellTemplate
         End Get
         Set(value As DataGridViewCell)
-            ' Only this cell type's editing control applies DropDownFilter.
-            If value IsNot Nothing AndAlso Not TypeOf value Is ComboBoxWithFilterCell Then
+            ' Only this cell type's editing control applies DropDownFilter. The plain cell that
+            ' the base constructor sets on Mono is let through; New replaces it at once.
+            If value IsNot Nothing AndAlso Not TypeOf value Is ComboBoxWithFilterCell AndAlso value.GetType() IsNot GetType(DataGridViewComboBoxCell) Then
                 Throw New System.InvalidCastException("Must be a ComboBoxWithFilterCell")
             End If
             MyBase.CellTemplate = value

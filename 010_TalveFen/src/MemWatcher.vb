@@ -151,8 +151,19 @@ Public Class MemWatcher
     End Using
   End Function
 
+  ''' <summary>
+  ''' 0 when the count cannot be read, as where user32 has no GetGuiResources (Mono).
+  ''' </summary>
+  Private Shared Function GetGuiResources(hProcess As IntPtr, uiFlags As Integer) As Integer
+    Try
+      Return GetGuiResourcesUser32(hProcess, uiFlags)
+    Catch
+      Return 0
+    End Try
+  End Function
+
   <Runtime.InteropServices.DllImport("user32.dll", EntryPoint:="GetGuiResources", SetLastError:=True)>
-  Private Shared Function GetGuiResources(ByVal hProcess As IntPtr, ByVal uiFlags As Integer) _
+  Private Shared Function GetGuiResourcesUser32(ByVal hProcess As IntPtr, ByVal uiFlags As Integer) _
   As Integer
   End Function
 
@@ -254,7 +265,7 @@ Public Class MemWatcher
   Private Sub LogToFile(msg As String)
     Try
       ' One file per local calendar day. Line timestamps use server time instead.
-      Dim fn = FileUtils.GetSpecialDir(FileUtils.SpecialDirs.Log, $"{Now:yyyyMMdd} MemWatcher.txt")
+      Dim fn = FileUtils.GetSpecialDir(FileUtils.SpecialDirs.Logs, $"{Now:yyyyMMdd} MemWatcher.txt")
       Using w As IO.StreamWriter = IO.File.AppendText(fn)
         w.WriteLine($"{MyDateAndTime.GetServerTime:s} {msg}")
       End Using

@@ -446,7 +446,7 @@ Public Module Misc
         Dim filename = If(reportFile.Contains(".mrt"),
                        reportFile,
                        $"{reportFile}.mrt")
-        Return FileUtils.GetSpecialDir(FileUtils.SpecialDirs.BaseReports, filename)
+        Return FileUtils.GetSpecialDir(FileUtils.SpecialDirs.Reports, filename)
     End Function
     ''' <summary>
     ''' When run from the base reports dir, assume that we are running on the software developer's machine, so 

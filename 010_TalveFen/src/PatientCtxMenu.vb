@@ -120,7 +120,7 @@ Public Class PatientCtxMenu
 
 	Private Sub ProcessReceivedSlEvent(args As SlEventArgs)
 		Select Case args.Command
-			Case SlEventTypes.ExpertsChanged
+			Case SlEventTypes.ExpertSettings
 				' rebuild Experts submenu
 				InitExpertSubMenu()
 		End Select

@@ -427,6 +427,7 @@ Partial Public Class ClinicalImageViewer
 
 #End Region
 
+    Private _ImageReviewState As ImageReviewStatuses
     Public Property ImageReviewState As ImageReviewStatuses
         Get
             Return _ImageReviewState

@@ -359,6 +359,7 @@ Partial Public Class ClinicalImageViewer
 				If contrast Is Nothing Then
 					contrast = New ImageContrasting
 					With contrast
+						.ImageContrastID = Guid.NewGuid()
 						.ImageID = DataManager.CurrentDto.Image.ImageID
 						.ImageTypeID = DataManager.CurrentDto.Image.ImageTypeID
 					End With

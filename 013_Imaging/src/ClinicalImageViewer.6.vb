@@ -41,12 +41,12 @@ Partial Public Class ClinicalImageViewer
                                ' case. The Catch then ends all drawing for this image.
                                Dim irp = irps.SingleOrDefault(Function(i) String.Equals(i.Name, shortcutName, System.StringComparison.InvariantCultureIgnoreCase))
 
-                               If irp IsNot Nothing AndAlso irp.Status <> Models.ImageRegistrationPointStatus.CanNotBeFound Then
+                               If irp IsNot Nothing AndAlso irp.Registered Then
                                    ' The focused shortcut uses the live position in
                                    ' currentDto.IRP, so a point being dragged is drawn where it is
                                    ' now, not where it was stored.
-                                   If currentDto IsNot Nothing AndAlso irp.Name = currentDto.FocusedShortcutName AndAlso Not currentDto.IRP Is Nothing Then Return currentDto.IRP.P
-                                   Return irp.P
+                                   If currentDto IsNot Nothing AndAlso irp.Name = currentDto.FocusedShortcutName AndAlso Not currentDto.IRP Is Nothing Then Return currentDto.IRP.GetPoint()
+                                   Return irp.GetPoint()
                                End If
                                Return New Point(Integer.MinValue, Integer.MinValue)
                            End Function
@@ -59,8 +59,20 @@ Partial Public Class ClinicalImageViewer
                                          If doPresentationTransform Then gp.Transform(g.Transform)
                                          If fileTransform IsNot Nothing Then gp.Transform(fileTransform)
                                      End Sub
-            Dim addDefaultLineToShapePath = Sub(gp As System.Drawing.Drawing2D.GraphicsPath) addLineToShapePath(gp, defaultShapePen)
-            Dim addLineShapePath = Sub(gp As System.Drawing.Drawing2D.GraphicsPath) addLineToShapePath(gp, lineShapePen)
+            ' OptimalLineState makes the optimal (blue) and special (yellow) pens and the DPA plumb
+            ' line paths. Each pen is disposed once its path is drawn.
+            Dim lineState As New OptimalLineState With {
+                .GetPointByName = AddressOf getPoint.Invoke,
+                .AreBothRegistered = AddressOf pointExists.Invoke,
+                .RenderContext = New OptimalLineContext With {.LineWidth = lineWidth},
+                .DrawPathCallback = Sub(gp As GraphicsPath, pen As Pen)
+                                        addLineToShapePath(gp, pen)
+                                        pen.Dispose()
+                                    End Sub}
+            Dim makeLinesShape As Func(Of GraphicsPath) = AddressOf lineState.BuildShoulderHipPath
+            Dim makeLineShape As Func(Of GraphicsPath) = AddressOf lineState.BuildAnkleLinePath
+            Dim addDefaultLineToShapePath = Sub(gp As System.Drawing.Drawing2D.GraphicsPath) lineState.DrawOptimalLine2(gp)
+            Dim addLineShapePath = Sub(gp As System.Drawing.Drawing2D.GraphicsPath) lineState.DrawSpecialLine(gp)
             ' A null imageType gives Nothing, no Case matches and nothing is drawn.
             Select Case imageType?.Name
                 Case "Lateral Cervical"
@@ -388,7 +400,7 @@ Partial Public Class ClinicalImageViewer
         Catch ex As Exception
             ' Shapes drawn before an exception stay on the image; the error is reported with the
             ' image ID.
-            ErrorSender.SendError("ClinicalImageViewer - DrawOptimalLine", ex, String.Format("ImageID: {0}", currentDto?.Image?.ImageID))
+            ErrorSender.SendError("ClinicalImageViewer - DrawOptimalLine", ex, {String.Format("ImageID: {0}", currentDto?.Image?.ImageID)})
         End Try
     End Sub
 
@@ -461,10 +473,9 @@ Partial Public Class ClinicalImageViewer
 
             '// Columns are just differently Named. One column per Image
             DataManager.Dtos.ForEach(Sub(dto)
-                                         ' One column per Dto, in Dtos order. Two identical titles
-                                         ' make Columns.Add throw, and the error text is shown
-                                         ' instead.
-                                         ColumnTable.Columns.Add(dto.ImageBox.TitleString())
+                                         ' One column per Dto, in Dtos order, titled by the image
+                                         ' date; images of the same date get "date 2" and so on.
+                                         Call New DateColumnAdder(Nothing) With {.ColumnTable = ColumnTable}.AddDateColumn(dto)
                                      End Sub)
 
             For Each Row As DataRow In optimalTable.Rows

@@ -247,6 +247,24 @@ Partial Public Class ClinicalImageViewer
     End Function
 
     ''' <summary>
+    ''' Writes one image, turned by its stored rotation and with its patient and optimal lines, to
+    ''' a JPEG file without a viewer. Throws InvalidDataException when the image record or its
+    ''' file is missing.
+    ''' </summary>
+    Public Shared Sub RenderSingleImageToFile(imageId As Guid, filename As String)
+        Dim ctx As New ImageExportContext(Nothing) With {.FilePath = filename}
+        If Not {".jpg", ".jpeg"}.Any(AddressOf ctx.HasExtension) Then Throw New ArgumentException($"File extension must be .jpg or .jpeg: {filename}")
+        ctx.Image3 = ObjectCrud(Of PatientImage).GetOneById(imageId)
+        If ctx.Image3 Is Nothing Then Throw New IO.InvalidDataException($"Image {imageId} not found")
+        ctx.Points = ObjectCrud(Of ImageRegistrationPoint).GetList($"ImageID='{imageId}'", Nothing)
+        ctx.ImageType2 = ObjectCrud(Of ImageType).GetOneById(ctx.Image3.ImageTypeID)
+        Using bm = ImageUtil.GetBitmapFromFile(ctx.Image3.GetFileName())
+            If bm Is Nothing Then Throw New IO.InvalidDataException($"File of image {imageId} not found")
+            ctx.SaveRendered(bm)
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' Returns an empty string when the dialog is cancelled. Callers treat that as "do nothing".
     ''' </summary>
     Private Function SaveImageDialog(ext As String) As String
@@ -588,7 +606,7 @@ Partial Public Class ClinicalImageViewer
     ''' Holds one patient image, its bitmap and its metadata, and maps the stored fractional
     ''' position and zoom to panel pixels. Dispose releases only the bitmap.
     ''' </summary>
-    Private Class ImageDto
+    Friend Class ImageDto
         Implements IDisposable
 
         Private _image As PatientImage
@@ -635,6 +653,9 @@ Partial Public Class ClinicalImageViewer
         Public Property Icvs As List(Of ImageCalculatedValue)
         Public Property Contrasting As ImageContrasting
         Public Property RegistrationPoints As List(Of ImageRegistrationPoint)
+        ' The point being dragged in an editing view; a viewer leaves both Nothing.
+        Public Property FocusedShortcutName As String
+        Public Property IRP As ImageRegistrationPoint
 
         Public Sub New(image As PatientImage, panel As Control)
             _image = image
@@ -689,7 +710,7 @@ Partial Public Class ClinicalImageViewer
                 imageId = _image.ImageID
                 Dim tasks(2) As Task
                 tasks(0) = Task.Run(Sub() Icvs = ObjectCrud(Of ImageCalculatedValue).GetList($"ImageID='{imageId}'", Nothing))
-                tasks(1) = Task.Run(Sub() Contrasting = ObjectCrud(Of ImageContrasting).GetOneById(imageId))
+                tasks(1) = Task.Run(Sub() Contrasting = ObjectCrud(Of ImageContrasting).GetOne($"ImageID='{imageId}'"))
                 tasks(2) = Task.Run(Sub() RegistrationPoints = ObjectCrud(Of ImageRegistrationPoint).GetList($"ImageID='{imageId}'", Nothing))
                 Task.WaitAll(tasks.ToArray())
             Catch ex As Exception
@@ -737,20 +758,6 @@ Partial Public Class ClinicalImageViewer
         Public Sub Dispose() Implements IDisposable.Dispose
             ImageUtil.DisposeBitmap(Bm)
         End Sub
-
-        Private Class ErrorSender
-            Public Shared Sub SendError(s As String, e As Exception, Optional additionalInfo() As String = Nothing)
-
-            End Sub
-
-            Public Shared Sub SendError(e As Exception)
-
-            End Sub
-
-            Public Shared Sub SendMessage(s As String, m As String, Optional additionalInfo() As String = Nothing)
-
-            End Sub
-        End Class
     End Class
 
 End Class

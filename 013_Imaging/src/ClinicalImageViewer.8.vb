@@ -211,12 +211,15 @@ Partial Public Class ClinicalImageViewer
     Private Class ErrorSender
 
         Public Shared Sub SendError(s As String, e As Exception, Optional ai As String() = Nothing)
+            ErrorReporter.ErrorReporterSingleton.GetInstance().SendError(s, e, ai)
         End Sub
 
         Public Shared Sub SendError(e As Exception)
+            ErrorReporter.ErrorReporterSingleton.GetInstance().SendError(e)
         End Sub
 
         Public Shared Sub SendMessage(s As String, m As String, Optional ai As String() = Nothing)
+            ErrorReporter.ErrorReporterSingleton.GetInstance().SendMessage(s, m, ai)
         End Sub
 
     End Class

@@ -37,6 +37,16 @@ Partial Public Class ClinicalImageViewer
         Public IliacCrestRightPoint As Point
         Public CurrentPathPoint As Point
 
+        ''' <summary>
+        ''' Copies every field of other, when given.
+        ''' </summary>
+        Public Sub New(other As LineDrawingState)
+            If other Is Nothing Then Return
+            For Each fld In GetType(LineDrawingState).GetFields()
+                fld.SetValue(Me, fld.GetValue(other))
+            Next
+        End Sub
+
         Friend Sub CollectLandmarkPoints()
             ' Names that match no case are ignored. If a name appears twice, the later point
             ' overwrites the earlier one.
@@ -378,6 +388,12 @@ Partial Public Class ClinicalImageViewer
         End Sub
     End Class
 
+    Friend Delegate Sub PathPenAction(Of T1, T2)(arg1 As T1, arg2 As T2)
+
+    Friend Delegate Function PointNameResolver(Of TIn, TOut)(arg As TIn) As TOut
+
+    Friend Delegate Function PointsConverter(Of TIn, TOut)(arg As TIn) As TOut
+
     Public Delegate Sub AnalysisDoneEventHandler()
 
     Public Delegate Sub ImageChangedEventHandler(index As Integer)
@@ -402,6 +418,7 @@ Partial Public Class ClinicalImageViewer
         Busy
         Ready
         NoImages
+        Empty = NoImages
     End Enum
 
 End Class

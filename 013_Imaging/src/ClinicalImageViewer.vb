@@ -149,16 +149,6 @@ Partial Public Class ClinicalImageViewer
     Private _mouseMoveTickerY As Integer
     Private _blnCursorSwitch As Boolean = False
 
-    Public Enum MouseActions
-        Panning
-        AdjustingR
-        AdjustingL
-        Zooming
-        TrackBarContrast
-        TrackBarBrightness
-        Adjusting
-    End Enum
-
 #End Region
 
 
@@ -167,7 +157,7 @@ Partial Public Class ClinicalImageViewer
     ' being adjusting timer stuff
     Private _showToolButtons As Boolean
 
-    Public Property IsAdjusting As Boolean
+    Private _IsAdjusting As Boolean
     Private _uiStatus As UiStatuses
 
     Private _reLoadImagesReq As ShowImageReq

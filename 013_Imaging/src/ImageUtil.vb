@@ -153,45 +153,52 @@ Public Module ImageUtil
         ' and other formats WPF decodes fully and then downsamples, so those
         ' formats see little actual speedup.
         Try
-            Dim scale As Double = CDbl(maxEdgePx) / srcMaxEdge
-            ' Only the width is set, and WPF derives the height from the aspect ratio. For
-            ' example, 4000x3000 with a 1000 cap gives scale 0.25 and width 1000. A 3000x4000
-            ' portrait gives width 750, with height 1000.
-            Dim decodeWidth As Integer = Math.Max(1, CInt(srcSz.Width * scale))
-            Dim bmpImg As New BitmapImage()
-            bmpImg.BeginInit()
-            bmpImg.UriSource = New Uri(filename)
-            bmpImg.DecodePixelWidth = decodeWidth
-            ' OnLoad reads the whole file during EndInit, so the file is not held open after this
-            ' method returns.
-            bmpImg.CacheOption = BitmapCacheOption.OnLoad
-            ' IgnoreImageCache forces a fresh read from disk instead of a cached decode of the
-            ' same URI.
-            bmpImg.CreateOptions = BitmapCreateOptions.IgnoreColorProfile Or BitmapCreateOptions.IgnoreImageCache
-            bmpImg.EndInit()
-            bmpImg.Freeze()
-            ' Bgra32 has the same in-memory byte order as GDI+ Format32bppArgb, so the pixels can
-            ' be copied raw with no per-pixel conversion.
-            Dim converted As New FormatConvertedBitmap(bmpImg, Windows.Media.PixelFormats.Bgra32, Nothing, 0)
-            converted.Freeze()
-            Dim w As Integer = converted.PixelWidth
-            Dim h As Integer = converted.PixelHeight
-            Dim bm As New Bitmap(w, h, PixelFormat.Format32bppArgb)
-            Dim bmData As System.Drawing.Imaging.BitmapData = bm.LockBits(New Rectangle(0, 0, w, h),
-                                                                          ImageLockMode.WriteOnly, PixelFormat.Format32bppArgb)
-            Try
-                ' The buffer size must be stride times height. The stride comes from LockBits, so
-                ' row padding matches the destination.
-                converted.CopyPixels(New Windows.Int32Rect(0, 0, w, h), bmData.Scan0, bmData.Stride * h, bmData.Stride)
-            Finally
-                bm.UnlockBits(bmData)
-            End Try
-            Imaging.ImageUtil.AddBitmapPressure(bm)
-            Return bm
+            ' WPF is loaded only inside DecodeDownsampled, so a runtime without PresentationCore
+            ' (Mono) fails in this Try and falls back as well.
+            Return DecodeDownsampled(filename, srcSz, srcMaxEdge, maxEdgePx)
         Catch
             ' Unexpected failure (corrupt file, inaccessible path, etc.): fall back
             Return GetBitmapFromFile(filename)
         End Try
+    End Function
+
+    <MethodImpl(MethodImplOptions.NoInlining)>
+    Private Function DecodeDownsampled(filename As String, srcSz As Size, srcMaxEdge As Integer, maxEdgePx As Integer) As Bitmap
+        Dim scale As Double = CDbl(maxEdgePx) / srcMaxEdge
+        ' Only the width is set, and WPF derives the height from the aspect ratio. For
+        ' example, 4000x3000 with a 1000 cap gives scale 0.25 and width 1000. A 3000x4000
+        ' portrait gives width 750, with height 1000.
+        Dim decodeWidth As Integer = Math.Max(1, CInt(srcSz.Width * scale))
+        Dim bmpImg As New BitmapImage()
+        bmpImg.BeginInit()
+        bmpImg.UriSource = New Uri(filename)
+        bmpImg.DecodePixelWidth = decodeWidth
+        ' OnLoad reads the whole file during EndInit, so the file is not held open after this
+        ' method returns.
+        bmpImg.CacheOption = BitmapCacheOption.OnLoad
+        ' IgnoreImageCache forces a fresh read from disk instead of a cached decode of the
+        ' same URI.
+        bmpImg.CreateOptions = BitmapCreateOptions.IgnoreColorProfile Or BitmapCreateOptions.IgnoreImageCache
+        bmpImg.EndInit()
+        bmpImg.Freeze()
+        ' Bgra32 has the same in-memory byte order as GDI+ Format32bppArgb, so the pixels can
+        ' be copied raw with no per-pixel conversion.
+        Dim converted As New FormatConvertedBitmap(bmpImg, Windows.Media.PixelFormats.Bgra32, Nothing, 0)
+        converted.Freeze()
+        Dim w As Integer = converted.PixelWidth
+        Dim h As Integer = converted.PixelHeight
+        Dim bm As New Bitmap(w, h, PixelFormat.Format32bppArgb)
+        Dim bmData As System.Drawing.Imaging.BitmapData = bm.LockBits(New Rectangle(0, 0, w, h),
+                                                                      ImageLockMode.WriteOnly, PixelFormat.Format32bppArgb)
+        Try
+            ' The buffer size must be stride times height. The stride comes from LockBits, so
+            ' row padding matches the destination.
+            converted.CopyPixels(New Windows.Int32Rect(0, 0, w, h), bmData.Scan0, bmData.Stride * h, bmData.Stride)
+        Finally
+            bm.UnlockBits(bmData)
+        End Try
+        Imaging.ImageUtil.AddBitmapPressure(bm)
+        Return bm
     End Function
 
     Public Function IsIndexed(bm As Bitmap) As Boolean
@@ -223,7 +230,7 @@ Public Module ImageUtil
         Try
             If IO.Path.GetExtension(sourceFile).ToLower <> ".jpg" And IO.Path.GetExtension(sourceFile).ToLower <> ".jpeg" Then Return
 
-            Dim sJpgExifTemp As String = DAL.FileUtils.GetSpecialDir(DAL.FileUtils.SpecialDirs.TempFiles, IO.Path.GetFileName(sourceFile))
+            Dim sJpgExifTemp As String = DAL.FileUtils.GetSpecialDir(DAL.FileUtils.SpecialDirs.Temp, IO.Path.GetFileName(sourceFile))
             ' Clear any stale temp file so the later Move does not hit an existing target.
             DAL.FileUtils.DeleteFile(sJpgExifTemp, True)
             Dim imgFormat As System.Drawing.Imaging.ImageFormat

@@ -30,7 +30,7 @@ Public Class Sms
     End Function
 
     ''' <summary>
-    ''' Any failure inside the Try is saved as a Failed status and the record is returned rather
+    ''' Any failure inside the Try is saved as an Error status and the record is returned rather
     ''' than thrown.
     ''' </summary>
     Public Function Send(mobileNumber As String,
@@ -42,7 +42,7 @@ Public Class Sms
         Dim ss As DAL.Models.SystemSettings = DAL.Models.SystemSettings.GetCachedSystemSettings(10)
         Dim smsItem As New DAL.Models.EmailSmsItem
 
-        ' The record is saved as Initialised before merging or sending, so every later failure
+        ' The record is saved as Created before merging or sending, so every later failure
         ' updates an existing row with an EmailSmsItemID.
         Try
 
@@ -53,7 +53,7 @@ Public Class Sms
                 ' A GeneratedBy set on this object takes precedence over the calling member's
                 ' name.
                 .GeneratedBy = If(String.IsNullOrWhiteSpace(GeneratedBy), memberName, GeneratedBy)
-                .SetStatus(EmailSmsItemState.Statuses.Initialised, $"By {.GeneratedBy}")
+                .SetStatus(EmailSmsItemState.Statuses.Created, $"By {.GeneratedBy}")
                 .PatientID = PatientId
                 .SetBatchId(batchId)
                 .From = ss.PracticeName
@@ -81,13 +81,13 @@ Public Class Sms
             ' The body is checked after the signature is appended, so a blank merge still passes
             ' if a signature is set.
             If String.IsNullOrWhiteSpace(body) Then
-                smsItem.SetStatus(EmailSmsItemState.Statuses.Failed, "SMS body is empty after merge")
+                smsItem.SetStatus(EmailSmsItemState.Statuses.Error, "SMS body is empty after merge")
                 smsItem.Save(True)
                 Return smsItem
             End If
 
             If String.IsNullOrWhiteSpace(mobileNumber) Then
-                smsItem.SetStatus(EmailSmsItemState.Statuses.Failed, "Patient has no mobile number")
+                smsItem.SetStatus(EmailSmsItemState.Statuses.Error, "Patient has no mobile number")
                 smsItem.Save(True)
                 Return smsItem
             End If
@@ -117,7 +117,7 @@ Public Class Sms
                         .SetSubject(body)
                         .To = e164PhoneNumber
                         ' Sent means SendSms returned without throwing. Any exception goes to the
-                        ' Catch and marks the record Failed.
+                        ' Catch and marks the record Error.
                         .SetStatus(EmailSmsItemState.Statuses.Sent, "Sent to Rendavio")
                         .Save(True)
                     End With
@@ -129,7 +129,7 @@ Public Class Sms
                     ' If we can't send via Rendavio API we must have configured the SMS_Provider in settings
                     If String.IsNullOrWhiteSpace(ss.SMSProvider) OrElse ss.SMSProvider.Trim = "@sms.gateway.example" Then
                         Config.LogMessage("SMS Provider not configured", Nothing, 4)
-                        smsItem.SetStatus(EmailSmsItemState.Statuses.Failed, "SMS Provider not configured")
+                        smsItem.SetStatus(EmailSmsItemState.Statuses.Error, "SMS Provider not configured")
                         smsItem.Save(True)
                         Return smsItem
                     End If
@@ -144,7 +144,7 @@ Public Class Sms
                     Catch ex As System.FormatException
                         ' Invalid email address format
                         Config.LogMessage($"SMS Provider invalid: {ss.SMSProvider}", Nothing, 4)
-                        smsItem.SetStatus(EmailSmsItemState.Statuses.Failed, $"SMS Provider is invalid: '{ss.SMSProvider}'")
+                        smsItem.SetStatus(EmailSmsItemState.Statuses.Error, $"SMS Provider is invalid: '{ss.SMSProvider}'")
                         smsItem.Save(True)
                         Return smsItem
                     End Try
@@ -170,7 +170,7 @@ Public Class Sms
             End Select
 
         Catch ex As Exception
-            smsItem.SetStatus(EmailSmsItemState.Statuses.Failed, ex.Message)
+            smsItem.SetStatus(EmailSmsItemState.Statuses.Error, ex.Message)
             smsItem.Save(True)
             Config.LogAndReportError(ex,
                                      New List(Of String) From {
@@ -281,9 +281,9 @@ Public Class Sms
 
     Public Shared Function GetNumberOfSmsS(message As String) As Integer
         Dim numChars As Integer = message.Length()
-        ' This assumes 160 characters per part, so 200 characters give 2 parts and an empty
-        ' message gives 0.
-        Dim numSms As Integer = Math.Floor(numChars / 160) + 1
+        ' This assumes 160 characters per part, so 160 characters give 1 part, 200 give 2 and an
+        ' empty message gives 0.
+        Dim numSms As Integer = Math.Ceiling(numChars / 160)
         If message.Length() = 0 Then numSms = 0
         Return numSms
     End Function

@@ -898,6 +898,8 @@ Partial Public Class WordInterop
             ' checks registration, not whether Word starts.
             Dim wordType = Type.GetTypeFromProgID("Word.Application")
             Return wordType IsNot Nothing
+        Catch ex As NotImplementedException When CreateObject("Word.Application") IsNot Nothing
+            Return True ' Mono has no COM registry; its CreateObject finds the class by its ProgId attribute
         Catch ex As Exception
             Return False
         End Try
@@ -1052,11 +1054,10 @@ Partial Public Class WordInterop
     End Sub
     Public Sub CreateMergedDocument(documentTemplateFilename As String, destination As String, Optional docId As Long = 0, _
         Optional printAfterCreate As Boolean = False, Optional printerName As String = Nothing)
-        If Not File.Exists(documentTemplateFilename) Then Throw New Exception("Document Template missing.")
-
         Dim localFilename As String = ""
 
         Try
+            If Not File.Exists(documentTemplateFilename) Then Throw New Exception("Document Template missing.")
             ' Only the file name of the destination is used, so two merges with the same
             ' destination name share this local path.
             localFilename = GetSpecialDir(SpecialDirs.WordMerge, "WordMerge", Path.GetFileName(destination))

@@ -117,7 +117,7 @@ Public Module ErrorLogUtil
     Public Sub SetSentryTags(scope As Scope)
         ' Refreshing first makes memory and GUI counts reflect the moment of the report.
         _systemInfo.Refresh()   ' Update system info 
-        For Each prop As Reflection.PropertyInfo In _systemInfo.GetType.GetProperties
+        For Each prop As System.Reflection.PropertyInfo In _systemInfo.GetType.GetProperties
             Dim tagName As String = DAL.StringProcessing.AddSpacesToPascalCase(prop.Name, False)
             Dim tagValue As Object = prop.GetValue(_systemInfo)
             If tagValue IsNot Nothing Then

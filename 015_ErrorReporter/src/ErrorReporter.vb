@@ -71,7 +71,7 @@ Public Class ErrorReporter
         SendError(ErrorLogger.GetSourceName(skipFrames), ex, additionalInfo)
     End Sub
 
-    Public Sub SendError(subject As String, ex As Exception, Optional additionalInfo() As String = Nothing)
+    Public Sub SendError(subject As String, ex As Exception, ParamArray additionalInfo() As String)
         If ErrorLogUtil.IgnoreExceptions(ex, {"SHUTDOWN is in progress"}) Then Return
         Try
             SentrySdk.CaptureException(ex,

@@ -32,7 +32,7 @@ Public Class PayoutSl
     If _firstPo Is Nothing Then
       Dim oneDRO = New DateRangeOptions() With {.LessThan = DateTime.UtcNow}
       Dim myOptions = New PayoutListOptions() With {
-          .Limit = 1000,
+          .Limit = 100,
           .Created = oneDRO
       }
       Dim ps As Stripe.PayoutService = New Stripe.PayoutService()

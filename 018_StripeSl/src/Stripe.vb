@@ -34,7 +34,7 @@ Namespace Global.StripeSl : Public Class StripeConfig
             ElseIf Not Me.SecretKey.StartsWith("sk_") Then
                 result.Errors.Add($"Invalid Secret Key. Secret Key begins with 'sk_'")
             ElseIf checkWithStripe Then
-                Stripe.StripeConfiguration.ApiKey = Me.SecretKey
+                Config.UseApiKey(Me.SecretKey)
                 Dim bs = New Stripe.BalanceService
                 Dim res = bs.Get()
                 result.Status = If(res.Livemode, Validation.Statuses.Live, Validation.Statuses.Test)
@@ -50,7 +50,7 @@ Namespace Global.StripeSl : Public Class StripeConfig
                 ElseIf Not Me.PublicKey.StartsWith("pk_") Then
                     result.Errors.Add($"Invalid Publishable Key. Publishable Key begins with 'pk_'.")
                 ElseIf checkWithStripe Then
-                    Stripe.StripeConfiguration.ApiKey = Me.PublicKey
+                    Config.UseApiKey(Me.PublicKey)
                     Dim opt = New Stripe.TokenCreateOptions With {
                         .Pii = New Stripe.TokenPiiOptions With {
                             .IdNumber = "test"
@@ -75,7 +75,7 @@ Namespace Global.StripeSl : Public Class StripeConfig
         If Me.Currency Is Nothing OrElse Me.Currency.Length <> 3 Then result.Errors.Add($"Currency must be a valid 3 letter currency")
 
         If result.Errors.Count > 0 Then result.Status = Validation.Statuses.Failed
-        Stripe.StripeConfiguration.ApiKey = Me.SecretKey
+        Config.UseApiKey(Me.SecretKey)
         Return result
     End Function
     Public Class Validation

@@ -659,7 +659,7 @@ Public Module DatabaseUtils
                 Return New List(Of String) From {"LedgerID", "PaymentID"}
             Case "PurchaseOrderItems"
                 Return New List(Of String) From {"PurchaseOrderID", "ProductID"}
-            Case "StocktakeItems"
+            Case "StocktakeItems", "StockTakeItems"
                 Return New List(Of String) From {"StocktakeID", "ProductID"}
             Case "StocktakeCheckFrequencies"
                 Return New List(Of String) From {"StocktakeID"}

@@ -77,6 +77,7 @@ Public Module FileUtils
         SoundsFingerprint = 7
         SoundsPatientNames = 8
         Templates = 9
+        FixedIds = 10
     End Enum
     ''' <summary>
     ''' Find out what process(es) have a lock on the specified file.
@@ -475,6 +476,10 @@ Public Module FileUtils
         Temp
         Updates
         UserStorage
+        CommonReports
+        FixedFiles
+        Dicom_Images
+        WordMerge
     End Enum
     Public Function GetSpecialDir(dirEnum As SpecialDirs, ParamArray paths() As String) As String
         Dim root As String = Nothing
@@ -516,6 +521,12 @@ Public Module FileUtils
             Case SpecialDirs.Temp
                 root = GetSpecialDir(SpecialDirs.MachineStorage)
                 list.Insert(0, SpecialDirs.Temp.ToString())
+            Case SpecialDirs.CommonReports, SpecialDirs.FixedFiles, SpecialDirs.Dicom_Images
+                root = GetSpecialDir(SpecialDirs.MachineStorage)
+                list.Insert(0, dirEnum.ToString())
+            Case SpecialDirs.WordMerge
+                ' Callers name the WordMerge folder themselves.
+                root = GetSpecialDir(SpecialDirs.MachineStorage)
         End Select
         ' Paths are appended in order, and the folder inserted at index 0 goes directly under
         ' root. For example, Temp with "Images" and "x.jpg" gives
@@ -677,7 +688,7 @@ Public Module FileUtils
         p.Start()
         p.WaitForExit()
         Dim zipFn = ""
-        If returnAsZip Then zipFn = Zip(dumpFn)
+        If returnAsZip Then zipFn = Zipper.ZipWithoutProgress.Zip(dumpFn)
         ' Keeps the three newest dumps of each extension, counted separately.
         CleanOldDumps(3)
         Return If(returnAsZip, zipFn, dumpFn)

@@ -1,6 +1,6 @@
 Imports DAL.Models
 
-<TableName(TableName)>
+<TableName("PaymentMethods")>
 Public Class PaymentMethod
 
     Inherits ObjectCrud(Of PaymentMethod)

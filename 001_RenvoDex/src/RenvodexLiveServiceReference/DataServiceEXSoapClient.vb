@@ -6,8 +6,8 @@ Namespace RenvodexLiveServiceReference
     <System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "4.0.0.0")>  _
     Public Class DataServiceEXSoapClient
-        Inherits System.ServiceModel.ClientBase(Of RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap)
-        Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap
+        Inherits System.ServiceModel.ClientBase(Of Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap)
+        Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap
         
         ''' <summary>
         ''' Uses the one client endpoint configured for this contract in the application
@@ -55,7 +55,7 @@ Namespace RenvodexLiveServiceReference
         ''' Takes no credentials and has no request wrapper; the string is returned from the channel
         ''' as is.
         ''' </summary>
-        Public Function HelloWorld() As String Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.HelloWorld
+        Public Function HelloWorld() As String Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.HelloWorld
             Return MyBase.Channel.HelloWorld
         End Function
         
@@ -65,7 +65,7 @@ Namespace RenvodexLiveServiceReference
         ''' from the channel. Whatever protects the password on the wire is the binding's security,
         ''' not this method.
         ''' </summary>
-        Public Function Test_Login(ByVal intClientID As Integer, ByVal sPassword As String) As Boolean Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Test_Login
+        Public Function Test_Login(ByVal intClientID As Integer, ByVal sPassword As String) As Boolean Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Test_Login
             Return MyBase.Channel.Test_Login(intClientID, sPassword)
         End Function
         
@@ -74,7 +74,7 @@ Namespace RenvodexLiveServiceReference
         ''' reaches it only through a DataServiceEXSoap reference, as the overload below does.
         ''' </summary>
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function RenvodexLiveServiceReference_DataServiceEXSoap_Test_Connection(ByVal request As RenvoDex.RenvodexLiveServiceReference.Test_ConnectionRequest) As RenvoDex.RenvodexLiveServiceReference.Test_ConnectionResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Test_Connection
+        Function RenvodexLiveServiceReference_DataServiceEXSoap_Test_Connection(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.Test_ConnectionRequest) As Global.RenvoDex.RenvodexLiveServiceReference.Test_ConnectionResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Test_Connection
             Return MyBase.Channel.Test_Connection(request)
         End Function
         
@@ -82,18 +82,18 @@ Namespace RenvodexLiveServiceReference
         ''' Unwraps Test_ConnectionResult from the response. A failure in the channel surfaces here
         ''' as an exception, not as False.
         ''' </summary>
-        Public Function Test_Connection(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As Boolean
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.Test_ConnectionRequest = New RenvoDex.RenvodexLiveServiceReference.Test_ConnectionRequest()
+        Public Function Test_Connection(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As Boolean
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.Test_ConnectionRequest = New Global.RenvoDex.RenvodexLiveServiceReference.Test_ConnectionRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             ' The call goes through the DataServiceEXSoap cast because the message-form
             ' implementation carries a prefixed name. It cannot be reached as Test_Connection on
             ' the class itself, only through its interface mapping.
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.Test_ConnectionResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Test_Connection(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.Test_ConnectionResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Test_Connection(inValue)
             Return retVal.Test_ConnectionResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function Update_ClientAccount(ByVal request As RenvoDex.RenvodexLiveServiceReference.Update_ClientAccountRequest) As RenvoDex.RenvodexLiveServiceReference.Update_ClientAccountResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Update_ClientAccount
+        Function Update_ClientAccount(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.Update_ClientAccountRequest) As Global.RenvoDex.RenvodexLiveServiceReference.Update_ClientAccountResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Update_ClientAccount
             Return MyBase.Channel.Update_ClientAccount(request)
         End Function
         
@@ -101,19 +101,19 @@ Namespace RenvodexLiveServiceReference
         ''' Problems with the update come back as a stDataError array, not as an exception. This
         ''' wrapper returns the array untouched, so nothing here throws on its entries.
         ''' </summary>
-        Public Function Update_ClientAccount(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal oClientAccount As RenvoDex.RenvodexLiveServiceReference.stClientAccount) As RenvoDex.RenvodexLiveServiceReference.stDataError()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.Update_ClientAccountRequest = New RenvoDex.RenvodexLiveServiceReference.Update_ClientAccountRequest()
+        Public Function Update_ClientAccount(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal oClientAccount As Global.RenvoDex.RenvodexLiveServiceReference.stClientAccount) As Global.RenvoDex.RenvodexLiveServiceReference.stDataError()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.Update_ClientAccountRequest = New Global.RenvoDex.RenvodexLiveServiceReference.Update_ClientAccountRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.oClientAccount = oClientAccount
             ' Here the message-form overload shares this method's name and differs only by
             ' parameter type. The cast sends the call through the contract mapping, the same path
             ' the prefixed operations take.
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.Update_ClientAccountResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Update_ClientAccount(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.Update_ClientAccountResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Update_ClientAccount(inValue)
             Return retVal.Update_ClientAccountResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function RenvodexLiveServiceReference_DataServiceEXSoap_Get_ClientAccount(ByVal request As RenvoDex.RenvodexLiveServiceReference.Get_ClientAccountRequest) As RenvoDex.RenvodexLiveServiceReference.Get_ClientAccountResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Get_ClientAccount
+        Function RenvodexLiveServiceReference_DataServiceEXSoap_Get_ClientAccount(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.Get_ClientAccountRequest) As Global.RenvoDex.RenvodexLiveServiceReference.Get_ClientAccountResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Get_ClientAccount
             Return MyBase.Channel.Get_ClientAccount(request)
         End Function
         
@@ -121,30 +121,30 @@ Namespace RenvodexLiveServiceReference
         ''' The credentials are the only input sent, so the service decides from them alone which
         ''' stClientAccount comes back.
         ''' </summary>
-        Public Function Get_ClientAccount(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As RenvoDex.RenvodexLiveServiceReference.stClientAccount
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.Get_ClientAccountRequest = New RenvoDex.RenvodexLiveServiceReference.Get_ClientAccountRequest()
+        Public Function Get_ClientAccount(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As Global.RenvoDex.RenvodexLiveServiceReference.stClientAccount
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.Get_ClientAccountRequest = New Global.RenvoDex.RenvodexLiveServiceReference.Get_ClientAccountRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.Get_ClientAccountResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Get_ClientAccount(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.Get_ClientAccountResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Get_ClientAccount(inValue)
             Return retVal.Get_ClientAccountResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function RenvodexLiveServiceReference_DataServiceEXSoap_List_BillingPeriods(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_BillingPeriodsRequest) As RenvoDex.RenvodexLiveServiceReference.List_BillingPeriodsResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_BillingPeriods
+        Function RenvodexLiveServiceReference_DataServiceEXSoap_List_BillingPeriods(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_BillingPeriodsRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_BillingPeriodsResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_BillingPeriods
             Return MyBase.Channel.List_BillingPeriods(request)
         End Function
         
         ''' <summary>
         ''' Credentials only; the periods come back as stNameValue pairs.
         ''' </summary>
-        Public Function List_BillingPeriods(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As RenvoDex.RenvodexLiveServiceReference.stNameValue()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_BillingPeriodsRequest = New RenvoDex.RenvodexLiveServiceReference.List_BillingPeriodsRequest()
+        Public Function List_BillingPeriods(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As Global.RenvoDex.RenvodexLiveServiceReference.stNameValue()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_BillingPeriodsRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_BillingPeriodsRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_BillingPeriodsResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_BillingPeriods(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_BillingPeriodsResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_BillingPeriods(inValue)
             Return retVal.List_BillingPeriodsResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_Customers(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_CustomersRequest) As RenvoDex.RenvodexLiveServiceReference.List_CustomersResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_Customers
+        Function List_Customers(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomersRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomersResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_Customers
             Return MyBase.Channel.List_Customers(request)
         End Function
         
@@ -152,16 +152,16 @@ Namespace RenvodexLiveServiceReference
         ''' boolActive is sent as given, and the array comes back with no filtering or null check
         ''' here.
         ''' </summary>
-        Public Function List_Customers(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal boolActive As Boolean) As RenvoDex.RenvodexLiveServiceReference.stCustomerDetail()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_CustomersRequest = New RenvoDex.RenvodexLiveServiceReference.List_CustomersRequest()
+        Public Function List_Customers(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal boolActive As Boolean) As Global.RenvoDex.RenvodexLiveServiceReference.stCustomerDetail()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomersRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_CustomersRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.boolActive = boolActive
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_CustomersResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_Customers(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomersResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_Customers(inValue)
             Return retVal.List_CustomersResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_CustomersByUpdated(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_CustomersByUpdatedRequest) As RenvoDex.RenvodexLiveServiceReference.List_CustomersByUpdatedResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_CustomersByUpdated
+        Function List_CustomersByUpdated(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomersByUpdatedRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomersByUpdatedResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_CustomersByUpdated
             Return MyBase.Channel.List_CustomersByUpdated(request)
         End Function
         
@@ -169,110 +169,110 @@ Namespace RenvodexLiveServiceReference
         ''' UpdatedFrom and UpdatedTo travel as stDate structures. Their order is not checked here,
         ''' so a reversed range reaches the service unchanged.
         ''' </summary>
-        Public Function List_CustomersByUpdated(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal boolActive As Boolean, ByVal UpdatedFrom As RenvoDex.RenvodexLiveServiceReference.stDate, ByVal UpdatedTo As RenvoDex.RenvodexLiveServiceReference.stDate) As RenvoDex.RenvodexLiveServiceReference.stCustomerDetail()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_CustomersByUpdatedRequest = New RenvoDex.RenvodexLiveServiceReference.List_CustomersByUpdatedRequest()
+        Public Function List_CustomersByUpdated(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal boolActive As Boolean, ByVal UpdatedFrom As Global.RenvoDex.RenvodexLiveServiceReference.stDate, ByVal UpdatedTo As Global.RenvoDex.RenvodexLiveServiceReference.stDate) As Global.RenvoDex.RenvodexLiveServiceReference.stCustomerDetail()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomersByUpdatedRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_CustomersByUpdatedRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.boolActive = boolActive
             inValue.UpdatedFrom = UpdatedFrom
             inValue.UpdatedTo = UpdatedTo
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_CustomersByUpdatedResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_CustomersByUpdated(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomersByUpdatedResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_CustomersByUpdated(inValue)
             Return retVal.List_CustomersByUpdatedResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function RenvodexLiveServiceReference_DataServiceEXSoap_List_OverdueCustomers(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_OverdueCustomersRequest) As RenvoDex.RenvodexLiveServiceReference.List_OverdueCustomersResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_OverdueCustomers
+        Function RenvodexLiveServiceReference_DataServiceEXSoap_List_OverdueCustomers(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_OverdueCustomersRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_OverdueCustomersResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_OverdueCustomers
             Return MyBase.Channel.List_OverdueCustomers(request)
         End Function
         
         ''' <summary>
         ''' Credentials only; returns stOverdueCustomer entries.
         ''' </summary>
-        Public Function List_OverdueCustomers(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As RenvoDex.RenvodexLiveServiceReference.stOverdueCustomer()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_OverdueCustomersRequest = New RenvoDex.RenvodexLiveServiceReference.List_OverdueCustomersRequest()
+        Public Function List_OverdueCustomers(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As Global.RenvoDex.RenvodexLiveServiceReference.stOverdueCustomer()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_OverdueCustomersRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_OverdueCustomersRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_OverdueCustomersResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_OverdueCustomers(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_OverdueCustomersResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_OverdueCustomers(inValue)
             Return retVal.List_OverdueCustomersResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_OverdueCustomersByRange(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_OverdueCustomersByRangeRequest) As RenvoDex.RenvodexLiveServiceReference.List_OverdueCustomersByRangeResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_OverdueCustomersByRange
+        Function List_OverdueCustomersByRange(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_OverdueCustomersByRangeRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_OverdueCustomersByRangeResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_OverdueCustomersByRange
             Return MyBase.Channel.List_OverdueCustomersByRange(request)
         End Function
         
         ''' <summary>
         ''' Despite the ByRange name, only DateFrom is sent; there is no end date parameter.
         ''' </summary>
-        Public Function List_OverdueCustomersByRange(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal DateFrom As RenvoDex.RenvodexLiveServiceReference.stDate) As RenvoDex.RenvodexLiveServiceReference.stOverdueCustomer()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_OverdueCustomersByRangeRequest = New RenvoDex.RenvodexLiveServiceReference.List_OverdueCustomersByRangeRequest()
+        Public Function List_OverdueCustomersByRange(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal DateFrom As Global.RenvoDex.RenvodexLiveServiceReference.stDate) As Global.RenvoDex.RenvodexLiveServiceReference.stOverdueCustomer()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_OverdueCustomersByRangeRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_OverdueCustomersByRangeRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.DateFrom = DateFrom
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_OverdueCustomersByRangeResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_OverdueCustomersByRange(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_OverdueCustomersByRangeResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_OverdueCustomersByRange(inValue)
             Return retVal.List_OverdueCustomersByRangeResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function RenvodexLiveServiceReference_DataServiceEXSoap_List_NewCustomers(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_NewCustomersRequest) As RenvoDex.RenvodexLiveServiceReference.List_NewCustomersResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_NewCustomers
+        Function RenvodexLiveServiceReference_DataServiceEXSoap_List_NewCustomers(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_NewCustomersRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_NewCustomersResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_NewCustomers
             Return MyBase.Channel.List_NewCustomers(request)
         End Function
         
         ''' <summary>
         ''' Credentials only; returns stCustomerDetail, the same shape as List_Customers.
         ''' </summary>
-        Public Function List_NewCustomers(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As RenvoDex.RenvodexLiveServiceReference.stCustomerDetail()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_NewCustomersRequest = New RenvoDex.RenvodexLiveServiceReference.List_NewCustomersRequest()
+        Public Function List_NewCustomers(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As Global.RenvoDex.RenvodexLiveServiceReference.stCustomerDetail()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_NewCustomersRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_NewCustomersRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_NewCustomersResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_NewCustomers(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_NewCustomersResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_NewCustomers(inValue)
             Return retVal.List_NewCustomersResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function RenvodexLiveServiceReference_DataServiceEXSoap_List_SuspendedCustomers(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_SuspendedCustomersRequest) As RenvoDex.RenvodexLiveServiceReference.List_SuspendedCustomersResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_SuspendedCustomers
+        Function RenvodexLiveServiceReference_DataServiceEXSoap_List_SuspendedCustomers(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_SuspendedCustomersRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_SuspendedCustomersResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_SuspendedCustomers
             Return MyBase.Channel.List_SuspendedCustomers(request)
         End Function
         
         ''' <summary>
         ''' Credentials only; returns stSuspendedCustomer entries.
         ''' </summary>
-        Public Function List_SuspendedCustomers(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As RenvoDex.RenvodexLiveServiceReference.stSuspendedCustomer()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_SuspendedCustomersRequest = New RenvoDex.RenvodexLiveServiceReference.List_SuspendedCustomersRequest()
+        Public Function List_SuspendedCustomers(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As Global.RenvoDex.RenvodexLiveServiceReference.stSuspendedCustomer()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_SuspendedCustomersRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_SuspendedCustomersRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_SuspendedCustomersResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_SuspendedCustomers(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_SuspendedCustomersResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_SuspendedCustomers(inValue)
             Return retVal.List_SuspendedCustomersResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function RenvodexLiveServiceReference_DataServiceEXSoap_List_VariationCustomers(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_VariationCustomersRequest) As RenvoDex.RenvodexLiveServiceReference.List_VariationCustomersResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_VariationCustomers
+        Function RenvodexLiveServiceReference_DataServiceEXSoap_List_VariationCustomers(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_VariationCustomersRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_VariationCustomersResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_VariationCustomers
             Return MyBase.Channel.List_VariationCustomers(request)
         End Function
         
         ''' <summary>
         ''' Credentials only; returns stVariationCustomer entries.
         ''' </summary>
-        Public Function List_VariationCustomers(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As RenvoDex.RenvodexLiveServiceReference.stVariationCustomer()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_VariationCustomersRequest = New RenvoDex.RenvodexLiveServiceReference.List_VariationCustomersRequest()
+        Public Function List_VariationCustomers(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As Global.RenvoDex.RenvodexLiveServiceReference.stVariationCustomer()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_VariationCustomersRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_VariationCustomersRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_VariationCustomersResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_VariationCustomers(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_VariationCustomersResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_VariationCustomers(inValue)
             Return retVal.List_VariationCustomersResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_CustomerReferences(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_CustomerReferencesRequest) As RenvoDex.RenvodexLiveServiceReference.List_CustomerReferencesResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_CustomerReferences
+        Function List_CustomerReferences(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerReferencesRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerReferencesResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_CustomerReferences
             Return MyBase.Channel.List_CustomerReferences(request)
         End Function
         
         ''' <summary>
         ''' The boolActive flag is passed through, and the reference array is returned unfiltered.
         ''' </summary>
-        Public Function List_CustomerReferences(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal boolActive As Boolean) As RenvoDex.RenvodexLiveServiceReference.stCustomerReference()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_CustomerReferencesRequest = New RenvoDex.RenvodexLiveServiceReference.List_CustomerReferencesRequest()
+        Public Function List_CustomerReferences(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal boolActive As Boolean) As Global.RenvoDex.RenvodexLiveServiceReference.stCustomerReference()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerReferencesRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerReferencesRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.boolActive = boolActive
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_CustomerReferencesResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_CustomerReferences(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerReferencesResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_CustomerReferences(inValue)
             Return retVal.List_CustomerReferencesResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function Update_CustomerReferences(ByVal request As RenvoDex.RenvodexLiveServiceReference.Update_CustomerReferencesRequest) As RenvoDex.RenvodexLiveServiceReference.Update_CustomerReferencesResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Update_CustomerReferences
+        Function Update_CustomerReferences(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.Update_CustomerReferencesRequest) As Global.RenvoDex.RenvodexLiveServiceReference.Update_CustomerReferencesResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Update_CustomerReferences
             Return MyBase.Channel.Update_CustomerReferences(request)
         End Function
         
@@ -280,31 +280,31 @@ Namespace RenvodexLiveServiceReference
         ''' The whole data array goes in one request. A separate stCustomerReference array comes
         ''' back, and this wrapper never writes into data, because data is not ByRef.
         ''' </summary>
-        Public Function Update_CustomerReferences(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal data() As RenvoDex.RenvodexLiveServiceReference.stCustomerReference) As RenvoDex.RenvodexLiveServiceReference.stCustomerReference()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.Update_CustomerReferencesRequest = New RenvoDex.RenvodexLiveServiceReference.Update_CustomerReferencesRequest()
+        Public Function Update_CustomerReferences(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal data() As Global.RenvoDex.RenvodexLiveServiceReference.stCustomerReference) As Global.RenvoDex.RenvodexLiveServiceReference.stCustomerReference()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.Update_CustomerReferencesRequest = New Global.RenvoDex.RenvodexLiveServiceReference.Update_CustomerReferencesRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.data = data
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.Update_CustomerReferencesResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Update_CustomerReferences(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.Update_CustomerReferencesResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Update_CustomerReferences(inValue)
             Return retVal.Update_CustomerReferencesResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function RenvodexLiveServiceReference_DataServiceEXSoap_Get_WebExpressURL(ByVal request As RenvoDex.RenvodexLiveServiceReference.Get_WebExpressURLRequest) As RenvoDex.RenvodexLiveServiceReference.Get_WebExpressURLResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Get_WebExpressURL
+        Function RenvodexLiveServiceReference_DataServiceEXSoap_Get_WebExpressURL(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.Get_WebExpressURLRequest) As Global.RenvoDex.RenvodexLiveServiceReference.Get_WebExpressURLResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Get_WebExpressURL
             Return MyBase.Channel.Get_WebExpressURL(request)
         End Function
         
         ''' <summary>
         ''' The URL arrives as a plain string and is neither parsed nor checked here.
         ''' </summary>
-        Public Function Get_WebExpressURL(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As String
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.Get_WebExpressURLRequest = New RenvoDex.RenvodexLiveServiceReference.Get_WebExpressURLRequest()
+        Public Function Get_WebExpressURL(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As String
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.Get_WebExpressURLRequest = New Global.RenvoDex.RenvodexLiveServiceReference.Get_WebExpressURLRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.Get_WebExpressURLResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Get_WebExpressURL(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.Get_WebExpressURLResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Get_WebExpressURL(inValue)
             Return retVal.Get_WebExpressURLResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function Submit_ActionRequest(ByVal request As RenvoDex.RenvodexLiveServiceReference.Submit_ActionRequestRequest) As RenvoDex.RenvodexLiveServiceReference.Submit_ActionRequestResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Submit_ActionRequest
+        Function Submit_ActionRequest(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.Submit_ActionRequestRequest) As Global.RenvoDex.RenvodexLiveServiceReference.Submit_ActionRequestResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Submit_ActionRequest
             Return MyBase.Channel.Submit_ActionRequest(request)
         End Function
         
@@ -312,14 +312,14 @@ Namespace RenvodexLiveServiceReference
         ''' The action request, credentials and Pointer go out together in one message. The
         ''' stDataError array is returned unexamined.
         ''' </summary>
-        Public Function Submit_ActionRequest(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal oActionRequest As RenvoDex.RenvodexLiveServiceReference.stActionRequest, ByRef Pointer As Integer) As RenvoDex.RenvodexLiveServiceReference.stDataError()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.Submit_ActionRequestRequest = New RenvoDex.RenvodexLiveServiceReference.Submit_ActionRequestRequest()
+        Public Function Submit_ActionRequest(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal oActionRequest As Global.RenvoDex.RenvodexLiveServiceReference.stActionRequest, ByRef Pointer As Integer) As Global.RenvoDex.RenvodexLiveServiceReference.stDataError()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.Submit_ActionRequestRequest = New Global.RenvoDex.RenvodexLiveServiceReference.Submit_ActionRequestRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.oActionRequest = oActionRequest
             ' Pointer is ByRef, so the value the caller holds going in is sent, not a fresh zero.
             ' Reusing a variable from an earlier call therefore sends that call's returned value.
             inValue.Pointer = Pointer
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.Submit_ActionRequestResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Submit_ActionRequest(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.Submit_ActionRequestResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Submit_ActionRequest(inValue)
             ' The caller's Pointer is overwritten only after the service call has returned. If the
             ' call throws, the caller keeps the value it passed in. On success it always takes the
             ' service's value, even when the returned stDataError array has entries.
@@ -328,7 +328,7 @@ Namespace RenvodexLiveServiceReference
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_ActionRequests(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_ActionRequestsRequest) As RenvoDex.RenvodexLiveServiceReference.List_ActionRequestsResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_ActionRequests
+        Function List_ActionRequests(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_ActionRequestsRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_ActionRequestsResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_ActionRequests
             Return MyBase.Channel.List_ActionRequests(request)
         End Function
         
@@ -336,33 +336,33 @@ Namespace RenvodexLiveServiceReference
         ''' The customer reference and processed flag are both always sent; passing Nothing for the
         ''' reference is not guarded here.
         ''' </summary>
-        Public Function List_ActionRequests(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String, ByVal boolProcessed As Boolean) As RenvoDex.RenvodexLiveServiceReference.stActionRequest()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_ActionRequestsRequest = New RenvoDex.RenvodexLiveServiceReference.List_ActionRequestsRequest()
+        Public Function List_ActionRequests(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String, ByVal boolProcessed As Boolean) As Global.RenvoDex.RenvodexLiveServiceReference.stActionRequest()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_ActionRequestsRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_ActionRequestsRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.sCustomerReference = sCustomerReference
             inValue.boolProcessed = boolProcessed
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_ActionRequestsResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_ActionRequests(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_ActionRequestsResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_ActionRequests(inValue)
             Return retVal.List_ActionRequestsResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_AccountActionRequests(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_AccountActionRequestsRequest) As RenvoDex.RenvodexLiveServiceReference.List_AccountActionRequestsResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_AccountActionRequests
+        Function List_AccountActionRequests(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_AccountActionRequestsRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_AccountActionRequestsResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_AccountActionRequests
             Return MyBase.Channel.List_AccountActionRequests(request)
         End Function
         
         ''' <summary>
         ''' Same as List_ActionRequests, but without a customer reference.
         ''' </summary>
-        Public Function List_AccountActionRequests(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal boolProcessed As Boolean) As RenvoDex.RenvodexLiveServiceReference.stActionRequest()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_AccountActionRequestsRequest = New RenvoDex.RenvodexLiveServiceReference.List_AccountActionRequestsRequest()
+        Public Function List_AccountActionRequests(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal boolProcessed As Boolean) As Global.RenvoDex.RenvodexLiveServiceReference.stActionRequest()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_AccountActionRequestsRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_AccountActionRequestsRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.boolProcessed = boolProcessed
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_AccountActionRequestsResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_AccountActionRequests(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_AccountActionRequestsResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_AccountActionRequests(inValue)
             Return retVal.List_AccountActionRequestsResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_ActionRequestsByRange(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_ActionRequestsByRangeRequest) As RenvoDex.RenvodexLiveServiceReference.List_ActionRequestsByRangeResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_ActionRequestsByRange
+        Function List_ActionRequestsByRange(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_ActionRequestsByRangeRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_ActionRequestsByRangeResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_ActionRequestsByRange
             Return MyBase.Channel.List_ActionRequestsByRange(request)
         End Function
         
@@ -370,65 +370,65 @@ Namespace RenvodexLiveServiceReference
         ''' Filters on customer reference, processed flag and an stDate range all at once. All four
         ''' values are sent exactly as given, with no defaults filled in.
         ''' </summary>
-        Public Function List_ActionRequestsByRange(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String, ByVal boolProcessed As Boolean, ByVal dDateFrom As RenvoDex.RenvodexLiveServiceReference.stDate, ByVal dDateTo As RenvoDex.RenvodexLiveServiceReference.stDate) As RenvoDex.RenvodexLiveServiceReference.stActionRequest()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_ActionRequestsByRangeRequest = New RenvoDex.RenvodexLiveServiceReference.List_ActionRequestsByRangeRequest()
+        Public Function List_ActionRequestsByRange(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String, ByVal boolProcessed As Boolean, ByVal dDateFrom As Global.RenvoDex.RenvodexLiveServiceReference.stDate, ByVal dDateTo As Global.RenvoDex.RenvodexLiveServiceReference.stDate) As Global.RenvoDex.RenvodexLiveServiceReference.stActionRequest()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_ActionRequestsByRangeRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_ActionRequestsByRangeRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.sCustomerReference = sCustomerReference
             inValue.boolProcessed = boolProcessed
             inValue.dDateFrom = dDateFrom
             inValue.dDateTo = dDateTo
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_ActionRequestsByRangeResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_ActionRequestsByRange(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_ActionRequestsByRangeResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_ActionRequestsByRange(inValue)
             Return retVal.List_ActionRequestsByRangeResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function RenvodexLiveServiceReference_DataServiceEXSoap_List_ActionRequestTypes(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_ActionRequestTypesRequest) As RenvoDex.RenvodexLiveServiceReference.List_ActionRequestTypesResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_ActionRequestTypes
+        Function RenvodexLiveServiceReference_DataServiceEXSoap_List_ActionRequestTypes(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_ActionRequestTypesRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_ActionRequestTypesResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_ActionRequestTypes
             Return MyBase.Channel.List_ActionRequestTypes(request)
         End Function
         
         ''' <summary>
         ''' Credentials only; action request types come back as stNameValue pairs.
         ''' </summary>
-        Public Function List_ActionRequestTypes(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As RenvoDex.RenvodexLiveServiceReference.stNameValue()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_ActionRequestTypesRequest = New RenvoDex.RenvodexLiveServiceReference.List_ActionRequestTypesRequest()
+        Public Function List_ActionRequestTypes(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As Global.RenvoDex.RenvodexLiveServiceReference.stNameValue()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_ActionRequestTypesRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_ActionRequestTypesRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_ActionRequestTypesResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_ActionRequestTypes(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_ActionRequestTypesResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_ActionRequestTypes(inValue)
             Return retVal.List_ActionRequestTypesResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function RenvodexLiveServiceReference_DataServiceEXSoap_List_BankAccountTypes(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_BankAccountTypesRequest) As RenvoDex.RenvodexLiveServiceReference.List_BankAccountTypesResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_BankAccountTypes
+        Function RenvodexLiveServiceReference_DataServiceEXSoap_List_BankAccountTypes(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_BankAccountTypesRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_BankAccountTypesResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_BankAccountTypes
             Return MyBase.Channel.List_BankAccountTypes(request)
         End Function
         
         ''' <summary>
         ''' Credentials only; bank account types come back as stNameValue pairs.
         ''' </summary>
-        Public Function List_BankAccountTypes(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As RenvoDex.RenvodexLiveServiceReference.stNameValue()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_BankAccountTypesRequest = New RenvoDex.RenvodexLiveServiceReference.List_BankAccountTypesRequest()
+        Public Function List_BankAccountTypes(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As Global.RenvoDex.RenvodexLiveServiceReference.stNameValue()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_BankAccountTypesRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_BankAccountTypesRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_BankAccountTypesResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_BankAccountTypes(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_BankAccountTypesResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_BankAccountTypes(inValue)
             Return retVal.List_BankAccountTypesResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_ActionOptions(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_ActionOptionsRequest) As RenvoDex.RenvodexLiveServiceReference.List_ActionOptionsResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_ActionOptions
+        Function List_ActionOptions(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_ActionOptionsRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_ActionOptionsResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_ActionOptions
             Return MyBase.Channel.List_ActionOptions(request)
         End Function
         
         ''' <summary>
         ''' The integer action type is sent as is, with no local range check.
         ''' </summary>
-        Public Function List_ActionOptions(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal intActionType As Integer) As RenvoDex.RenvodexLiveServiceReference.stNameValue()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_ActionOptionsRequest = New RenvoDex.RenvodexLiveServiceReference.List_ActionOptionsRequest()
+        Public Function List_ActionOptions(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal intActionType As Integer) As Global.RenvoDex.RenvodexLiveServiceReference.stNameValue()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_ActionOptionsRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_ActionOptionsRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.intActionType = intActionType
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_ActionOptionsResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_ActionOptions(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_ActionOptionsResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_ActionOptions(inValue)
             Return retVal.List_ActionOptionsResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function Delete_ActionRequest(ByVal request As RenvoDex.RenvodexLiveServiceReference.Delete_ActionRequestRequest) As RenvoDex.RenvodexLiveServiceReference.Delete_ActionRequestResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Delete_ActionRequest
+        Function Delete_ActionRequest(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.Delete_ActionRequestRequest) As Global.RenvoDex.RenvodexLiveServiceReference.Delete_ActionRequestResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Delete_ActionRequest
             Return MyBase.Channel.Delete_ActionRequest(request)
         End Function
         
@@ -436,46 +436,46 @@ Namespace RenvodexLiveServiceReference
         ''' The action request is picked by intFFAID alone. The Boolean result is passed through,
         ''' and a channel failure throws instead of returning False.
         ''' </summary>
-        Public Function Delete_ActionRequest(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal intFFAID As Integer) As Boolean
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.Delete_ActionRequestRequest = New RenvoDex.RenvodexLiveServiceReference.Delete_ActionRequestRequest()
+        Public Function Delete_ActionRequest(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal intFFAID As Integer) As Boolean
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.Delete_ActionRequestRequest = New Global.RenvoDex.RenvodexLiveServiceReference.Delete_ActionRequestRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.intFFAID = intFFAID
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.Delete_ActionRequestResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Delete_ActionRequest(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.Delete_ActionRequestResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Delete_ActionRequest(inValue)
             Return retVal.Delete_ActionRequestResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function RenvodexLiveServiceReference_DataServiceEXSoap_Get_CompanyDetails(ByVal request As RenvoDex.RenvodexLiveServiceReference.Get_CompanyDetailsRequest) As RenvoDex.RenvodexLiveServiceReference.Get_CompanyDetailsResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Get_CompanyDetails
+        Function RenvodexLiveServiceReference_DataServiceEXSoap_Get_CompanyDetails(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.Get_CompanyDetailsRequest) As Global.RenvoDex.RenvodexLiveServiceReference.Get_CompanyDetailsResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Get_CompanyDetails
             Return MyBase.Channel.Get_CompanyDetails(request)
         End Function
         
         ''' <summary>
         ''' Credentials only; a single stCompanyDetails is returned.
         ''' </summary>
-        Public Function Get_CompanyDetails(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As RenvoDex.RenvodexLiveServiceReference.stCompanyDetails
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.Get_CompanyDetailsRequest = New RenvoDex.RenvodexLiveServiceReference.Get_CompanyDetailsRequest()
+        Public Function Get_CompanyDetails(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As Global.RenvoDex.RenvodexLiveServiceReference.stCompanyDetails
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.Get_CompanyDetailsRequest = New Global.RenvoDex.RenvodexLiveServiceReference.Get_CompanyDetailsRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.Get_CompanyDetailsResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Get_CompanyDetails(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.Get_CompanyDetailsResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Get_CompanyDetails(inValue)
             Return retVal.Get_CompanyDetailsResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function RenvodexLiveServiceReference_DataServiceEXSoap_List_ClientAccounts(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_ClientAccountsRequest) As RenvoDex.RenvodexLiveServiceReference.List_ClientAccountsResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_ClientAccounts
+        Function RenvodexLiveServiceReference_DataServiceEXSoap_List_ClientAccounts(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_ClientAccountsRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_ClientAccountsResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_ClientAccounts
             Return MyBase.Channel.List_ClientAccounts(request)
         End Function
         
         ''' <summary>
         ''' Credentials only; an array of stAccounts is returned.
         ''' </summary>
-        Public Function List_ClientAccounts(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As RenvoDex.RenvodexLiveServiceReference.stAccounts()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_ClientAccountsRequest = New RenvoDex.RenvodexLiveServiceReference.List_ClientAccountsRequest()
+        Public Function List_ClientAccounts(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As Global.RenvoDex.RenvodexLiveServiceReference.stAccounts()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_ClientAccountsRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_ClientAccountsRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_ClientAccountsResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_ClientAccounts(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_ClientAccountsResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_ClientAccounts(inValue)
             Return retVal.List_ClientAccountsResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_ClientCustomers(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_ClientCustomersRequest) As RenvoDex.RenvodexLiveServiceReference.List_ClientCustomersResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_ClientCustomers
+        Function List_ClientCustomers(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_ClientCustomersRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_ClientCustomersResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_ClientCustomers
             Return MyBase.Channel.List_ClientCustomers(request)
         End Function
         
@@ -483,16 +483,16 @@ Namespace RenvodexLiveServiceReference
         ''' Returns stGroupCustomer entries, a different shape from the stCustomerDetail that
         ''' List_Customers returns for the same boolActive flag.
         ''' </summary>
-        Public Function List_ClientCustomers(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal boolActive As Boolean) As RenvoDex.RenvodexLiveServiceReference.stGroupCustomer()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_ClientCustomersRequest = New RenvoDex.RenvodexLiveServiceReference.List_ClientCustomersRequest()
+        Public Function List_ClientCustomers(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal boolActive As Boolean) As Global.RenvoDex.RenvodexLiveServiceReference.stGroupCustomer()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_ClientCustomersRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_ClientCustomersRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.boolActive = boolActive
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_ClientCustomersResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_ClientCustomers(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_ClientCustomersResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_ClientCustomers(inValue)
             Return retVal.List_ClientCustomersResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function Update_Customer(ByVal request As RenvoDex.RenvodexLiveServiceReference.Update_CustomerRequest) As RenvoDex.RenvodexLiveServiceReference.Update_CustomerResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Update_Customer
+        Function Update_Customer(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.Update_CustomerRequest) As Global.RenvoDex.RenvodexLiveServiceReference.Update_CustomerResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Update_Customer
             Return MyBase.Channel.Update_Customer(request)
         End Function
         
@@ -500,16 +500,16 @@ Namespace RenvodexLiveServiceReference
         ''' As with Update_ClientAccount, outcomes come back as stDataError entries that this
         ''' wrapper passes through without looking at them.
         ''' </summary>
-        Public Function Update_Customer(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal oCustomerUpdate As RenvoDex.RenvodexLiveServiceReference.stCustomerUpdate) As RenvoDex.RenvodexLiveServiceReference.stDataError()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.Update_CustomerRequest = New RenvoDex.RenvodexLiveServiceReference.Update_CustomerRequest()
+        Public Function Update_Customer(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal oCustomerUpdate As Global.RenvoDex.RenvodexLiveServiceReference.stCustomerUpdate) As Global.RenvoDex.RenvodexLiveServiceReference.stDataError()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.Update_CustomerRequest = New Global.RenvoDex.RenvodexLiveServiceReference.Update_CustomerRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.oCustomerUpdate = oCustomerUpdate
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.Update_CustomerResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Update_Customer(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.Update_CustomerResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Update_Customer(inValue)
             Return retVal.Update_CustomerResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function Get_Customer(ByVal request As RenvoDex.RenvodexLiveServiceReference.Get_CustomerRequest) As RenvoDex.RenvodexLiveServiceReference.Get_CustomerResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Get_Customer
+        Function Get_Customer(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.Get_CustomerRequest) As Global.RenvoDex.RenvodexLiveServiceReference.Get_CustomerResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Get_Customer
             Return MyBase.Channel.Get_Customer(request)
         End Function
         
@@ -517,16 +517,16 @@ Namespace RenvodexLiveServiceReference
         ''' Looks up a single stCustomerDetail by sCustomerReference. The reference is not checked
         ''' here.
         ''' </summary>
-        Public Function Get_Customer(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String) As RenvoDex.RenvodexLiveServiceReference.stCustomerDetail
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.Get_CustomerRequest = New RenvoDex.RenvodexLiveServiceReference.Get_CustomerRequest()
+        Public Function Get_Customer(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String) As Global.RenvoDex.RenvodexLiveServiceReference.stCustomerDetail
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.Get_CustomerRequest = New Global.RenvoDex.RenvodexLiveServiceReference.Get_CustomerRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.sCustomerReference = sCustomerReference
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.Get_CustomerResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Get_Customer(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.Get_CustomerResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Get_Customer(inValue)
             Return retVal.Get_CustomerResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_CustomerPayments(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsRequest) As RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_CustomerPayments
+        Function List_CustomerPayments(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_CustomerPayments
             Return MyBase.Channel.List_CustomerPayments(request)
         End Function
         
@@ -534,17 +534,17 @@ Namespace RenvodexLiveServiceReference
         ''' boolCurrentContract chooses the scope of the listed payments. The flag is passed through
         ''' without change.
         ''' </summary>
-        Public Function List_CustomerPayments(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String, ByVal boolCurrentContract As Boolean) As RenvoDex.RenvodexLiveServiceReference.stCustomerPayment()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsRequest = New RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsRequest()
+        Public Function List_CustomerPayments(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String, ByVal boolCurrentContract As Boolean) As Global.RenvoDex.RenvodexLiveServiceReference.stCustomerPayment()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.sCustomerReference = sCustomerReference
             inValue.boolCurrentContract = boolCurrentContract
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_CustomerPayments(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_CustomerPayments(inValue)
             Return retVal.List_CustomerPaymentsResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_CustomerPaymentsCleared(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsClearedRequest) As RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsClearedResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_CustomerPaymentsCleared
+        Function List_CustomerPaymentsCleared(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsClearedRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsClearedResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_CustomerPaymentsCleared
             Return MyBase.Channel.List_CustomerPaymentsCleared(request)
         End Function
         
@@ -552,51 +552,51 @@ Namespace RenvodexLiveServiceReference
         ''' Adds ClearedOnly to the List_CustomerPayments inputs; all three values are sent as
         ''' given.
         ''' </summary>
-        Public Function List_CustomerPaymentsCleared(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String, ByVal boolCurrentContract As Boolean, ByVal ClearedOnly As Boolean) As RenvoDex.RenvodexLiveServiceReference.stCustomerPayment()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsClearedRequest = New RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsClearedRequest()
+        Public Function List_CustomerPaymentsCleared(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String, ByVal boolCurrentContract As Boolean, ByVal ClearedOnly As Boolean) As Global.RenvoDex.RenvodexLiveServiceReference.stCustomerPayment()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsClearedRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsClearedRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.sCustomerReference = sCustomerReference
             inValue.boolCurrentContract = boolCurrentContract
             inValue.ClearedOnly = ClearedOnly
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsClearedResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_CustomerPaymentsCleared(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsClearedResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_CustomerPaymentsCleared(inValue)
             Return retVal.List_CustomerPaymentsClearedResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_CustomerPaymentsForCurrentContract(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsForCurrentContractRequest) As RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsForCurrentContractResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_CustomerPaymentsForCurrentContract
+        Function List_CustomerPaymentsForCurrentContract(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsForCurrentContractRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsForCurrentContractResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_CustomerPaymentsForCurrentContract
             Return MyBase.Channel.List_CustomerPaymentsForCurrentContract(request)
         End Function
         
         ''' <summary>
         ''' Fixed to the current contract, so it takes no boolCurrentContract flag.
         ''' </summary>
-        Public Function List_CustomerPaymentsForCurrentContract(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String) As RenvoDex.RenvodexLiveServiceReference.stCustomerPayment()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsForCurrentContractRequest = New RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsForCurrentContractRequest()
+        Public Function List_CustomerPaymentsForCurrentContract(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String) As Global.RenvoDex.RenvodexLiveServiceReference.stCustomerPayment()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsForCurrentContractRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsForCurrentContractRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.sCustomerReference = sCustomerReference
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsForCurrentContractResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_CustomerPaymentsForCurrentContract(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsForCurrentContractResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_CustomerPaymentsForCurrentContract(inValue)
             Return retVal.List_CustomerPaymentsForCurrentContractResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_CustomerPaymentsForCurrentContractCleared(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsForCurrentContractClearedRequest) As RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsForCurrentContractClearedResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_CustomerPaymentsForCurrentContractCleared
+        Function List_CustomerPaymentsForCurrentContractCleared(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsForCurrentContractClearedRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsForCurrentContractClearedResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_CustomerPaymentsForCurrentContractCleared
             Return MyBase.Channel.List_CustomerPaymentsForCurrentContractCleared(request)
         End Function
         
         ''' <summary>
         ''' Current-contract listing with the extra ClearedOnly flag.
         ''' </summary>
-        Public Function List_CustomerPaymentsForCurrentContractCleared(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String, ByVal ClearedOnly As Boolean) As RenvoDex.RenvodexLiveServiceReference.stCustomerPayment()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsForCurrentContractClearedRequest = New RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsForCurrentContractClearedRequest()
+        Public Function List_CustomerPaymentsForCurrentContractCleared(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String, ByVal ClearedOnly As Boolean) As Global.RenvoDex.RenvodexLiveServiceReference.stCustomerPayment()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsForCurrentContractClearedRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsForCurrentContractClearedRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.sCustomerReference = sCustomerReference
             inValue.ClearedOnly = ClearedOnly
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsForCurrentContractClearedResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_CustomerPaymentsForCurrentContractCleared(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerPaymentsForCurrentContractClearedResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_CustomerPaymentsForCurrentContractCleared(inValue)
             Return retVal.List_CustomerPaymentsForCurrentContractClearedResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function Transfer_Customer(ByVal request As RenvoDex.RenvodexLiveServiceReference.Transfer_CustomerRequest) As RenvoDex.RenvodexLiveServiceReference.Transfer_CustomerResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Transfer_Customer
+        Function Transfer_Customer(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.Transfer_CustomerRequest) As Global.RenvoDex.RenvodexLiveServiceReference.Transfer_CustomerResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Transfer_Customer
             Return MyBase.Channel.Transfer_Customer(request)
         End Function
         
@@ -605,34 +605,34 @@ Namespace RenvodexLiveServiceReference
         ''' sOperatorName. Only a Boolean comes back, and this wrapper attempts no undo if the
         ''' caller needs one.
         ''' </summary>
-        Public Function Transfer_Customer(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String, ByVal intToAccountID As Integer, ByVal sOperatorName As String) As Boolean
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.Transfer_CustomerRequest = New RenvoDex.RenvodexLiveServiceReference.Transfer_CustomerRequest()
+        Public Function Transfer_Customer(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String, ByVal intToAccountID As Integer, ByVal sOperatorName As String) As Boolean
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.Transfer_CustomerRequest = New Global.RenvoDex.RenvodexLiveServiceReference.Transfer_CustomerRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.sCustomerReference = sCustomerReference
             inValue.intToAccountID = intToAccountID
             inValue.sOperatorName = sOperatorName
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.Transfer_CustomerResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Transfer_Customer(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.Transfer_CustomerResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Transfer_Customer(inValue)
             Return retVal.Transfer_CustomerResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_CustomerRefunds(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_CustomerRefundsRequest) As RenvoDex.RenvodexLiveServiceReference.List_CustomerRefundsResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_CustomerRefunds
+        Function List_CustomerRefunds(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerRefundsRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerRefundsResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_CustomerRefunds
             Return MyBase.Channel.List_CustomerRefunds(request)
         End Function
         
         ''' <summary>
         ''' Refunds are selected by sCustomerReference alone.
         ''' </summary>
-        Public Function List_CustomerRefunds(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String) As RenvoDex.RenvodexLiveServiceReference.stCustomerRefund()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_CustomerRefundsRequest = New RenvoDex.RenvodexLiveServiceReference.List_CustomerRefundsRequest()
+        Public Function List_CustomerRefunds(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String) As Global.RenvoDex.RenvodexLiveServiceReference.stCustomerRefund()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerRefundsRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerRefundsRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.sCustomerReference = sCustomerReference
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_CustomerRefundsResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_CustomerRefunds(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_CustomerRefundsResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_CustomerRefunds(inValue)
             Return retVal.List_CustomerRefundsResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function Submit_DDR(ByVal request As RenvoDex.RenvodexLiveServiceReference.Submit_DDRRequest) As RenvoDex.RenvodexLiveServiceReference.Submit_DDRResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Submit_DDR
+        Function Submit_DDR(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.Submit_DDRRequest) As Global.RenvoDex.RenvodexLiveServiceReference.Submit_DDRResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Submit_DDR
             Return MyBase.Channel.Submit_DDR(request)
         End Function
         
@@ -640,14 +640,14 @@ Namespace RenvodexLiveServiceReference
         ''' The stDDR and Pointer are sent in one request. Errors come back as data in the returned
         ''' array rather than as exceptions.
         ''' </summary>
-        Public Function Submit_DDR(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal oDDR As RenvoDex.RenvodexLiveServiceReference.stDDR, ByRef Pointer As Integer) As RenvoDex.RenvodexLiveServiceReference.stDataError()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.Submit_DDRRequest = New RenvoDex.RenvodexLiveServiceReference.Submit_DDRRequest()
+        Public Function Submit_DDR(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal oDDR As Global.RenvoDex.RenvodexLiveServiceReference.stDDR, ByRef Pointer As Integer) As Global.RenvoDex.RenvodexLiveServiceReference.stDataError()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.Submit_DDRRequest = New Global.RenvoDex.RenvodexLiveServiceReference.Submit_DDRRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.oDDR = oDDR
             ' The incoming Pointer is sent as the caller holds it. A variable reused across calls
             ' carries the previous response's value into this request.
             inValue.Pointer = Pointer
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.Submit_DDRResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Submit_DDR(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.Submit_DDRResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Submit_DDR(inValue)
             ' Same ByRef rule as Submit_ActionRequest. The caller's Pointer changes only after a
             ' successful round trip and always takes the response's value; a thrown exception
             ' leaves it as passed.
@@ -656,23 +656,23 @@ Namespace RenvodexLiveServiceReference
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_DDRByReference(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_DDRByReferenceRequest) As RenvoDex.RenvodexLiveServiceReference.List_DDRByReferenceResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_DDRByReference
+        Function List_DDRByReference(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_DDRByReferenceRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_DDRByReferenceResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_DDRByReference
             Return MyBase.Channel.List_DDRByReference(request)
         End Function
         
         ''' <summary>
         ''' Lists stDDR records for one customer reference.
         ''' </summary>
-        Public Function List_DDRByReference(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String) As RenvoDex.RenvodexLiveServiceReference.stDDR()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_DDRByReferenceRequest = New RenvoDex.RenvodexLiveServiceReference.List_DDRByReferenceRequest()
+        Public Function List_DDRByReference(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String) As Global.RenvoDex.RenvodexLiveServiceReference.stDDR()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_DDRByReferenceRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_DDRByReferenceRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.sCustomerReference = sCustomerReference
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_DDRByReferenceResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_DDRByReference(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_DDRByReferenceResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_DDRByReference(inValue)
             Return retVal.List_DDRByReferenceResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_DDRByRange(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_DDRByRangeRequest) As RenvoDex.RenvodexLiveServiceReference.List_DDRByRangeResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_DDRByRange
+        Function List_DDRByRange(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_DDRByRangeRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_DDRByRangeResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_DDRByRange
             Return MyBase.Channel.List_DDRByRange(request)
         End Function
         
@@ -680,48 +680,48 @@ Namespace RenvodexLiveServiceReference
         ''' Processed and Rejected are both always sent. There is no way here to leave either flag
         ''' out of the filter.
         ''' </summary>
-        Public Function List_DDRByRange(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal DateFrom As RenvoDex.RenvodexLiveServiceReference.stDate, ByVal DateTo As RenvoDex.RenvodexLiveServiceReference.stDate, ByVal Processed As Boolean, ByVal Rejected As Boolean) As RenvoDex.RenvodexLiveServiceReference.stDDR()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_DDRByRangeRequest = New RenvoDex.RenvodexLiveServiceReference.List_DDRByRangeRequest()
+        Public Function List_DDRByRange(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal DateFrom As Global.RenvoDex.RenvodexLiveServiceReference.stDate, ByVal DateTo As Global.RenvoDex.RenvodexLiveServiceReference.stDate, ByVal Processed As Boolean, ByVal Rejected As Boolean) As Global.RenvoDex.RenvodexLiveServiceReference.stDDR()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_DDRByRangeRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_DDRByRangeRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.DateFrom = DateFrom
             inValue.DateTo = DateTo
             inValue.Processed = Processed
             inValue.Rejected = Rejected
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_DDRByRangeResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_DDRByRange(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_DDRByRangeResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_DDRByRange(inValue)
             Return retVal.List_DDRByRangeResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function RenvodexLiveServiceReference_DataServiceEXSoap_List_DDRByAccount(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_DDRByAccountRequest) As RenvoDex.RenvodexLiveServiceReference.List_DDRByAccountResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_DDRByAccount
+        Function RenvodexLiveServiceReference_DataServiceEXSoap_List_DDRByAccount(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_DDRByAccountRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_DDRByAccountResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_DDRByAccount
             Return MyBase.Channel.List_DDRByAccount(request)
         End Function
         
         ''' <summary>
         ''' Credentials are the only input, so the service alone decides the scope.
         ''' </summary>
-        Public Function List_DDRByAccount(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As RenvoDex.RenvodexLiveServiceReference.stDDR()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_DDRByAccountRequest = New RenvoDex.RenvodexLiveServiceReference.List_DDRByAccountRequest()
+        Public Function List_DDRByAccount(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As Global.RenvoDex.RenvodexLiveServiceReference.stDDR()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_DDRByAccountRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_DDRByAccountRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_DDRByAccountResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_DDRByAccount(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_DDRByAccountResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_DDRByAccount(inValue)
             Return retVal.List_DDRByAccountResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function Renew_DDR(ByVal request As RenvoDex.RenvodexLiveServiceReference.Renew_DDRRequest) As RenvoDex.RenvodexLiveServiceReference.Renew_DDRResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Renew_DDR
+        Function Renew_DDR(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.Renew_DDRRequest) As Global.RenvoDex.RenvodexLiveServiceReference.Renew_DDRResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Renew_DDR
             Return MyBase.Channel.Renew_DDR(request)
         End Function
         
         ''' <summary>
         ''' Takes an stDDRRenew, not an stDDR, so renewals are built from a separate structure.
         ''' </summary>
-        Public Function Renew_DDR(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal oDDR As RenvoDex.RenvodexLiveServiceReference.stDDRRenew, ByRef Pointer As Integer) As RenvoDex.RenvodexLiveServiceReference.stDataError()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.Renew_DDRRequest = New RenvoDex.RenvodexLiveServiceReference.Renew_DDRRequest()
+        Public Function Renew_DDR(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal oDDR As Global.RenvoDex.RenvodexLiveServiceReference.stDDRRenew, ByRef Pointer As Integer) As Global.RenvoDex.RenvodexLiveServiceReference.stDataError()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.Renew_DDRRequest = New Global.RenvoDex.RenvodexLiveServiceReference.Renew_DDRRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.oDDR = oDDR
             ' As in Submit_DDR, the caller's current Pointer goes out with the request, so its
             ' value before the call matters.
             inValue.Pointer = Pointer
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.Renew_DDRResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Renew_DDR(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.Renew_DDRResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Renew_DDR(inValue)
             ' Pointer is rebound from the response only once the call has returned, so a failed
             ' call leaves the caller's variable untouched. A successful one always replaces it,
             ' whatever the error array holds.
@@ -730,22 +730,22 @@ Namespace RenvodexLiveServiceReference
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function RenvodexLiveServiceReference_DataServiceEXSoap_TermsAndConditions(ByVal request As RenvoDex.RenvodexLiveServiceReference.TermsAndConditionsRequest) As RenvoDex.RenvodexLiveServiceReference.TermsAndConditionsResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.TermsAndConditions
+        Function RenvodexLiveServiceReference_DataServiceEXSoap_TermsAndConditions(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.TermsAndConditionsRequest) As Global.RenvoDex.RenvodexLiveServiceReference.TermsAndConditionsResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.TermsAndConditions
             Return MyBase.Channel.TermsAndConditions(request)
         End Function
         
         ''' <summary>
         ''' Credentials only; the text is returned as a plain string.
         ''' </summary>
-        Public Function TermsAndConditions(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As String
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.TermsAndConditionsRequest = New RenvoDex.RenvodexLiveServiceReference.TermsAndConditionsRequest()
+        Public Function TermsAndConditions(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As String
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.TermsAndConditionsRequest = New Global.RenvoDex.RenvodexLiveServiceReference.TermsAndConditionsRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.TermsAndConditionsResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).TermsAndConditions(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.TermsAndConditionsResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).TermsAndConditions(inValue)
             Return retVal.TermsAndConditionsResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function Submit_DebitRequests(ByVal request As RenvoDex.RenvodexLiveServiceReference.Submit_DebitRequestsRequest) As RenvoDex.RenvodexLiveServiceReference.Submit_DebitRequestsResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Submit_DebitRequests
+        Function Submit_DebitRequests(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.Submit_DebitRequestsRequest) As Global.RenvoDex.RenvodexLiveServiceReference.Submit_DebitRequestsResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Submit_DebitRequests
             Return MyBase.Channel.Submit_DebitRequests(request)
         End Function
         
@@ -753,11 +753,11 @@ Namespace RenvodexLiveServiceReference
         ''' The caller's Debits array is placed in the request as is; the ByRef write-back happens
         ''' only after the call returns.
         ''' </summary>
-        Public Function Submit_DebitRequests(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByRef Debits() As RenvoDex.RenvodexLiveServiceReference.stDebitRequest) As RenvoDex.RenvodexLiveServiceReference.stDebitRequest()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.Submit_DebitRequestsRequest = New RenvoDex.RenvodexLiveServiceReference.Submit_DebitRequestsRequest()
+        Public Function Submit_DebitRequests(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByRef Debits() As Global.RenvoDex.RenvodexLiveServiceReference.stDebitRequest) As Global.RenvoDex.RenvodexLiveServiceReference.stDebitRequest()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.Submit_DebitRequestsRequest = New Global.RenvoDex.RenvodexLiveServiceReference.Submit_DebitRequestsRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.Debits = Debits
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.Submit_DebitRequestsResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Submit_DebitRequests(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.Submit_DebitRequestsResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Submit_DebitRequests(inValue)
             ' Debits is ByRef, so the caller's array variable is rebound to the array the response
             ' carries. Any other variable still pointing at the array that was sent keeps the old
             ' one. The rebinding happens only after a successful call; a thrown exception leaves
@@ -769,7 +769,7 @@ Namespace RenvodexLiveServiceReference
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function Get_DebitRequestStatus(ByVal request As RenvoDex.RenvodexLiveServiceReference.Get_DebitRequestStatusRequest) As RenvoDex.RenvodexLiveServiceReference.Get_DebitRequestStatusResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Get_DebitRequestStatus
+        Function Get_DebitRequestStatus(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.Get_DebitRequestStatusRequest) As Global.RenvoDex.RenvodexLiveServiceReference.Get_DebitRequestStatusResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Get_DebitRequestStatus
             Return MyBase.Channel.Get_DebitRequestStatus(request)
         End Function
         
@@ -777,11 +777,11 @@ Namespace RenvodexLiveServiceReference
         ''' Sends the caller's current Debits array to ask for its status; the same ByRef write-back
         ''' applies.
         ''' </summary>
-        Public Function Get_DebitRequestStatus(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByRef Debits() As RenvoDex.RenvodexLiveServiceReference.stDebitRequest) As RenvoDex.RenvodexLiveServiceReference.stDebitRequest()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.Get_DebitRequestStatusRequest = New RenvoDex.RenvodexLiveServiceReference.Get_DebitRequestStatusRequest()
+        Public Function Get_DebitRequestStatus(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByRef Debits() As Global.RenvoDex.RenvodexLiveServiceReference.stDebitRequest) As Global.RenvoDex.RenvodexLiveServiceReference.stDebitRequest()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.Get_DebitRequestStatusRequest = New Global.RenvoDex.RenvodexLiveServiceReference.Get_DebitRequestStatusRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.Debits = Debits
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.Get_DebitRequestStatusResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Get_DebitRequestStatus(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.Get_DebitRequestStatusResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Get_DebitRequestStatus(inValue)
             ' Same ByRef rule as Submit_DebitRequests. The caller's Debits variable is replaced by
             ' the response's array only when the call returns normally.
             Debits = retVal.Debits
@@ -791,7 +791,7 @@ Namespace RenvodexLiveServiceReference
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function Validate_CreditCard(ByVal request As RenvoDex.RenvodexLiveServiceReference.Validate_CreditCardRequest) As RenvoDex.RenvodexLiveServiceReference.Validate_CreditCardResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Validate_CreditCard
+        Function Validate_CreditCard(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.Validate_CreditCardRequest) As Global.RenvoDex.RenvodexLiveServiceReference.Validate_CreditCardResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Validate_CreditCard
             Return MyBase.Channel.Validate_CreditCard(request)
         End Function
         
@@ -799,32 +799,32 @@ Namespace RenvodexLiveServiceReference
         ''' sCardNumber is sent as the caller gives it. No trimming, digit filtering or length check
         ''' happens locally.
         ''' </summary>
-        Public Function Validate_CreditCard(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCardNumber As String) As Boolean
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.Validate_CreditCardRequest = New RenvoDex.RenvodexLiveServiceReference.Validate_CreditCardRequest()
+        Public Function Validate_CreditCard(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCardNumber As String) As Boolean
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.Validate_CreditCardRequest = New Global.RenvoDex.RenvodexLiveServiceReference.Validate_CreditCardRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.sCardNumber = sCardNumber
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.Validate_CreditCardResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Validate_CreditCard(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.Validate_CreditCardResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Validate_CreditCard(inValue)
             Return retVal.Validate_CreditCardResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function Validate_BSB(ByVal request As RenvoDex.RenvodexLiveServiceReference.Validate_BSBRequest) As RenvoDex.RenvodexLiveServiceReference.Validate_BSBResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Validate_BSB
+        Function Validate_BSB(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.Validate_BSBRequest) As Global.RenvoDex.RenvodexLiveServiceReference.Validate_BSBResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Validate_BSB
             Return MyBase.Channel.Validate_BSB(request)
         End Function
         
         ''' <summary>
         ''' sBSBNumber is sent exactly as passed; any format check is left to the service.
         ''' </summary>
-        Public Function Validate_BSB(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sBSBNumber As String) As Boolean
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.Validate_BSBRequest = New RenvoDex.RenvodexLiveServiceReference.Validate_BSBRequest()
+        Public Function Validate_BSB(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sBSBNumber As String) As Boolean
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.Validate_BSBRequest = New Global.RenvoDex.RenvodexLiveServiceReference.Validate_BSBRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.sBSBNumber = sBSBNumber
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.Validate_BSBResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Validate_BSB(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.Validate_BSBResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Validate_BSB(inValue)
             Return retVal.Validate_BSBResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function SendMessage(ByVal request As RenvoDex.RenvodexLiveServiceReference.SendMessageRequest) As RenvoDex.RenvodexLiveServiceReference.SendMessageResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.SendMessage
+        Function SendMessage(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.SendMessageRequest) As Global.RenvoDex.RenvodexLiveServiceReference.SendMessageResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.SendMessage
             Return MyBase.Channel.SendMessage(request)
         End Function
         
@@ -832,17 +832,17 @@ Namespace RenvodexLiveServiceReference
         ''' The message text and customer reference go out unchanged. A channel failure throws
         ''' rather than returning False.
         ''' </summary>
-        Public Function SendMessage(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String, ByVal sMessage As String) As Boolean
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.SendMessageRequest = New RenvoDex.RenvodexLiveServiceReference.SendMessageRequest()
+        Public Function SendMessage(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal sCustomerReference As String, ByVal sMessage As String) As Boolean
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.SendMessageRequest = New Global.RenvoDex.RenvodexLiveServiceReference.SendMessageRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.sCustomerReference = sCustomerReference
             inValue.sMessage = sMessage
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.SendMessageResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).SendMessage(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.SendMessageResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).SendMessage(inValue)
             Return retVal.SendMessageResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_ClientSettlementPaymentsForDate(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_ClientSettlementPaymentsForDateRequest) As RenvoDex.RenvodexLiveServiceReference.List_ClientSettlementPaymentsForDateResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_ClientSettlementPaymentsForDate
+        Function List_ClientSettlementPaymentsForDate(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_ClientSettlementPaymentsForDateRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_ClientSettlementPaymentsForDateResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_ClientSettlementPaymentsForDate
             Return MyBase.Channel.List_ClientSettlementPaymentsForDate(request)
         End Function
         
@@ -850,16 +850,16 @@ Namespace RenvodexLiveServiceReference
         ''' Takes one settlement stDate and returns the client-level stSettlementClientPayment
         ''' records for it.
         ''' </summary>
-        Public Function List_ClientSettlementPaymentsForDate(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal dSettlementDate As RenvoDex.RenvodexLiveServiceReference.stDate) As RenvoDex.RenvodexLiveServiceReference.stSettlementClientPayment()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_ClientSettlementPaymentsForDateRequest = New RenvoDex.RenvodexLiveServiceReference.List_ClientSettlementPaymentsForDateRequest()
+        Public Function List_ClientSettlementPaymentsForDate(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal dSettlementDate As Global.RenvoDex.RenvodexLiveServiceReference.stDate) As Global.RenvoDex.RenvodexLiveServiceReference.stSettlementClientPayment()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_ClientSettlementPaymentsForDateRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_ClientSettlementPaymentsForDateRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.dSettlementDate = dSettlementDate
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_ClientSettlementPaymentsForDateResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_ClientSettlementPaymentsForDate(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_ClientSettlementPaymentsForDateResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_ClientSettlementPaymentsForDate(inValue)
             Return retVal.List_ClientSettlementPaymentsForDateResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function RenvodexLiveServiceReference_DataServiceEXSoap_List_SettlementDates(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_SettlementDatesRequest) As RenvoDex.RenvodexLiveServiceReference.List_SettlementDatesResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_SettlementDates
+        Function RenvodexLiveServiceReference_DataServiceEXSoap_List_SettlementDates(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_SettlementDatesRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_SettlementDatesResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_SettlementDates
             Return MyBase.Channel.List_SettlementDates(request)
         End Function
         
@@ -867,64 +867,64 @@ Namespace RenvodexLiveServiceReference
         ''' Credentials only; returns the settlement dates as stDate values, which the date-based
         ''' settlement calls accept directly.
         ''' </summary>
-        Public Function List_SettlementDates(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As RenvoDex.RenvodexLiveServiceReference.stDate()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_SettlementDatesRequest = New RenvoDex.RenvodexLiveServiceReference.List_SettlementDatesRequest()
+        Public Function List_SettlementDates(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials) As Global.RenvoDex.RenvodexLiveServiceReference.stDate()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_SettlementDatesRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_SettlementDatesRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_SettlementDatesResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_SettlementDates(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_SettlementDatesResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_SettlementDates(inValue)
             Return retVal.List_SettlementDatesResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_SettlementPaymentsForDate(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_SettlementPaymentsForDateRequest) As RenvoDex.RenvodexLiveServiceReference.List_SettlementPaymentsForDateResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_SettlementPaymentsForDate
+        Function List_SettlementPaymentsForDate(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_SettlementPaymentsForDateRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_SettlementPaymentsForDateResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_SettlementPaymentsForDate
             Return MyBase.Channel.List_SettlementPaymentsForDate(request)
         End Function
         
         ''' <summary>
         ''' Same input as the client form above, but returns stSettlementPayment records.
         ''' </summary>
-        Public Function List_SettlementPaymentsForDate(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal dSettlementDate As RenvoDex.RenvodexLiveServiceReference.stDate) As RenvoDex.RenvodexLiveServiceReference.stSettlementPayment()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_SettlementPaymentsForDateRequest = New RenvoDex.RenvodexLiveServiceReference.List_SettlementPaymentsForDateRequest()
+        Public Function List_SettlementPaymentsForDate(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal dSettlementDate As Global.RenvoDex.RenvodexLiveServiceReference.stDate) As Global.RenvoDex.RenvodexLiveServiceReference.stSettlementPayment()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_SettlementPaymentsForDateRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_SettlementPaymentsForDateRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.dSettlementDate = dSettlementDate
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_SettlementPaymentsForDateResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_SettlementPaymentsForDate(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_SettlementPaymentsForDateResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_SettlementPaymentsForDate(inValue)
             Return retVal.List_SettlementPaymentsForDateResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_SettlementPaymentsForRange(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_SettlementPaymentsForRangeRequest) As RenvoDex.RenvodexLiveServiceReference.List_SettlementPaymentsForRangeResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_SettlementPaymentsForRange
+        Function List_SettlementPaymentsForRange(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_SettlementPaymentsForRangeRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_SettlementPaymentsForRangeResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_SettlementPaymentsForRange
             Return MyBase.Channel.List_SettlementPaymentsForRange(request)
         End Function
         
         ''' <summary>
         ''' The stDate bounds are sent without an order check.
         ''' </summary>
-        Public Function List_SettlementPaymentsForRange(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal dDateFrom As RenvoDex.RenvodexLiveServiceReference.stDate, ByVal dDateTo As RenvoDex.RenvodexLiveServiceReference.stDate) As RenvoDex.RenvodexLiveServiceReference.stSettlementPayment()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_SettlementPaymentsForRangeRequest = New RenvoDex.RenvodexLiveServiceReference.List_SettlementPaymentsForRangeRequest()
+        Public Function List_SettlementPaymentsForRange(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal dDateFrom As Global.RenvoDex.RenvodexLiveServiceReference.stDate, ByVal dDateTo As Global.RenvoDex.RenvodexLiveServiceReference.stDate) As Global.RenvoDex.RenvodexLiveServiceReference.stSettlementPayment()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_SettlementPaymentsForRangeRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_SettlementPaymentsForRangeRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.dDateFrom = dDateFrom
             inValue.dDateTo = dDateTo
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_SettlementPaymentsForRangeResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_SettlementPaymentsForRange(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_SettlementPaymentsForRangeResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_SettlementPaymentsForRange(inValue)
             Return retVal.List_SettlementPaymentsForRangeResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_UnClearedSettlementPayments(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_UnClearedSettlementPaymentsRequest) As RenvoDex.RenvodexLiveServiceReference.List_UnClearedSettlementPaymentsResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_UnClearedSettlementPayments
+        Function List_UnClearedSettlementPayments(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_UnClearedSettlementPaymentsRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_UnClearedSettlementPaymentsResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_UnClearedSettlementPayments
             Return MyBase.Channel.List_UnClearedSettlementPayments(request)
         End Function
         
         ''' <summary>
         ''' Active is sent as given; no filtering happens in this wrapper.
         ''' </summary>
-        Public Function List_UnClearedSettlementPayments(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal Active As Boolean) As RenvoDex.RenvodexLiveServiceReference.stSettlementPayment()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_UnClearedSettlementPaymentsRequest = New RenvoDex.RenvodexLiveServiceReference.List_UnClearedSettlementPaymentsRequest()
+        Public Function List_UnClearedSettlementPayments(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal Active As Boolean) As Global.RenvoDex.RenvodexLiveServiceReference.stSettlementPayment()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_UnClearedSettlementPaymentsRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_UnClearedSettlementPaymentsRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.Active = Active
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_UnClearedSettlementPaymentsResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_UnClearedSettlementPayments(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_UnClearedSettlementPaymentsResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_UnClearedSettlementPayments(inValue)
             Return retVal.List_UnClearedSettlementPaymentsResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_NetRevenueForDate(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_NetRevenueForDateRequest) As RenvoDex.RenvodexLiveServiceReference.List_NetRevenueForDateResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_NetRevenueForDate
+        Function List_NetRevenueForDate(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_NetRevenueForDateRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_NetRevenueForDateResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_NetRevenueForDate
             Return MyBase.Channel.List_NetRevenueForDate(request)
         End Function
         
@@ -932,16 +932,16 @@ Namespace RenvodexLiveServiceReference
         ''' SettlementDate is a System Date here, unlike the stDate structures the other date-taking
         ''' operations send. Callers mixing both kinds must convert between them themselves.
         ''' </summary>
-        Public Function List_NetRevenueForDate(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal SettlementDate As Date) As RenvoDex.RenvodexLiveServiceReference.stNetRevenue()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_NetRevenueForDateRequest = New RenvoDex.RenvodexLiveServiceReference.List_NetRevenueForDateRequest()
+        Public Function List_NetRevenueForDate(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal SettlementDate As Date) As Global.RenvoDex.RenvodexLiveServiceReference.stNetRevenue()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_NetRevenueForDateRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_NetRevenueForDateRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.SettlementDate = SettlementDate
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_NetRevenueForDateResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_NetRevenueForDate(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_NetRevenueForDateResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_NetRevenueForDate(inValue)
             Return retVal.List_NetRevenueForDateResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function List_NetRevenueForDateRange(ByVal request As RenvoDex.RenvodexLiveServiceReference.List_NetRevenueForDateRangeRequest) As RenvoDex.RenvodexLiveServiceReference.List_NetRevenueForDateRangeResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_NetRevenueForDateRange
+        Function List_NetRevenueForDateRange(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.List_NetRevenueForDateRangeRequest) As Global.RenvoDex.RenvodexLiveServiceReference.List_NetRevenueForDateRangeResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.List_NetRevenueForDateRange
             Return MyBase.Channel.List_NetRevenueForDateRange(request)
         End Function
         
@@ -949,17 +949,17 @@ Namespace RenvodexLiveServiceReference
         ''' Both ends of the range are System Date values, not stDate. Their order is not checked,
         ''' so a reversed range is sent as is.
         ''' </summary>
-        Public Function List_NetRevenueForDateRange(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal SettlementDateFrom As Date, ByVal SettlementDateTo As Date) As RenvoDex.RenvodexLiveServiceReference.stNetRevenue()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.List_NetRevenueForDateRangeRequest = New RenvoDex.RenvodexLiveServiceReference.List_NetRevenueForDateRangeRequest()
+        Public Function List_NetRevenueForDateRange(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal SettlementDateFrom As Date, ByVal SettlementDateTo As Date) As Global.RenvoDex.RenvodexLiveServiceReference.stNetRevenue()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.List_NetRevenueForDateRangeRequest = New Global.RenvoDex.RenvodexLiveServiceReference.List_NetRevenueForDateRangeRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.SettlementDateFrom = SettlementDateFrom
             inValue.SettlementDateTo = SettlementDateTo
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.List_NetRevenueForDateRangeResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_NetRevenueForDateRange(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.List_NetRevenueForDateRangeResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).List_NetRevenueForDateRange(inValue)
             Return retVal.List_NetRevenueForDateRangeResult
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function Get_TaxInvoice(ByVal request As RenvoDex.RenvodexLiveServiceReference.Get_TaxInvoiceRequest) As RenvoDex.RenvodexLiveServiceReference.Get_TaxInvoiceResponse Implements RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Get_TaxInvoice
+        Function Get_TaxInvoice(ByVal request As Global.RenvoDex.RenvodexLiveServiceReference.Get_TaxInvoiceRequest) As Global.RenvoDex.RenvodexLiveServiceReference.Get_TaxInvoiceResponse Implements Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap.Get_TaxInvoice
             Return MyBase.Channel.Get_TaxInvoice(request)
         End Function
         
@@ -967,11 +967,11 @@ Namespace RenvodexLiveServiceReference
         ''' Despite the singular name, the result is an array of stTaxInvoice for the given
         ''' settlement stDate.
         ''' </summary>
-        Public Function Get_TaxInvoice(ByVal InterLinkCredentials As RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal SettlementDate As RenvoDex.RenvodexLiveServiceReference.stDate) As RenvoDex.RenvodexLiveServiceReference.stTaxInvoice()
-            Dim inValue As RenvoDex.RenvodexLiveServiceReference.Get_TaxInvoiceRequest = New RenvoDex.RenvodexLiveServiceReference.Get_TaxInvoiceRequest()
+        Public Function Get_TaxInvoice(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexLiveServiceReference.InterLinkCredentials, ByVal SettlementDate As Global.RenvoDex.RenvodexLiveServiceReference.stDate) As Global.RenvoDex.RenvodexLiveServiceReference.stTaxInvoice()
+            Dim inValue As Global.RenvoDex.RenvodexLiveServiceReference.Get_TaxInvoiceRequest = New Global.RenvoDex.RenvodexLiveServiceReference.Get_TaxInvoiceRequest()
             inValue.InterLinkCredentials = InterLinkCredentials
             inValue.SettlementDate = SettlementDate
-            Dim retVal As RenvoDex.RenvodexLiveServiceReference.Get_TaxInvoiceResponse = CType(Me,RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Get_TaxInvoice(inValue)
+            Dim retVal As Global.RenvoDex.RenvodexLiveServiceReference.Get_TaxInvoiceResponse = CType(Me,Global.RenvoDex.RenvodexLiveServiceReference.DataServiceEXSoap).Get_TaxInvoice(inValue)
             Return retVal.Get_TaxInvoiceResult
         End Function
     End Class

@@ -18,7 +18,7 @@ Namespace RenvodexService
         ''' body members. Every request class carries them the same way.
         ''' </summary>
         <System.ServiceModel.MessageHeaderAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/")>  _
-        Public InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials
+        Public InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials
         
         ''' <summary>
         ''' Order sets the sequence of body elements on the wire. Renumbering or reordering these
@@ -49,7 +49,7 @@ Namespace RenvodexService
         ''' The arguments are stored as given, with no checks. Nothing or empty strings go through
         ''' unchanged.
         ''' </summary>
-        Public Sub New(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCustomerReference As String, ByVal intToAccountID As Integer, ByVal sOperatorName As String)
+        Public Sub New(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCustomerReference As String, ByVal intToAccountID As Integer, ByVal sOperatorName As String)
             MyBase.New
             Me.InterLinkCredentials = InterLinkCredentials
             Me.sCustomerReference = sCustomerReference
@@ -68,7 +68,7 @@ Namespace RenvodexService
     Public Class List_CustomerRefundsRequest
         
         <System.ServiceModel.MessageHeaderAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/")>  _
-        Public InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials
+        Public InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials
         
         <System.ServiceModel.MessageBodyMemberAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/", Order:=0)>  _
         Public sCustomerReference As String
@@ -77,7 +77,7 @@ Namespace RenvodexService
             MyBase.New
         End Sub
         
-        Public Sub New(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCustomerReference As String)
+        Public Sub New(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCustomerReference As String)
             MyBase.New
             Me.InterLinkCredentials = InterLinkCredentials
             Me.sCustomerReference = sCustomerReference
@@ -94,10 +94,10 @@ Namespace RenvodexService
     Public Class Submit_DDRRequest
         
         <System.ServiceModel.MessageHeaderAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/")>  _
-        Public InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials
+        Public InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials
         
         <System.ServiceModel.MessageBodyMemberAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/", Order:=0)>  _
-        Public oDDR As RenvoDex.RenvodexService.stDDR
+        Public oDDR As Global.RenvoDex.RenvodexService.stDDR
         
         ''' <summary>
         ''' Pointer is an Integer, so it is always sent. A request built with the parameterless
@@ -110,7 +110,7 @@ Namespace RenvodexService
             MyBase.New
         End Sub
         
-        Public Sub New(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal oDDR As RenvoDex.RenvodexService.stDDR, ByVal Pointer As Integer)
+        Public Sub New(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials, ByVal oDDR As Global.RenvoDex.RenvodexService.stDDR, ByVal Pointer As Integer)
             MyBase.New
             Me.InterLinkCredentials = InterLinkCredentials
             Me.oDDR = oDDR
@@ -134,7 +134,7 @@ Namespace RenvodexService
         ''' </summary>
         <System.ServiceModel.MessageBodyMemberAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/", Order:=0),  _
          System.Xml.Serialization.XmlArrayItemAttribute(IsNullable:=false)>  _
-        Public Submit_DDRResult() As RenvoDex.RenvodexService.stDataError
+        Public Submit_DDRResult() As Global.RenvoDex.RenvodexService.stDataError
         
         ''' <summary>
         ''' Pointer is returned next to the result, so the call treats it as an in-out value. Read
@@ -147,7 +147,7 @@ Namespace RenvodexService
             MyBase.New
         End Sub
         
-        Public Sub New(ByVal Submit_DDRResult() As RenvoDex.RenvodexService.stDataError, ByVal Pointer As Integer)
+        Public Sub New(ByVal Submit_DDRResult() As Global.RenvoDex.RenvodexService.stDataError, ByVal Pointer As Integer)
             MyBase.New
             Me.Submit_DDRResult = Submit_DDRResult
             Me.Pointer = Pointer
@@ -164,7 +164,7 @@ Namespace RenvodexService
     Public Class List_DDRByReferenceRequest
         
         <System.ServiceModel.MessageHeaderAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/")>  _
-        Public InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials
+        Public InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials
         
         <System.ServiceModel.MessageBodyMemberAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/", Order:=0)>  _
         Public sCustomerReference As String
@@ -173,7 +173,7 @@ Namespace RenvodexService
             MyBase.New
         End Sub
         
-        Public Sub New(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCustomerReference As String)
+        Public Sub New(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCustomerReference As String)
             MyBase.New
             Me.InterLinkCredentials = InterLinkCredentials
             Me.sCustomerReference = sCustomerReference
@@ -190,17 +190,17 @@ Namespace RenvodexService
     Public Class List_DDRByRangeRequest
         
         <System.ServiceModel.MessageHeaderAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/")>  _
-        Public InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials
+        Public InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials
         
         ''' <summary>
         ''' DateFrom and DateTo are sent as given. Nothing here checks that DateFrom comes before
         ''' DateTo.
         ''' </summary>
         <System.ServiceModel.MessageBodyMemberAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/", Order:=0)>  _
-        Public DateFrom As RenvoDex.RenvodexService.stDate
+        Public DateFrom As Global.RenvoDex.RenvodexService.stDate
         
         <System.ServiceModel.MessageBodyMemberAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/", Order:=1)>  _
-        Public DateTo As RenvoDex.RenvodexService.stDate
+        Public DateTo As Global.RenvoDex.RenvodexService.stDate
         
         ''' <summary>
         ''' Both flags are Boolean, so both are always sent. Leaving them unset sends False for
@@ -216,7 +216,7 @@ Namespace RenvodexService
             MyBase.New
         End Sub
         
-        Public Sub New(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal DateFrom As RenvoDex.RenvodexService.stDate, ByVal DateTo As RenvoDex.RenvodexService.stDate, ByVal Processed As Boolean, ByVal Rejected As Boolean)
+        Public Sub New(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials, ByVal DateFrom As Global.RenvoDex.RenvodexService.stDate, ByVal DateTo As Global.RenvoDex.RenvodexService.stDate, ByVal Processed As Boolean, ByVal Rejected As Boolean)
             MyBase.New
             Me.InterLinkCredentials = InterLinkCredentials
             Me.DateFrom = DateFrom
@@ -236,14 +236,14 @@ Namespace RenvodexService
     Public Class Renew_DDRRequest
         
         <System.ServiceModel.MessageHeaderAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/")>  _
-        Public InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials
+        Public InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials
         
         ''' <summary>
         ''' The Renew_DDR request uses stDDRRenew, not the stDDR used by Submit_DDR. The two calls
         ''' do not take the same structure.
         ''' </summary>
         <System.ServiceModel.MessageBodyMemberAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/", Order:=0)>  _
-        Public oDDR As RenvoDex.RenvodexService.stDDRRenew
+        Public oDDR As Global.RenvoDex.RenvodexService.stDDRRenew
         
         <System.ServiceModel.MessageBodyMemberAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/", Order:=1)>  _
         Public Pointer As Integer
@@ -252,7 +252,7 @@ Namespace RenvodexService
             MyBase.New
         End Sub
         
-        Public Sub New(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal oDDR As RenvoDex.RenvodexService.stDDRRenew, ByVal Pointer As Integer)
+        Public Sub New(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials, ByVal oDDR As Global.RenvoDex.RenvodexService.stDDRRenew, ByVal Pointer As Integer)
             MyBase.New
             Me.InterLinkCredentials = InterLinkCredentials
             Me.oDDR = oDDR
@@ -275,7 +275,7 @@ Namespace RenvodexService
         ''' </summary>
         <System.ServiceModel.MessageBodyMemberAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/", Order:=0),  _
          System.Xml.Serialization.XmlArrayItemAttribute(IsNullable:=false)>  _
-        Public Renew_DDRResult() As RenvoDex.RenvodexService.stDataError
+        Public Renew_DDRResult() As Global.RenvoDex.RenvodexService.stDataError
         
         <System.ServiceModel.MessageBodyMemberAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/", Order:=1)>  _
         Public Pointer As Integer
@@ -284,7 +284,7 @@ Namespace RenvodexService
             MyBase.New
         End Sub
         
-        Public Sub New(ByVal Renew_DDRResult() As RenvoDex.RenvodexService.stDataError, ByVal Pointer As Integer)
+        Public Sub New(ByVal Renew_DDRResult() As Global.RenvoDex.RenvodexService.stDataError, ByVal Pointer As Integer)
             MyBase.New
             Me.Renew_DDRResult = Renew_DDRResult
             Me.Pointer = Pointer
@@ -302,7 +302,7 @@ Namespace RenvodexService
     Public Class Submit_DebitRequestsRequest
         
         <System.ServiceModel.MessageHeaderAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/")>  _
-        Public InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials
+        Public InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials
         
         ''' <summary>
         ''' Array items are written without nil markers, so a Nothing entry in Debits is left out of
@@ -310,13 +310,13 @@ Namespace RenvodexService
         ''' </summary>
         <System.ServiceModel.MessageBodyMemberAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/", Order:=0),  _
          System.Xml.Serialization.XmlArrayItemAttribute(IsNullable:=false)>  _
-        Public Debits() As RenvoDex.RenvodexService.stDebitRequest
+        Public Debits() As Global.RenvoDex.RenvodexService.stDebitRequest
         
         Public Sub New()
             MyBase.New
         End Sub
         
-        Public Sub New(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal Debits() As RenvoDex.RenvodexService.stDebitRequest)
+        Public Sub New(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials, ByVal Debits() As Global.RenvoDex.RenvodexService.stDebitRequest)
             MyBase.New
             Me.InterLinkCredentials = InterLinkCredentials
             ' This stores the caller's array reference, not a copy. Changing its entries before
@@ -336,7 +336,7 @@ Namespace RenvodexService
         
         <System.ServiceModel.MessageBodyMemberAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/", Order:=0),  _
          System.Xml.Serialization.XmlArrayItemAttribute(IsNullable:=false)>  _
-        Public Submit_DebitRequestsResult() As RenvoDex.RenvodexService.stDebitRequest
+        Public Submit_DebitRequestsResult() As Global.RenvoDex.RenvodexService.stDebitRequest
         
         ''' <summary>
         ''' Debits is returned as well as the result array, so the call hands the debit list back to
@@ -345,13 +345,13 @@ Namespace RenvodexService
         ''' </summary>
         <System.ServiceModel.MessageBodyMemberAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/", Order:=1),  _
          System.Xml.Serialization.XmlArrayItemAttribute(IsNullable:=false)>  _
-        Public Debits() As RenvoDex.RenvodexService.stDebitRequest
+        Public Debits() As Global.RenvoDex.RenvodexService.stDebitRequest
         
         Public Sub New()
             MyBase.New
         End Sub
         
-        Public Sub New(ByVal Submit_DebitRequestsResult() As RenvoDex.RenvodexService.stDebitRequest, ByVal Debits() As RenvoDex.RenvodexService.stDebitRequest)
+        Public Sub New(ByVal Submit_DebitRequestsResult() As Global.RenvoDex.RenvodexService.stDebitRequest, ByVal Debits() As Global.RenvoDex.RenvodexService.stDebitRequest)
             MyBase.New
             Me.Submit_DebitRequestsResult = Submit_DebitRequestsResult
             Me.Debits = Debits
@@ -368,11 +368,11 @@ Namespace RenvodexService
     Public Class Get_DebitRequestStatusRequest
         
         <System.ServiceModel.MessageHeaderAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/")>  _
-        Public InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials
+        Public InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials
         
         <System.ServiceModel.MessageBodyMemberAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/", Order:=0),  _
          System.Xml.Serialization.XmlArrayItemAttribute(IsNullable:=false)>  _
-        Public Debits() As RenvoDex.RenvodexService.stDebitRequest
+        Public Debits() As Global.RenvoDex.RenvodexService.stDebitRequest
         
         Public Sub New()
             MyBase.New
@@ -381,7 +381,7 @@ Namespace RenvodexService
         ''' <summary>
         ''' The Debits argument is stored by reference, the same as in the submit request.
         ''' </summary>
-        Public Sub New(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal Debits() As RenvoDex.RenvodexService.stDebitRequest)
+        Public Sub New(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials, ByVal Debits() As Global.RenvoDex.RenvodexService.stDebitRequest)
             MyBase.New
             Me.InterLinkCredentials = InterLinkCredentials
             Me.Debits = Debits
@@ -400,7 +400,7 @@ Namespace RenvodexService
         
         <System.ServiceModel.MessageBodyMemberAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/", Order:=0),  _
          System.Xml.Serialization.XmlArrayItemAttribute(IsNullable:=false)>  _
-        Public Get_DebitRequestStatusResult() As RenvoDex.RenvodexService.stDebitRequest
+        Public Get_DebitRequestStatusResult() As Global.RenvoDex.RenvodexService.stDebitRequest
         
         ''' <summary>
         ''' The status call returns the debit list it was given as well as the result. Read statuses
@@ -409,13 +409,13 @@ Namespace RenvodexService
         ''' </summary>
         <System.ServiceModel.MessageBodyMemberAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/", Order:=1),  _
          System.Xml.Serialization.XmlArrayItemAttribute(IsNullable:=false)>  _
-        Public Debits() As RenvoDex.RenvodexService.stDebitRequest
+        Public Debits() As Global.RenvoDex.RenvodexService.stDebitRequest
         
         Public Sub New()
             MyBase.New
         End Sub
         
-        Public Sub New(ByVal Get_DebitRequestStatusResult() As RenvoDex.RenvodexService.stDebitRequest, ByVal Debits() As RenvoDex.RenvodexService.stDebitRequest)
+        Public Sub New(ByVal Get_DebitRequestStatusResult() As Global.RenvoDex.RenvodexService.stDebitRequest, ByVal Debits() As Global.RenvoDex.RenvodexService.stDebitRequest)
             MyBase.New
             Me.Get_DebitRequestStatusResult = Get_DebitRequestStatusResult
             Me.Debits = Debits
@@ -432,7 +432,7 @@ Namespace RenvodexService
     Public Class Validate_CreditCardRequest
         
         <System.ServiceModel.MessageHeaderAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/")>  _
-        Public InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials
+        Public InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials
         
         ''' <summary>
         ''' The card number is sent as the string it is given. This class does no formatting or
@@ -445,7 +445,7 @@ Namespace RenvodexService
             MyBase.New
         End Sub
         
-        Public Sub New(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCardNumber As String)
+        Public Sub New(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCardNumber As String)
             MyBase.New
             Me.InterLinkCredentials = InterLinkCredentials
             Me.sCardNumber = sCardNumber
@@ -462,7 +462,7 @@ Namespace RenvodexService
     Public Class Validate_BSBRequest
         
         <System.ServiceModel.MessageHeaderAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/")>  _
-        Public InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials
+        Public InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials
         
         <System.ServiceModel.MessageBodyMemberAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/", Order:=0)>  _
         Public sBSBNumber As String
@@ -471,7 +471,7 @@ Namespace RenvodexService
             MyBase.New
         End Sub
         
-        Public Sub New(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal sBSBNumber As String)
+        Public Sub New(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials, ByVal sBSBNumber As String)
             MyBase.New
             Me.InterLinkCredentials = InterLinkCredentials
             Me.sBSBNumber = sBSBNumber
@@ -489,7 +489,7 @@ Namespace RenvodexService
     Public Class SendMessageRequest
         
         <System.ServiceModel.MessageHeaderAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/")>  _
-        Public InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials
+        Public InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials
         
         <System.ServiceModel.MessageBodyMemberAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/", Order:=0)>  _
         Public sCustomerReference As String
@@ -501,7 +501,7 @@ Namespace RenvodexService
             MyBase.New
         End Sub
         
-        Public Sub New(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCustomerReference As String, ByVal sMessage As String)
+        Public Sub New(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials, ByVal sCustomerReference As String, ByVal sMessage As String)
             MyBase.New
             Me.InterLinkCredentials = InterLinkCredentials
             Me.sCustomerReference = sCustomerReference
@@ -520,16 +520,16 @@ Namespace RenvodexService
     Public Class List_ClientSettlementPaymentsForDateRequest
         
         <System.ServiceModel.MessageHeaderAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/")>  _
-        Public InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials
+        Public InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials
         
         <System.ServiceModel.MessageBodyMemberAttribute(Namespace:="https://interlink-test.ffarenvodex.com.au/", Order:=0)>  _
-        Public dSettlementDate As RenvoDex.RenvodexService.stDate
+        Public dSettlementDate As Global.RenvoDex.RenvodexService.stDate
         
         Public Sub New()
             MyBase.New
         End Sub
         
-        Public Sub New(ByVal InterLinkCredentials As RenvoDex.RenvodexService.InterLinkCredentials, ByVal dSettlementDate As RenvoDex.RenvodexService.stDate)
+        Public Sub New(ByVal InterLinkCredentials As Global.RenvoDex.RenvodexService.InterLinkCredentials, ByVal dSettlementDate As Global.RenvoDex.RenvodexService.stDate)
             MyBase.New
             Me.InterLinkCredentials = InterLinkCredentials
             Me.dSettlementDate = dSettlementDate

@@ -53,7 +53,7 @@ inner join Users u on u.UserID = l.DoctorID
         Dim bts = ssl.GetListByPayoutId(payout.Id)
 
         ' Find all Stripe chargeIDs
-        Dim chargeIDs = bts.Where(Function(bt) bt.SourceId?.StartsWith("ch_")).Select(Function(bt) bt.SourceId).ToList
+        Dim chargeIDs = bts.Where(Function(bt) If(bt.SourceId?.StartsWith("ch_"), False)).Select(Function(bt) bt.SourceId).ToList
 
         ' Load the Ixmenex data
         Dim where As String = $"SELECT {CommonSql} WHERE {DAL.DatabaseUtils.CreateWhereInClause("pay.ReceiptNumber", chargeIDs, False)}"
@@ -176,7 +176,7 @@ inner join Users u on u.UserID = l.DoctorID
         Dim top As String = If(firstOnly, "TOP(1) ", "")
         ' Stripe accounts are filtered by bank account and other accounts by payment method, with
         ' single quotes doubled inside the literal.
-        Dim idClause As String = If(_ba.GetAccountType() = DAL.Models.BankAccount.AccountTypes.StripeAccount, $"pay.BankAccountID = '{_ba.BankAccountID.ToString().Replace("'", "''")}", $"pm.PaymentMethodID = '{pm.PaymentMethodID.ToString().Replace("'", "''")}'")
+        Dim idClause As String = If(_ba.GetAccountType() = DAL.Models.BankAccount.AccountTypes.StripeAccount, $"pay.BankAccountID = '{_ba.BankAccountID.ToString().Replace("'", "''")}'", $"pm.PaymentMethodID = '{pm.PaymentMethodID.ToString().Replace("'", "''")}'")
         Dim where As String = $"select {top}
 {CommonSql}
 WHERE pay.Date >= {DAL.DatabaseUtils.ToSqlQueryDate(fromDate)} AND pay.Date < {DAL.DatabaseUtils.ToSqlQueryDate(toDate)} AND lpj.PaidAmount > 0

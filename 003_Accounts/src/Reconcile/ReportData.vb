@@ -21,7 +21,7 @@ Public Class ReportData
         Public Property HumanDuration As String
 
         Public Sub CalcHumanDuration()
-            HumanDuration = DAL.MyDateAndTime.HumanizeTimespan(DateFrom - DateTo, DAL.MyDateAndTime.HumanizeTsOptions.OnlyInteger)
+            HumanDuration = DAL.MyDateAndTime.HumanizeTimespan(DateFrom - DateTo, DAL.MyDateAndTime.HumanizeTsOptions.None)
         End Sub
     End Class
 

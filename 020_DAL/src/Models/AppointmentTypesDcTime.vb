@@ -4,7 +4,7 @@ Namespace Models
 ''' <summary>
 ''' One constant feeds the attribute and both base constructors, so the table names always match.
 ''' </summary>
-<TableName(TableName)>
+<TableName("AppointmentTypesDcTime")>
 Public Class AppointmentTypesDcTime
     Inherits ObjectCrud(Of AppointmentTypesDcTime)
 

@@ -134,7 +134,7 @@ Public Class CallingQueueItem
 
 
 	Public Shared Sub SaveDataTableChanges(dt As DataTable)
-		DAL.ChangeSet.SaveDataTableChanges(Of CallingQueueItem)(dt, TableName)
+		ChangeSet.SaveDataTableChanges(Of CallingQueueItem)(dt, TableName)
 	End Sub
 End Class
 End Namespace

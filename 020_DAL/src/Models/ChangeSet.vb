@@ -93,7 +93,7 @@ Public Class ChangeSet
         Return result
     End Function
 
-    Public Shared Function SaveDataTableChanges(Of T)(dt As DataTable, tableName As String) As List(Of ChangeSet)
+    Public Shared Function SaveDataTableChanges(Of T As {New, ObjectCrud(Of T)})(dt As DataTable, tableName As String) As List(Of ChangeSet)
         ' Gather all changes
         Dim changes = GetChangedRows(dt)
         ' With nothing changed there is no database call, no event and no AcceptChanges.

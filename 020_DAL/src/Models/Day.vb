@@ -3,7 +3,7 @@ Namespace Models
 ''' <summary>
 ''' One constant feeds the attribute and both base constructors, so the table names always match.
 ''' </summary>
-<TableName(TableName)>
+<TableName("Days")>
 Public Class Day
     Inherits ObjectCrud(Of Day)
 

@@ -80,7 +80,7 @@ Namespace Models
             Dim wordExtensions = New List(Of String) From {".doc", ".docx"}
             ' Cleaning and lower-casing let ".DOCX" match. Any other extension, such as ".pdf",
             ' returns False.
-            Dim clean = DAL.Models.Clean.CleanString(Extension, "", False).ToLower
+            Dim clean = DAL.Clean.CleanString(Extension, "", False).ToLower
             Return wordExtensions.Any(Function(we) we = clean)
         End Function
 
@@ -91,7 +91,7 @@ Namespace Models
         End Function
 
         Public Overloads Shared Sub SaveDataTableChanges(dt As DataTable)
-            DAL.ChangeSet.SaveDataTableChanges(Of DocumentTemplate)(dt, TableName)
+            ChangeSet.SaveDataTableChanges(Of DocumentTemplate)(dt, TableName)
         End Sub
 
     End Class

@@ -60,7 +60,7 @@ Public Class EmailSmsItemState
 	End Function
 
 	Public Shared Sub SaveDataTableChanges(dt As DataTable)
-		DAL.ChangeSet.SaveDataTableChanges(Of EmailSmsItemState)(dt, TableName)
+		ChangeSet.SaveDataTableChanges(Of EmailSmsItemState)(dt, TableName)
 	End Sub
 
 	''' <summary>

@@ -22,7 +22,7 @@ Public Class EmailTemplateAttachment
 	End Sub
 
 	Public Shared Sub SaveDataTableChanges(dt As DataTable)
-		DAL.ChangeSet.SaveDataTableChanges(Of EmailTemplateAttachment)(dt, TableName)
+		ChangeSet.SaveDataTableChanges(Of EmailTemplateAttachment)(dt, TableName)
 	End Sub
 End Class
 End Namespace

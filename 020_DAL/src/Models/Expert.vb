@@ -33,7 +33,7 @@ Public Class Expert
 	End Sub
 
 	Public Shared Sub SaveDataTableChanges(dt As DataTable)
-		DAL.ChangeSet.SaveDataTableChanges(Of Expert)(dt, TableName)
+		ChangeSet.SaveDataTableChanges(Of Expert)(dt, TableName)
 	End Sub
 End Class
 End Namespace

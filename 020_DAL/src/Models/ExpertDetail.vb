@@ -43,7 +43,7 @@ Public Class ExpertDetail
 	End Sub
 
 	Public Shared Sub SaveDataTableChanges(dt As DataTable)
-		DAL.ChangeSet.SaveDataTableChanges(Of ExpertDetail)(dt, TableName)
+		ChangeSet.SaveDataTableChanges(Of ExpertDetail)(dt, TableName)
 	End Sub
 End Class
 End Namespace

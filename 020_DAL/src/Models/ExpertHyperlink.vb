@@ -3,7 +3,7 @@ Namespace Models
 ''' Parameterless construction assigns a fresh ExpertHyperlinkID; rows loaded through drOrId keep
 ''' the stored key.
 ''' </summary>
-<TableName(TableName)>
+<TableName("ExpertHyperlinks")>
 Public Class ExpertHyperlink
     Inherits ObjectCrud(Of ExpertHyperlink)
 

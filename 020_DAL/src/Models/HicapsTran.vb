@@ -1,4 +1,5 @@
 Namespace Models
+<TableName("HicapsTrans")>
 Public Class HicapsTran
     Inherits ObjectCrud(Of HicapsTran)
 

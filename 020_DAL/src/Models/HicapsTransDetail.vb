@@ -1,5 +1,5 @@
 Namespace Models
-<TableName(TableName)>
+<TableName("HicapsTransDetail")>
 Public Class HicapsTransDetail
     Inherits ObjectCrud(Of HicapsTransDetail)
 

@@ -1,5 +1,5 @@
 Namespace Models
-<TableName(TableName)>
+<TableName("ImageCalculatedValues")>
 Public Class ImageCalculatedValue
     Inherits ObjectCrud(Of ImageCalculatedValue)
 

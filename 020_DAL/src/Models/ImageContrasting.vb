@@ -1,7 +1,7 @@
 Imports System.Drawing
 
 Namespace Models
-<TableName(TableName)>
+<TableName("ImageContrastBrightness")>
 Public Class ImageContrastBrightness
     Inherits ObjectCrud(Of ImageContrastBrightness)
 
@@ -19,7 +19,7 @@ Public Class ImageContrastBrightness
 
 End Class
 
-<TableName(TableName)>
+<TableName("ImageContrasting")>
 Public Class ImageContrasting
     Inherits ObjectCrud(Of ImageContrasting)
 

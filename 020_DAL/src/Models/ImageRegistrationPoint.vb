@@ -1,7 +1,7 @@
 Imports System.Drawing
 
 Namespace Models
-<TableName(TableName)>
+<TableName("ImageRegistrationPoints")>
 Public Class ImageRegistrationPoint
     Inherits ObjectCrud(Of ImageRegistrationPoint)
 

@@ -16,6 +16,7 @@ Public Class NeedsToPay
         Failed = 2
         Success = 3
         Deleted = 4
+        Errored = 5
     End Enum
 
     Public Property Amount As Decimal
@@ -138,9 +139,8 @@ Public Class NeedsToPay
             ' row, at most one of them moves it to finalStatus. Statuses are stored as enum names,
             ' such as 'Processing'.
             Dim sql = $"UPDATE NeedsToPay SET Status = '{finalStatus}' WHERE NeedsToPayID = '{ntp.NeedstoPayID}' AND Status = '{originalStatus}'"
-            DatabaseUtils.ExecuteNonQuery(sql, 30, False)
-            ' The row is read again from the database to learn whether this caller's update is the
-            ' one that took effect.
+            ' No row changed means another caller moved it first.
+            If DatabaseUtils.ExecuteNonQuery(sql, 30, False) = 0 Then Return Nothing
             Dim ntp2 = GetOneById(ntp.NeedstoPayID)
             ' If unable to update, such as for concurrency error, return nothing
             Return If(ntp2.GetStatus = finalStatus, ntp2, Nothing)

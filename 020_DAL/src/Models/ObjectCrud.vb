@@ -292,7 +292,7 @@ Public Class ObjectCrud(Of T As New)
         Select Case _tableName
             Case "LedgerPaymentJunction"
                 sq.Append(String.Format(" Where LedgerID = '{0}' AND PaymentID = '{1}'", GetGuid("LedgerID"), GetGuid("PaymentID")))
-            Case "StockTakeItem"
+            Case "StockTakeItems"
                 sq.Append(String.Format(" Where StockTakeID = '{0}' AND ProductID = '{1}'", GetInteger("StockTakeID"), GetGuid("ProductID")))
             Case Else
                 Dim idFieldName As String = DatabaseUtils.GetIdFieldName(_tableName)

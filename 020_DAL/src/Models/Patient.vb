@@ -2,7 +2,7 @@ Option Explicit On
 
 Namespace Models
 
-<TableName(TableName)> Public Class Patient
+<TableName("Patients")> Public Class Patient
     Inherits ObjectCrud(Of Patient)
 
     Private Const TableName As String = "Patients"

@@ -28,7 +28,7 @@ Namespace Models
         Public Shared Function GetOrCreateOne(patientId As Guid, bankAccountId As Guid, type As PatientPayerTypes) As PatientPayerSetting
             ' Type is matched by name, such as "stripe", which is the same string saved below.
             Dim where = $"PatientID = '{patientId}' AND BankAccountID = '{bankAccountId}' AND Type = '{type}'"
-            Dim one = DAL.Lists(Of PatientPayerSetting).GetOne(CStr(TableName), where, Nothing)
+            Dim one = Lists(Of PatientPayerSetting).GetOne(CStr(TableName), where, Nothing)
             ' When no row matches, one is created and saved at once with no Json, so repeat calls
             ' find it.
             If one Is Nothing Then

@@ -18,6 +18,7 @@ Public Class Product
 		Transfer
 		Adjustment
 		InitialConsult
+		Unassigned
 	End Enum
 
 	Public Sub New(idDrXml As Object)
@@ -116,6 +117,8 @@ Public Class Product
 			Case SystemProducts.Adjustment
 				' Adjustment is stored as a Service, not a Payment.
 				Return ObjectCrud(Of Product).GetOne("ProductName = 'Adjustment' and ProductType = 'Service'", Nothing)
+			Case SystemProducts.Unassigned
+				Return ObjectCrud(Of Product).GetOne("ProductName = 'Unassigned' and ProductType = 'Payment'", Nothing)
 		End Select
 
 		Return ObjectCrud(Of Product).GetOne(Nothing, Nothing)

@@ -1,0 +1,50 @@
+Imports System.Configuration
+Imports System.Configuration.Internal
+Imports System.Reflection
+
+''' <summary>
+''' Makes the code under test read this test assembly's App.config (VbTests.dll.config). The console
+''' runner with -noappdomain leaves the process on xunit.console.exe.config, so the configuration
+''' system is switched to the test assembly's file once, before the first test reads a setting.
+''' </summary>
+Public NotInheritable Class TestConfig
+    Private Shared ReadOnly Installed As Boolean = Install()
+
+    ''' <summary>Call before a test reads settings; it installs the test configuration once.</summary>
+    Public Shared Sub Use()
+        If Not Installed Then Throw New InvalidOperationException("test configuration not installed")
+    End Sub
+
+    Private Shared Function Install() As Boolean
+        Dim path = GetType(TestConfig).Assembly.Location & ".config"
+        If String.Equals(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile, path, StringComparison.OrdinalIgnoreCase) Then Return True
+        Dim cfg = ConfigurationManager.OpenMappedExeConfiguration(New ExeConfigurationFileMap With {.ExeConfigFilename = path}, ConfigurationUserLevel.None)
+        Dim field = GetType(ConfigurationManager).GetField("configSystem", BindingFlags.Static Or BindingFlags.NonPublic)
+        field.SetValue(Nothing, New FileConfigSystem(cfg))
+        Return True
+    End Function
+
+    Private Class FileConfigSystem
+        Implements IInternalConfigSystem
+        Private Shared ReadOnly RuntimeObject As MethodInfo = GetType(ConfigurationSection).GetMethod("GetRuntimeObject", BindingFlags.Instance Or BindingFlags.NonPublic)
+        Private ReadOnly _cfg As Configuration
+
+        Public Sub New(cfg As Configuration)
+            _cfg = cfg
+        End Sub
+
+        Public ReadOnly Property SupportsUserConfig As Boolean Implements IInternalConfigSystem.SupportsUserConfig
+            Get
+                Return False
+            End Get
+        End Property
+
+        Public Function GetSection(configKey As String) As Object Implements IInternalConfigSystem.GetSection
+            Dim section = _cfg.GetSection(configKey)
+            Return If(section Is Nothing, Nothing, RuntimeObject.Invoke(section, Nothing))
+        End Function
+
+        Public Sub RefreshConfig(sectionName As String) Implements IInternalConfigSystem.RefreshConfig
+        End Sub
+    End Class
+End Class
