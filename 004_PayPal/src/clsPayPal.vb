@@ -12,7 +12,7 @@ Public Class clsPayPal
 
 #Region "Properties"
 
-    Private PPEndpoint As String = If(Configuration.ConfigurationManager.AppSettings("PPEndpoint"), "https://svcs.paypal.com/AdaptivePayments/")
+    Private PPEndpoint As String = If(System.Configuration.ConfigurationManager.AppSettings("PPEndpoint"), "https://svcs.paypal.com/AdaptivePayments/")
     Private PPUserID As String = "YOUR_API_USERNAME"
     Private PPPassword As String = "YOUR_API_PASSWORD"
     Private PPSignature As String = "YOUR_API_SIGNATURE"

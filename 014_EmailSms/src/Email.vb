@@ -124,8 +124,9 @@ Public Class Email
             Dim host As String = If(ConfigurationManager.AppSettings($"SmtpHost.{server.ServerName}"),
                                     If(SesSmtpHosts.ContainsKey(server.ServerName), SesSmtpHosts(server.ServerName), server.ServerName))
             Dim hostAndPort = host.Split(":"c)
+            Dim port As Integer = If(hostAndPort.Length > 1, CInt(hostAndPort(1)), If(server.Port > 0, server.Port, 587))
             Using client As New SmtpClient
-                client.Connect(hostAndPort(0), If(hostAndPort.Length > 1, CInt(hostAndPort(1)), 587), SecureSocketOptions.Auto)
+                client.Connect(hostAndPort(0), port, SecureSocketOptions.Auto)
                 ' Servers without a username take mail unauthenticated.
                 If Not String.IsNullOrWhiteSpace(server.Username) Then client.Authenticate(server.Username, server.Password)
                 client.Send(message)

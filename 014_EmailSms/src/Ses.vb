@@ -9,7 +9,7 @@ Imports System.Text
 Imports Newtonsoft.Json
 
 Public Class Ses
-    Private Shared ReadOnly UrlRoot As String = If(Configuration.ConfigurationManager.AppSettings("SesUrlRoot"), "https://service.example")
+    Private Shared ReadOnly UrlRoot As String = If(System.Configuration.ConfigurationManager.AppSettings("SesUrlRoot"), "https://service.example")
     Private Shared ReadOnly UrlGetList As String = $"{UrlRoot}/ses/{{0}}"
     Private Shared ReadOnly UrlDeleteItem As String = $"{UrlRoot}/ses/{{0}}/{{1}}"
 

@@ -22,6 +22,8 @@ Public Class BrevoService
     ''' </summary>
     Private Shared _isIxmenexAttributesSet = False
 
+    Private Shared ReadOnly ApiRoot As String = If(System.Configuration.ConfigurationManager.AppSettings("BrevoApiRoot"), "https://api.brevo.com/v3")
+
     Public Sub New(crm As Crm)
         Try
             _crmId = crm.CrmID
@@ -154,15 +156,20 @@ Public Class BrevoService
 
         Dim states As New List(Of IxmenexStates) From {IxmenexStates.ACTIVE, IxmenexStates.INACTIVE}
         Dim allContacts As New List(Of BrevoContact)
-        ' Offset stays 0, so each state costs exactly one request of up to batchSize contacts.
+        ' Each state is read in pages of batchSize contacts until its count is reached.
         states.ForEach(
             Sub(ss)
                 ' Only contacts whose IXMENEX value is 1 or 2 come back; contacts without that
                 ' attribute are never read here.
                 Dim filter = Uri.EscapeDataString($"equals(IXMENEX,{CInt(ss)})")
-                Dim url = $"https://api.brevo.com/v3/contacts?limit={batchSize}&offset={offset}&modifiedSince={dt}&filter={filter}"
-                Dim res = GetObject(Of BrevoListContactsRes)(url)
-                allContacts.AddRange(res.contacts)
+                Dim res As BrevoListContactsRes
+                offset = 0
+                Do
+                    Dim url = $"{ApiRoot}/contacts?limit={batchSize}&offset={offset}&modifiedSince={dt}&filter={filter}"
+                    res = GetObject(Of BrevoListContactsRes)(url)
+                    allContacts.AddRange(res.contacts)
+                    offset += batchSize
+                Loop While offset < res.count
             End Sub)
 
         Dim contacts = allContacts.Select(
@@ -279,7 +286,7 @@ Public Class BrevoService
     End Sub
 
     Private Sub PostAttribute(category As String, name As String, json As String)
-        Dim url = $"https://api.brevo.com/v3/contacts/attributes/{category}/{name}"
+        Dim url = $"{ApiRoot}/contacts/attributes/{category}/{name}"
         Http.PostToJson(json,
                         url,
                         GetApiHeader,
@@ -287,7 +294,7 @@ Public Class BrevoService
     End Sub
 
     Private Function GetAttributes() As List(Of GetAttributesRes.Attributes1)
-        Dim url = "https://api.brevo.com/v3/contacts/attributes"
+        Dim url = $"{ApiRoot}/contacts/attributes"
         Dim res = GetObject(Of GetAttributesRes)(url)
         Return res.attributes
     End Function
@@ -518,7 +525,7 @@ Public Class BrevoService
     End Sub
 
     Private Function BrevoPostContact(bc As BrevoContact) As String
-        Dim url = $"https://api.brevo.com/v3/contacts"
+        Dim url = $"{ApiRoot}/contacts"
         Dim res = Http.PostToObject(Of BrevoContactRes)(url,
                                                         bc,
                                                         GetApiHeader,
@@ -527,17 +534,17 @@ Public Class BrevoService
     End Function
 
     Private Sub BrevoUpdateContact(bc As BrevoContact)
-        Dim url = $"https://api.brevo.com/v3/contacts/{bc.id}"
+        Dim url = $"{ApiRoot}/contacts/{bc.id}"
         Http.PostToJson(bc, url, GetApiHeader, Http.PostTypes.Put)
     End Sub
 
     Private Sub BrevoDeleteContact(id As String)
-        Dim url = $"https://api.brevo.com/v3/contacts/{id}"
+        Dim url = $"{ApiRoot}/contacts/{id}"
         Http.Delete(url, GetApiHeader)
     End Sub
 
     Private Function BrevoGetContact(emailOrId As String) As BrevoContact
-        Dim url = $"https://api.brevo.com/v3/contacts/{Uri.EscapeDataString(emailOrId)}"
+        Dim url = $"{ApiRoot}/contacts/{Uri.EscapeDataString(emailOrId)}"
         Dim bc = GetObject(Of BrevoContact)(url)
         Return bc
     End Function
@@ -556,7 +563,7 @@ Public Class BrevoService
 
     Public Function GetLists() As List(Of ListItem) Implements ICrm.GetLists
         ' Only the first 50 lists are requested.
-        Dim url = "https://api.brevo.com/v3/contacts/lists?limit=50"
+        Dim url = $"{ApiRoot}/contacts/lists?limit=50"
         Dim res = GetObject(Of GetListsRes)(url)
 
         Dim items = res.lists.Select(

@@ -93,7 +93,7 @@ namespace PubnubApi
                         Notify(l => l.OnMessage(this, result));
                     }
                 }
-                catch (Exception ex)
+                catch (Exception ex) when (!(ex is ThreadAbortException))
                 {
                     if (!hadError)
                     {

@@ -117,7 +117,7 @@ sealed class Engine : IDisposable
             case DeclareVariableStatement d:
                 foreach (var v in d.Declarations)
                 {
-                    _vars[v.VariableName.Value.ToLowerInvariant()] = v.DataType;
+                    Declare(v);
                     Sql($"SET @{v.VariableName.Value.TrimStart('@')} = {(v.Value != null ? tr.E(v.Value) : "NULL")}");
                 }
                 break;
@@ -287,6 +287,8 @@ sealed class Engine : IDisposable
     }
 
     // ---- type knowledge for the translator ------------------------------------------------------
+
+    public void Declare(DeclareVariableElement v) => _vars[v.VariableName.Value.ToLowerInvariant()] = v.DataType;
 
     public bool IsStringVar(string name)
     {

@@ -155,7 +155,6 @@ sealed class Session : IOutput
         _e.FmtOnly = _e.Browse = false;
         try { _e.RunBatch(text); return true; }
         catch (TsqlException ex) { _w.Error(ex.Number, ex.Class, ex.Message); }
-        catch (MySqlException ex) { var te = Errors.Map(ex); _w.Error(te.Number, te.Class, te.Message); }
         catch (Exception ex) { _w.Error(50000, 16, ex.Message); }
         finally { _e.FmtOnly = _e.Browse = false; }
         return false;
@@ -188,7 +187,14 @@ sealed class Session : IOutput
 
     // ---- IOutput --------------------------------------------------------------------------------
 
-    public void Results(ResultSet rs, bool browse) { rs.WriteMeta(_w, browse); rs.WriteRows(_w); }
+    public void Results(ResultSet rs, bool browse)
+    {
+        // Whole result sets only: a value that fails to encode must not leave half a row in the reply.
+        var tw = new TokenWriter();
+        rs.WriteMeta(tw, browse);
+        rs.WriteRows(tw);
+        _w.Raw(tw.Ms.ToArray());
+    }
     public void Done(int curCmd, long count, bool hasCount) => _w.Done(_doneToken, 0x01 | (hasCount ? 0x10 : 0), curCmd, count);
     public void Env(byte type, byte[] newValue, byte[] oldValue) => _w.EnvChangeBytes(type, newValue, oldValue);
 

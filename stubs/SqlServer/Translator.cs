@@ -45,6 +45,7 @@ sealed class Translator : TSqlFragmentVisitor
     public override void Visit(TryCastCall node) => Mark(node);
     public override void Visit(QuerySpecification node) => Mark(node);
     public override void Visit(IIfCall node) => Mark(node);
+    public override void Visit(DeclareVariableElement node) => _e.Declare(node);
     public override void Visit(TableHint node) { for (int i = node.FirstTokenIndex; i <= node.LastTokenIndex; i++) _skip.Add(i); }
     public override void Visit(NamedTableReference node)
     {
@@ -322,7 +323,7 @@ sealed class Translator : TSqlFragmentVisitor
 
     static string DatePart(ScalarExpression e)
     {
-        var s = (e is ColumnReferenceExpression c ? c.MultiPartIdentifier.Identifiers[^1].Value : e is StringLiteral l ? l.Value : "dd").ToLowerInvariant();
+        var s = (e is IdentifierLiteral i ? i.Value : e is ColumnReferenceExpression c ? c.MultiPartIdentifier.Identifiers[^1].Value : e is StringLiteral l ? l.Value : "dd").ToLowerInvariant();
         return s switch
         {
             "year" or "yy" or "yyyy" => "yy", "quarter" or "qq" or "q" => "qq", "month" or "mm" or "m" => "mm",
@@ -492,7 +493,12 @@ sealed class Translator : TSqlFragmentVisitor
     public string CreateTable(CreateTableStatement c)
     {
         var parts = new List<string>();
-        foreach (var col in c.Definition.ColumnDefinitions) parts.Add(ColumnDef(col, parts, false));
+        var extras = new List<string>();
+        foreach (var col in c.Definition.ColumnDefinitions) parts.Add(ColumnDef(col, extras, false));
+        // An identity column needs a key in MariaDB; a table-level key on it already is one.
+        foreach (var k in c.Definition.TableConstraints.OfType<UniqueConstraintDefinition>())
+            foreach (var kc in k.Columns) extras.Remove($"KEY ({E(kc.Column)})");
+        parts.AddRange(extras);
         foreach (var k in c.Definition.TableConstraints) { var s = TableConstraint(k, false); if (s != null) parts.Add(s); }
         foreach (var ix in c.Definition.Indexes)
             parts.Add($"{(ix.Unique ? "UNIQUE " : "")}KEY {Q(ix.Name.Value)} ({string.Join(", ", ix.Columns.Select(IndexColumn))})");
@@ -558,7 +564,9 @@ sealed class Translator : TSqlFragmentVisitor
     public string AlterAdd(AlterTableAddTableElementStatement a)
     {
         var parts = new List<string>();
-        foreach (var col in a.Definition.ColumnDefinitions) parts.Insert(0, "ADD COLUMN " + ColumnDef(col, parts, true));
+        var extras = new List<string>();
+        foreach (var col in a.Definition.ColumnDefinitions) parts.Add("ADD COLUMN " + ColumnDef(col, extras, true));
+        parts.AddRange(extras);
         foreach (var k in a.Definition.TableConstraints) { var s = TableConstraint(k, true); if (s != null) parts.Add(s); }
         foreach (var ix in a.Definition.Indexes)
             parts.Add($"ADD {(ix.Unique ? "UNIQUE " : "")}KEY {Q(ix.Name.Value)} ({string.Join(", ", ix.Columns.Select(IndexColumn))})");

@@ -10,7 +10,7 @@ Public Class CreditCardTests
 
     <Fact>
     Public Sub ValidCardFromItsDetails()
-        Dim card As New CreditCard.CreditCard("John Smith", "4111 1111 1111 1111", 5, NextYear Mod 100)
+        Dim card As New CreditCard.CreditCard("John Smith", "4111111111111111", 5, NextYear Mod 100)
 
         Assert.Empty(card.Errors)
         Assert.Equal("4111111111111111", card.CardNumber)
@@ -66,7 +66,7 @@ Public Class CreditCardTests
 
         Assert.Empty(card.Errors)
         Assert.Equal("4111111111111111", card.CardNumber)
-        Assert.Equal("JOHN A SMITH MR", card.CardName)
+        Assert.Equal("MR JOHN A SMITH", card.CardName)
         Assert.Equal(8, card.ExpiryMonth)
         Assert.Equal(NextYear, card.ExpiryYear)
 

@@ -18,6 +18,9 @@ Public NotInheritable Class TestConfig
     Private Shared Function Install() As Boolean
         Dim path = GetType(TestConfig).Assembly.Location & ".config"
         If String.Equals(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile, path, StringComparison.OrdinalIgnoreCase) Then Return True
+        ' Mono's System.Web puts its own configuration system in place the first time it encodes text,
+        ' so that happens first, and this one goes in after it.
+        System.Web.HttpUtility.UrlEncode("a b")
         Dim cfg = ConfigurationManager.OpenMappedExeConfiguration(New ExeConfigurationFileMap With {.ExeConfigFilename = path}, ConfigurationUserLevel.None)
         Dim field = GetType(ConfigurationManager).GetField("configSystem", BindingFlags.Static Or BindingFlags.NonPublic)
         field.SetValue(Nothing, New FileConfigSystem(cfg))

@@ -5,8 +5,8 @@ Each secret key (Authorization: Bearer sk_...) is one account with its own custo
 payment intents, charges, refunds, balance transactions, payouts and webhook endpoints; a publishable key (pk_)
 may only create tokens. Approve/decline rule: a card whose number ends in an odd digit is declined
 (HTTP 402, card_error / card_declined; the failed charge is kept), any other card is charged. A succeeded charge
-adds a balance transaction (fee 1.75% + 30); a refund adds a negative one; a payout takes every balance
-transaction not yet paid out. Lists are newest first and page with limit (1-100), starting_after, ending_before
+adds a balance transaction (fee 1.75% + 30); a refund adds a negative one; a payout (at most the balance, the
+sum of all balance transactions) pays out every balance transaction not yet paid out. Lists are newest first and page with limit (1-100), starting_after, ending_before
 and created[lt|lte|gt|gte]; customers/search takes name:'..' AND email:'..' AND metadata['k']:'..'.
 """
 import itertools, json, re, threading, time
@@ -171,8 +171,7 @@ def api(req, path):
     if kind == 'balance':
         avail = {}
         for bt in acct.get('balance_transactions', {}).values():
-            if bt['payout'] is None and bt['type'] != 'payout':
-                avail[bt['currency']] = avail.get(bt['currency'], 0) + bt['net']
+            avail[bt['currency']] = avail.get(bt['currency'], 0) + bt['net']
         return reply(200, {'object': 'balance', 'livemode': '_live_' in key, 'pending': [],
                            'available': [{'amount': a, 'currency': c} for c, a in avail.items()]})
 
@@ -244,9 +243,9 @@ def api(req, path):
     if kind == 'payouts':
         if m == 'POST' and not rest:
             currency = (f.get('currency') or 'aud').lower()
-            unpaid = [bt for bt in acct.get('balance_transactions', {}).values()
-                      if bt['payout'] is None and bt['type'] != 'payout' and bt['currency'] == currency]
-            available = sum(bt['net'] for bt in unpaid)
+            bts = [bt for bt in acct.get('balance_transactions', {}).values() if bt['currency'] == currency]
+            unpaid = [bt for bt in bts if bt['payout'] is None and bt['type'] != 'payout']
+            available = sum(bt['net'] for bt in bts)
             amount = int(f.get('amount') or 0)
             if amount <= 0 or amount > available:
                 raise StripeError(400, 'invalid_request_error',

@@ -1,0 +1,51 @@
+Imports System.Collections.Concurrent
+Imports System.Configuration
+Imports System.IO
+Imports MqttSl
+Imports Xunit
+
+''' <summary>
+''' MqttSl: the WebSocket MQTT client against the local mosquitto (wss): a QoS 1 publish that comes
+''' back on its own subscription, and the same after the broker restarts under it.
+''' </summary>
+Public Class MqttTests
+
+    <Fact>
+    Public Sub PublishesQos1ReceivesItsOwnMessageAndReconnectsAfterABrokerRestart()
+        TestConfig.Use()
+        Dim topic = $"tests/{Guid.NewGuid()}"
+        Dim received As New BlockingCollection(Of String)
+        Dim connected As New BlockingCollection(Of Boolean)
+        Using client As New MqttWsClient(ConfigurationManager.AppSettings("MqttEndpoint"), $"tests-{Guid.NewGuid():N}", "tests", "tests")
+            AddHandler client.MessageReceived, Sub(t, m) If t = topic Then received.Add(m)
+            AddHandler client.Connected, Sub() connected.Add(True)
+            client.ConnectAsync().GetAwaiter().GetResult()
+            client.SubscribeAsync(topic).GetAwaiter().GetResult()
+
+            client.PublishAsync(topic, "before restart").GetAwaiter().GetResult()   ' returns once the broker's PUBACK is in
+            Dim payload As String = Nothing
+            Assert.True(received.TryTake(payload, TimeSpan.FromSeconds(10)))
+            Assert.Equal("before restart", payload)
+
+            Assert.True(connected.TryTake(Nothing, 0))
+            RestartBroker()
+            Assert.True(connected.TryTake(Nothing, TimeSpan.FromSeconds(40)), "no reconnect after the broker restarted")
+            Assert.True(client.IsConnected)
+
+            client.QueuePublish(topic, "after restart")
+            Assert.True(received.TryTake(payload, TimeSpan.FromSeconds(15)))
+            Assert.Equal("after restart", payload)
+        End Using
+    End Sub
+
+    Private Shared Sub RestartBroker()
+        Dim dir = New DirectoryInfo(Path.GetDirectoryName(GetType(MqttTests).Assembly.Location))
+        While Not File.Exists(Path.Combine(dir.FullName, "scripts", "services.sh"))
+            dir = dir.Parent
+        End While
+        Using p = Process.Start(New ProcessStartInfo("bash", $"""{Path.Combine(dir.FullName, "scripts", "services.sh")}"" restart-mqtt") With {.UseShellExecute = False})
+            p.WaitForExit()
+            Assert.Equal(0, p.ExitCode)
+        End Using
+    End Sub
+End Class
