@@ -152,8 +152,8 @@ Public Class ClsRenvodex
                 Dim settingsTable = dt.Rows.Item(0)
 
                 With result
-                    .ClientId = CleanInteger(settingsTable("RenvodexClientId"))
-                    .AccountId = CleanInteger(settingsTable("RenvodexAccountId"))
+                    .ClientId = clsMiscClasses.CleanInteger(settingsTable("RenvodexClientId"))
+                    .AccountId = clsMiscClasses.CleanInteger(settingsTable("RenvodexAccountId"))
                     .Password = CleanString(settingsTable("RenvodexPassword"))
                     .LastCheckDate = CleanDate(settingsTable("RenvodexLastCheckDate"))
                 End With
@@ -175,7 +175,7 @@ Public Class ClsRenvodex
         testCommand.Parameters.AddWithValue("@tid", payment.TransactionId)
         conn.Open()
         ' Duplicates are detected by TransactionID alone.
-        Dim count = CleanInteger(testCommand.ExecuteScalar)
+        Dim count = clsMiscClasses.CleanInteger(testCommand.ExecuteScalar)
         conn.Close()
         Return count = 0
     End Function

@@ -140,7 +140,7 @@ Public Class StripeResponseMonitor
         stripeConfig.SetCard(pm)
     End Sub
 
-    Private Function PayLedgers(metadata As GetSessionReq.MetadataClass, amountRaw As Nullable(Of Long), piPm As PaymentMethod.PiPm) As AllocatePayment.Res
+    Private Function PayLedgers(metadata As GetSessionReq.MetadataClass, amountRaw As Nullable(Of Long), piPm As StripeSl.PaymentMethod.PiPm) As AllocatePayment.Res
         'Pay ledgers
         Dim paymentPrefix = If(metadata.Source = "Checkout", Models.SystemSettings.PaymentPrefixes.AlphaPayCheckout, Models.SystemSettings.PaymentPrefixes.AlphaPayFullScreen)
 

@@ -12,8 +12,8 @@ Public Class Updater
     Private ReadOnly _slInstallPath As String = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.ProgramFiles, "Ixmenex")
     Private Const CheckIntervalHours As Single = 4
 
-    Private ReadOnly _ztVersionUri As New Uri("https://ixmenex.org/install/ZTVersion.txt")
-    Private ReadOnly _ztUpdateUri As New Uri("https://ixmenex.org/install/ZTSetup.msi")
+    Private ReadOnly _ztVersionUri As New Uri(If(System.Configuration.ConfigurationManager.AppSettings("ZtVersionUri"), "https://ixmenex.org/install/ZTVersion.txt"))
+    Private ReadOnly _ztUpdateUri As New Uri(If(System.Configuration.ConfigurationManager.AppSettings("ZtUpdateUri"), "https://ixmenex.org/install/ZTSetup.msi"))
 
     Private ReadOnly _timer As AsyncTimer
 

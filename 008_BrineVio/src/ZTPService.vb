@@ -500,7 +500,7 @@ Public Class ZTPService
             Dim date2 = ToSqlQueryDate(MyDateAndTime.GetServerTime)
             .Add($"(ZtNextRetryAt <= {date2} OR ZtNextRetryAt = '1900-01-01')")
         End With
-        Dim res = NeedsToPay.GetOneWithStatus(NeedsToPay.Statuses.Pending, NeedsToPay.Statuses.Processing, where.GetWhereClause, OrderBy:="Date")
+        Dim res = NeedsToPay.GetOneWithStatus(NeedsToPay.Statuses.Pending, NeedsToPay.Statuses.Processing, where.GetWhereClause(True), OrderBy:="Date")
         Return res
     End Function
 

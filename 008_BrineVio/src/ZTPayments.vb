@@ -393,7 +393,7 @@ Public Class ZTPayments
             For Each [stop] In stops
                 [stop].Delete()
             Next
-            modLocalSettings.SendUdp(Udp.SlEventTypes.Arrival)
+            modLocalSettings.SendUdp(Udp.SlEventTypes.Arrivals)
         Catch ex As Exception
             modLocalSettings.ErrorSender.SendError("ZTPayments - RemoveZtStops", ex)
         End Try
@@ -606,7 +606,7 @@ Public Class ZTPayments
     Friend Shared Sub CreateDepartureStop(patientId As Guid, Optional message As String = "VelbeDex transfer failed")
         Arrival.CreateDepartureStop(patientId, message)
         ' Send UDP to patient departure notifying of ZT failure
-        modLocalSettings.SendUdp(Udp.SlEventTypes.Arrival)
+        modLocalSettings.SendUdp(Udp.SlEventTypes.Arrivals)
     End Sub
 
     ''' <summary>
@@ -614,7 +614,7 @@ Public Class ZTPayments
     ''' problems joined by "; ", the ledger is still created, and notices are sent. Returns an empty
     ''' Guid (Nothing) if the insert throws.
     ''' </summary>
-    Public Function AddSpztToNeedToPay(spzt As Spzt, source As String) As Guid
+    Public Function AddSpztToNeedToPay(spzt As Spzt, Optional source As String = "Scheduled Payment") As Guid
 
         Dim emailType As ZtEmailType
         Dim cc As New CreditCard.CreditCard(spzt.PCPID, spzt.PatientID)
@@ -669,7 +669,7 @@ Public Class ZTPayments
                 Try 'Stripe Validate
                     Dim config As New StripeSl.Config(pcp.PatientID, pcp.ZTPaymentAccount)
                     Dim configValidationResult = config.CurrentStripeConfig.Validate(False)
-                    If configValidationResult.Status = StripeSl.StripeConfig.Validation.Statuses.Bad Then
+                    If configValidationResult.Status = StripeSl.StripeConfig.Validation.Statuses.Failed Then
                         preValidationIssues = configValidationResult.Errors
                     ElseIf config.CurrentPatientStripeConfig.Settings.Card Is Nothing Then
                         preValidationIssues.Add("No credit card has been saved with stripe.")

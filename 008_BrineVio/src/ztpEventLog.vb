@@ -38,7 +38,7 @@ Public Class ztpEventLog
     ''' </summary>
     ''' <param name="subject">The error location</param>
     ''' <param name="ex">The exception that has been thrown</param>
-    Public Shared Sub LogAndReportException(subject As String, ex As Exception, Optional additionalInfo() As String = Nothing)
+    Public Shared Sub LogAndReportException(subject As String, ex As Exception, ParamArray additionalInfo() As String)
         ' The event log gets only ex.Message, without the subject. Both logs are written before
         ' the email is attempted.
         WriteToEvent(ex.Message, "VelbeDex", EventLogEntryType.Error, "VelbeDex", 1000, 12)

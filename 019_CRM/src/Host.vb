@@ -32,8 +32,8 @@ Public Class Host
 
     Public Sub Start()
         Try
-            For Each crm In ObjectCrud(Of CrmInterfaces.Crm).GetList()
-                Dim manager As New Manager(crm.CrmID)
+            For Each account In ObjectCrud(Of CrmInterfaces.Crm).GetList()
+                Dim manager As New Manager(account.CrmID)
                 ' A CRM that cannot be reached now is left out; the Manager has already logged why.
                 If manager.InitializationException Is Nothing Then _managers.Add(manager)
             Next

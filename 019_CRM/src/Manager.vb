@@ -153,7 +153,7 @@ ORDER BY DateCreated"
     End Sub
 
     Private Function GetNextLocalContact() As Contact
-        Dim crmPatient = ObjectCrud(Of CrmPatient).GetOne("Changed = 1", "DateChanged")
+        Dim crmPatient = ObjectCrud(Of CrmPatient).GetOne($"Changed = 1 AND CrmId = '{CrmId}'", "DateChanged")
         Dim result = If(crmPatient Is Nothing, Nothing, New Contact(crmPatient))
         Return result
     End Function

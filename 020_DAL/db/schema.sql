@@ -190,6 +190,20 @@ CREATE TABLE [Days] (
 )
 GO
 
+CREATE TABLE [Dictionaries] (
+    [DictionaryID] uniqueidentifier NOT NULL PRIMARY KEY,
+    [Name] nvarchar(255) NULL
+)
+GO
+
+CREATE TABLE [DictionaryItems] (
+    [DictionaryItemID] uniqueidentifier NOT NULL PRIMARY KEY,
+    [DictionaryID] uniqueidentifier NOT NULL,
+    [ShortString] nvarchar(50) NULL,
+    [LongString] nvarchar(max) NULL
+)
+GO
+
 CREATE TABLE [DocumentTemplates] (
     [DocumentTemplateID] uniqueidentifier NOT NULL PRIMARY KEY,
     [Admin] bit NULL DEFAULT (0),

@@ -33,8 +33,8 @@ namespace Rendavio
         private static string GetUri(bool testMode)
         {
             return testMode
-                ? "http://172.16.1.22:3000"
-                : "https://app.rendavio.example";
+                ? System.Configuration.ConfigurationManager.AppSettings["RendavioTestUrl"] ?? "http://172.16.1.22:3000"
+                : System.Configuration.ConfigurationManager.AppSettings["RendavioUrl"] ?? "https://app.rendavio.example";
         }
 
         public static void OpenClientRecord(string clientId, bool testMode = false)

@@ -12,6 +12,9 @@ Imports DAL.Models
 Module Program
     Sub Main(args As String())
         Dim started = Now
+        ' As the program starts: the database connection and the practice's event bus.
+        SqlUsers.Connection.InitializeMasterConnection()
+        Udp.SlEvents.InitSlEventsSrvc()
         Dim csvFolder = If(args.Length > 0, args(0), IO.Path.GetTempPath())
 
         ' A doctor, a family with one patient, a second family, and the bank account whose EFTPOS
@@ -43,6 +46,9 @@ Module Program
         Dim paid = New AllocatePayment With {.Patient = patient, .Ledgers = New List(Of Ledger) From {prepay}, .Amount = 200,
             .BankAccountId = bank.BankAccountID, .PaymentPrefix = SystemSettings.PaymentPrefixes.EFT, .Source = "Example"}.Allocate()
         Console.WriteLine($"Payment {paid.Payment.Amount:0.00} by EFTPOS recorded as {LedgerPaymentJunction.GetListByPaymentId(paid.Payment.PaymentID).Single().PaymentNo}")
+        PatientAccount.UpdateLedgers(New List(Of Guid) From {prepay.LedgerID})
+        prepay = New Ledger(prepay.LedgerID)
+        Console.WriteLine($"Pre-payment ledger recomputed: total {prepay.Total:0.00}, paid {prepay.PaidAmount:0.00}, settled {prepay.Paid}")
         Dim calc As New ProductCalculations()
         For Each fee In {110D, 55D}
             Dim item = calc.GetProductFromId(service.ProductID, fee:=fee)

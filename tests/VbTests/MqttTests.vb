@@ -5,8 +5,8 @@ Imports MqttSl
 Imports Xunit
 
 ''' <summary>
-''' MqttSl: the WebSocket MQTT client against the local mosquitto (wss): a QoS 1 publish that comes
-''' back on its own subscription, and the same after the broker restarts under it.
+''' MqttSl against the local mosquitto (wss): the client's QoS 1 publish that comes back on its own
+''' subscription, also after the broker restarts under it; and a typed subscription to the practice topic.
 ''' </summary>
 Public Class MqttTests
 
@@ -36,6 +36,36 @@ Public Class MqttTests
             Assert.True(received.TryTake(payload, TimeSpan.FromSeconds(15)))
             Assert.Equal("after restart", payload)
         End Using
+    End Sub
+
+    Public Class Ping
+        Public Property Text As String
+    End Class
+
+    <Fact>
+    Public Sub SubscriptionReceivesAPublishedPayloadAndIgnoresAMalformedOne()
+        TestConfig.Use()
+        Dim subscription As New Subscription(Of Ping)
+        Dim received As New BlockingCollection(Of Ping)
+        AddHandler subscription.MessageReceived, Sub(m) received.Add(m)
+        subscription.Init()
+        Dim publisher As New Publish(Of Ping)
+        Dim first = $"first {Guid.NewGuid()}"
+        Dim second = $"second {Guid.NewGuid()}"
+
+        publisher.Send(New Ping With {.Text = first})
+        Using raw As New MqttWsClient(ConfigurationManager.AppSettings("MqttEndpoint"), $"tests-{Guid.NewGuid():N}", "tests", "tests")
+            raw.ConnectAsync().GetAwaiter().GetResult()
+            raw.PublishAsync(ConfigurationManager.AppSettings("MqttPracticeTopic"), "{not a payload").GetAwaiter().GetResult()
+        End Using
+        publisher.Send(New Ping With {.Text = second})
+
+        Dim p As Ping = Nothing
+        Assert.True(received.TryTake(p, TimeSpan.FromSeconds(15)))
+        Assert.Equal(first, p.Text)
+        Assert.True(received.TryTake(p, TimeSpan.FromSeconds(15)))
+        Assert.Equal(second, p.Text)
+        subscription.Dispose()
     End Sub
 
     Private Shared Sub RestartBroker()

@@ -1,4 +1,7 @@
+Imports System.Configuration
 Imports System.Reflection
+Imports Accounts.Reconcile
+Imports Newtonsoft.Json.Linq
 Imports Xunit
 
 ''' <summary>
@@ -7,6 +10,12 @@ Imports Xunit
 Public Class XeroTests
     ' RateLimit is XeroSl's Friend module; its list of earlier calls is filled here to stand for calls
     ' made a while ago, so that a rule can be met without waiting a minute or a day.
+    Private Shared ReadOnly XeroBase As String = ConfigurationManager.AppSettings("XeroBaseUrl")
+
+    Public Sub New()
+        TestConfig.Use()
+    End Sub
+
     Private Shared ReadOnly RateLimitType As Type = GetType(XeroSl.Auth).Assembly.GetType("XeroSl.RateLimit")
 
     Private Shared Function CallItems() As IList
@@ -51,5 +60,43 @@ Public Class XeroTests
         Assert.True(SecondsForOneCall(token, 4999, almostADay) < 0.5)
         Dim waited = SecondsForOneCall(token, 5000, almostADay)
         Assert.InRange(waited, 1.2, 3)
+    End Sub
+    Private Shared Function HeldByStandIn(token As String, resource As String) As JArray
+        Using wc As New Net.WebClient()
+            wc.Headers.Add("Authorization", $"Bearer {token}")
+            Return CType(JObject.Parse(wc.DownloadString($"{XeroBase}/api.xro/2.0/{resource}"))(resource), JArray)
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub ToXero_PostsSalesAndFeesAsOneTransactionAndThePayoutAsATransfer()
+        Dim clientId = $"clinic-{Guid.NewGuid()}"
+        Dim settings As New DAL.Models.ReconcileSetting With {
+            .XeroClientId = clientId, .XeroClientSecret = "secret",
+            .TempAccountNameXeroId = Guid.NewGuid(), .DestAccountNameXeroId = Guid.NewGuid(),
+            .SalesCode = "200 - Sales", .BankFeesCode = "404 - Bank Fees", .PracticeContactName = "Example Clinic"}
+        Dim lines As New List(Of ReportData.ReportLine) From {
+            New ReportData.ReportLine With {.Date = #2024-03-04 23:00#, .Description = "Transfer from Clearing to Cheque", .Amount = -107.8D, .ArrivalDate = #2024-03-06#},
+            New ReportData.ReportLine With {.Date = #2024-03-04 10:00#, .Description = "Service, GST-included", .Amount = 110, .Gst = 10},
+            New ReportData.ReportLine With {.Date = #2024-03-04 11:00#, .Description = "Bank Fee, GST-included", .Amount = -2.2D, .Gst = -0.2D}}
+
+        Dim poster As New ToXero()
+        poster.SubmitReport(New ToXero.ToXeroReq With {.Settings = settings, .ReportLines = lines})
+
+        Dim token = XeroSl.Auth.GetToken(clientId, "secret")
+        Dim tx = Assert.Single(HeldByStandIn(token, "BankTransactions"))
+        Assert.Equal("RECEIVE", tx("Type").ToString())
+        Assert.Equal(settings.TempAccountNameXeroId.ToString(), tx("BankAccount")("AccountID").ToString())
+        Assert.Equal({"200", "404"}, tx("LineItems").Select(Function(li) li("AccountCode").ToString()))
+        Assert.Equal(107.8D, CDec(tx("Total")))
+        Dim contact = Assert.Single(HeldByStandIn(token, "Contacts"))
+        Assert.Equal("Example Clinic", contact("Name").ToString())
+        Assert.Equal(contact("ContactID").ToString(), tx("Contact")("ContactID").ToString())
+
+        Dim transfer = Assert.Single(HeldByStandIn(token, "BankTransfers"))
+        Assert.Equal(settings.TempAccountNameXeroId.ToString(), transfer("FromBankAccount")("AccountID").ToString())
+        Assert.Equal(settings.DestAccountNameXeroId.ToString(), transfer("ToBankAccount")("AccountID").ToString())
+        Assert.Equal(107.8D, CDec(transfer("Amount")))
+        Assert.Equal(#2024-03-06#, CDate(transfer("Date")))
     End Sub
 End Class

@@ -12,13 +12,13 @@ Public Class ClsStripe
     Implements PaymentProviders.IPaymentProvider
 
 #Region "Parameter Properties"
-    Public Property PatientId As Guid
-    Public Property BankAccountId As Guid
+    Public Property PatientId As Guid Implements IPaymentProvider.PatientId
+    Public Property BankAccountId As Guid Implements IPaymentProvider.BankAccountId
     Public Property Amount As Decimal Implements IPaymentProvider.Amount
     Public Property OrderNumber As String Implements IPaymentProvider.OrderNumber
     Public Property CustReference As String Implements IPaymentProvider.CustReference
-    Public Property CcNumber As String
-    Public Property Cvn As String
+    Public Property CcNumber As String Implements IPaymentProvider.CcNumber
+    Public Property Cvn As String Implements IPaymentProvider.Cvn
     Public Property ExpiryMonth As String Implements IPaymentProvider.ExpiryMonth
     Public Property ExpiryYear As String Implements IPaymentProvider.ExpiryYear
 #End Region
@@ -164,7 +164,7 @@ Public Class ClsStripe
                     ZtMessageTypes.ZtError,
                     "", "")
 
-        ztpEventLog.WriteToFileLog(ex.ToString, Nothing)
+        ztpEventLog.WriteToFileLog(ex.ToString)
 
         ' Errors which we don't need to alert ZT about (Yet)
         Dim knownErrors = {

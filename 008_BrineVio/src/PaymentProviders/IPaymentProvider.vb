@@ -8,6 +8,10 @@ Public Interface IPaymentProvider
     Property CustReference() As String
     Property ExpiryMonth() As String
     Property ExpiryYear() As String
+    Property BankAccountId() As Guid
+    Property PatientId() As Guid
+    Property CcNumber() As String
+    Property Cvn() As String
 
     Function Initialise(p1 As String, p2 As String) As Boolean
     Function ProcessPayment() As GatewayResponse

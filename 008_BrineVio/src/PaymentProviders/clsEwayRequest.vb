@@ -5,15 +5,15 @@ Public Class clsEwayRequest
     Implements IPaymentProvider
 
     Private ReadOnly _eWayApi As New eWayTokenAPI.Token(conSLDBConnectionString)
-    Public Property PatientId As Guid
+    Public Property PatientId As Guid Implements IPaymentProvider.PatientId
     Public Property Amount As Decimal Implements IPaymentProvider.Amount
     Public Property OrderNumber As String Implements IPaymentProvider.OrderNumber
     Public Property CustReference As String Implements IPaymentProvider.CustReference
-    Public Property CcNumber As String
-    Public Property Cvn As String
+    Public Property CcNumber As String Implements IPaymentProvider.CcNumber
+    Public Property Cvn As String Implements IPaymentProvider.Cvn
     Public Property ExpiryMonth As String Implements IPaymentProvider.ExpiryMonth
     Public Property ExpiryYear As String Implements IPaymentProvider.ExpiryYear
-    Public Property BankAccountId As Guid
+    Public Property BankAccountId As Guid Implements IPaymentProvider.BankAccountId
 
     ''' <summary>
     ''' Only the bank account is set here. PatientId, Amount and OrderNumber must be set before
@@ -53,7 +53,7 @@ Public Class clsEwayRequest
         Catch ex As Exception
             ZTPayments.LogInVelbeDexTrials(Guid.Empty, "Error. clsPayPalRequest.ProcessPayment. Exception: " & ex.ToString, ZtMessageTypes.ZtError, "", "")
 
-            ztpEventLog.WriteToFileLog(ex.ToString, Nothing)
+            ztpEventLog.WriteToFileLog(ex.ToString)
 
             ErrorSender.SendError("clsPayPalRequest - Process Payment", ex, Nothing)
 

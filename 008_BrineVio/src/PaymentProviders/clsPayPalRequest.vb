@@ -26,7 +26,7 @@ Namespace PaymentProviders
         Private _BankAccountID As Guid
         Private _PatientID As Guid
 
-        Public Property BankAccountId As Guid
+        Public Property BankAccountId As Guid Implements IPaymentProvider.BankAccountId
             Get
                 Return _BankAccountID
             End Get
@@ -35,7 +35,7 @@ Namespace PaymentProviders
             End Set
         End Property
 
-        Public Property PatientId As Guid
+        Public Property PatientId As Guid Implements IPaymentProvider.PatientId
             Get
                 Return _PatientID
             End Get
@@ -53,7 +53,7 @@ Namespace PaymentProviders
             End Set
         End Property
 
-        Public Property CcNumber As String
+        Public Property CcNumber As String Implements IPaymentProvider.CcNumber
             Get
                 Return _CCNumber
             End Get
@@ -67,7 +67,7 @@ Namespace PaymentProviders
             End Set
         End Property
 
-        Public Property Cvn As String
+        Public Property Cvn As String Implements IPaymentProvider.Cvn
             Get
                 Return _CVN
             End Get

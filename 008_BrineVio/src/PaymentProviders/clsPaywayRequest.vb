@@ -27,7 +27,7 @@ Namespace PaymentProviders
         Private _bankAccountId As Guid
         Private _patientId As Guid
 
-        Public Property BankAccountId As Guid
+        Public Property BankAccountId As Guid Implements IPaymentProvider.BankAccountId
             Get
                 Return _bankAccountId
             End Get
@@ -36,7 +36,7 @@ Namespace PaymentProviders
             End Set
         End Property
 
-        Public Property PatientId As Guid
+        Public Property PatientId As Guid Implements IPaymentProvider.PatientId
             Get
                 Return _patientId
             End Get
@@ -54,7 +54,7 @@ Namespace PaymentProviders
             End Set
         End Property
 
-        Public Property CcNumber As String
+        Public Property CcNumber As String Implements IPaymentProvider.CcNumber
             Get
                 Return _ccNumber
             End Get
@@ -66,7 +66,7 @@ Namespace PaymentProviders
             End Set
         End Property
 
-        Public Property Cvn As String
+        Public Property Cvn As String Implements IPaymentProvider.Cvn
             Get
                 Return _cvn
             End Get

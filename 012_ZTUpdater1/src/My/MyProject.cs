@@ -11,7 +11,7 @@ namespace ZTUpdater1.My
             {
                 internal static class SpecialDirectories
                 {
-                    internal static string ProgramFiles => Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles);
+                    internal static string ProgramFiles => Microsoft.VisualBasic.FileIO.SpecialDirectories.ProgramFiles;
                 }
             }
         }

@@ -1,0 +1,32 @@
+#!/usr/bin/env bash
+# Starts the service BrineVio (VelbeDexService) the way Windows' service control manager would: the local
+# services first (scripts/services.sh), then BrineVio.exe under mono-service in the foreground, from its bin
+# folder, with the stand-ins of the Windows tools it runs (stubs/windows-tools: cmd.exe, net, msiexec) on the
+# PATH and its event log in Mono's local event log store. Stop it with Ctrl-C or `kill $(cat .run/windows-tools/VelbeDexService.lock)`.
+# Usage: scripts/start-service.sh
+set -u
+ROOT=$(cd "$(dirname "$0")/.." && pwd)
+. "$ROOT/scripts/env.sh"
+bash "$ROOT/scripts/services.sh" start || exit 1
+BIN=$ROOT/008_BrineVio/src/bin/Debug/net48
+UPD=$ROOT/012_ZTUpdater1/src/bin/Debug/net48/ZTUpdater1.exe
+[ -f "$BIN/BrineVio.exe" ] && [ -f "$UPD" ] || { dotnet build "$ROOT/008_BrineVio/src/BrineVio.vbproj" -v q -nologo &&
+  dotnet build "$ROOT/012_ZTUpdater1/src/ZTUpdater1.csproj" -v q -nologo; } >"$ROOT/.run/service-build.log" 2>&1 ||
+  { cat "$ROOT/.run/service-build.log"; exit 1; }
+
+export WINDOWS_TOOLS_STATE=$ROOT/.run/windows-tools
+export MONO_EVENTLOG_TYPE=local:$ROOT/.run/eventlog
+export PATH=$ROOT/stubs/windows-tools:$PATH
+mkdir -p "$WINDOWS_TOOLS_STATE" "$ROOT/.run/eventlog"
+# The installation the updater works on: <ProgramFiles>\Ixmenex\VelbeDex Service holds ZTUpdater1.exe (Mono's
+# ProgramFiles folder is /opt); the service control manager stand-in it uses goes beside both of its places.
+INSTALL=/opt/Ixmenex
+mkdir -p "$INSTALL/VelbeDex Service" && cp "$UPD" "${UPD%/*}/ServiceController.StandIn.dll" "$INSTALL/VelbeDex Service/" &&
+  cp "${UPD%/*}/ServiceController.StandIn.dll" "$INSTALL/" || exit 1
+# net start VelbeDexService (the service's self-restart, the updater) runs this script again.
+echo "$ROOT/scripts/start-service.sh" >"$WINDOWS_TOOLS_STATE/VelbeDexService.start"
+# The service's process is named BrineVio, as on Windows (ZTUpdater1 waits for that process): mono-service runs
+# on a copy of the Mono runtime under that name.
+cmp -s /usr/bin/mono-sgen "$WINDOWS_TOOLS_STATE/BrineVio" || cp /usr/bin/mono-sgen "$WINDOWS_TOOLS_STATE/BrineVio"
+cd "$BIN" && exec "$WINDOWS_TOOLS_STATE/BrineVio" /usr/lib/mono/4.5/mono-service.exe -n:VelbeDexService \
+  -l:"$WINDOWS_TOOLS_STATE/VelbeDexService.lock" BrineVio.exe
