@@ -111,7 +111,7 @@ stop() {
 case "${1:-}" in
   start) start ;;
   restart-web) stop_one web; sleep 0.5; start_bg web python3 "$ROOT/stubs/web/server.py" $WEB_PORT; wait_port $WEB_PORT 20 ;;
-  restart-mqtt) stop_one mosquitto; sleep 0.5; start_mqtt ;;
+  restart-mqtt) stop_one mosquitto; for _ in $(seq 1 50); do up $MQTT_PORT || break; sleep 0.2; done; start_mqtt ;;
   stop) stop ;;
   *) echo "usage: $0 start|stop|restart-web|restart-mqtt" >&2; exit 2 ;;
 esac

@@ -206,11 +206,12 @@ Public Class ZTPayments
                 ProcessResponse(ntp, order, ba, res, doNotAllocate)
                 Exit Sub
 
-            Case PaymentProviders.GatewayResponse.SummaryCodeStatus.PaymentError
+            Case PaymentProviders.GatewayResponse.SummaryCodeStatus.PaymentError, PaymentProviders.GatewayResponse.SummaryCodeStatus.NoPayment
 
-                ' "No matching payment" means the gateway has no record of the old order number. A
-                ' new number is generated and the caller places a fresh order.
-                If If(res.Text, "").IndexOf("No matching payment", StringComparison.OrdinalIgnoreCase) >= 0 Then
+                ' "No matching payment" (or NoPayment, PayPal's NOTPRESENT) means the gateway has no
+                ' record of the old order number. A new number is generated and the caller places a
+                ' fresh order.
+                If res.SummaryCode = PaymentProviders.GatewayResponse.SummaryCodeStatus.NoPayment OrElse If(res.Text, "").IndexOf("No matching payment", StringComparison.OrdinalIgnoreCase) >= 0 Then
                     With order
                         .GenerateOrderNumber()
                         .IsPaid = False

@@ -70,12 +70,14 @@ Public Class DgvSafe
     ''' other exception is reported.
     ''' </summary>
     Private Sub DgvSafe_DataError(sender As Object, e As DataGridViewDataErrorEventArgs) Handles Me.DataError
-        If Not TypeOf e.Exception Is FormatException Then
+        ' Mono passes the converter's ArgumentException, with the FormatException inside it.
+        Dim isFormatError = TypeOf e.Exception Is FormatException OrElse TypeOf e.Exception?.InnerException Is FormatException
+        If Not isFormatError Then
             MyReportError("DataError1", e.Exception)
         End If
 
         Try
-            If TypeOf (e.Exception) Is Global.System.FormatException Then
+            If isFormatError Then
                 RaldaRix.OkoMsg($"Invalid value: {EditingControl.Text}{vbCrLf}{vbCrLf}Reverting to: {CurrentCell.Value}", "Ixmenex", MsgBoxStyle.Exclamation)
                 ' Resets the editor to the cell's committed value. If that value is Nothing, the
                 ' call ends in the Catch below and is reported as DataError2.

@@ -330,8 +330,9 @@ Public Module ImageUtil
         ' Very thin sources can round a derived side down to 0.
         If width < 1 OrElse height < 1 Then Return Nothing
         destBm = New Bitmap(width, height)
-        'Prevent using images internal thumbnail
-        destBm.SetResolution(sourceBm.HorizontalResolution, sourceBm.VerticalResolution)
+        'Prevent using images internal thumbnail. Mono gives a bitmap made in memory a resolution
+        ' of 0, which SetResolution refuses, so such a source leaves the default.
+        If sourceBm.HorizontalResolution > 0 AndAlso sourceBm.VerticalResolution > 0 Then destBm.SetResolution(sourceBm.HorizontalResolution, sourceBm.VerticalResolution)
 
         Using g As Graphics = Graphics.FromImage(destBm)
             With g

@@ -47,7 +47,11 @@ Friend Module MessagingKit
 
     ''' <summary>The messages the SMTP sink received for this address.</summary>
     Friend Function MailTo(address As String) As List(Of MimeMessage)
-        Dim maildir = Path.Combine(UiTestKit.RepoRoot, ".run", "mail", "new")
+        Dim dir = Path.GetDirectoryName(GetType(MessagingKit).Assembly.Location)
+        While Not File.Exists(Path.Combine(dir, "Clinic.sln"))
+            dir = Path.GetDirectoryName(dir)
+        End While
+        Dim maildir = Path.Combine(dir, ".run", "mail", "new")
         Return Directory.GetFiles(maildir).Select(Function(f) MimeMessage.Load(f)).
             Where(Function(m) m.To.Mailboxes.Any(Function(b) b.Address.Equals(address, StringComparison.OrdinalIgnoreCase))).ToList()
     End Function

@@ -50,6 +50,7 @@ Friend Module UiTestKit
     End Property
 
     Friend Function NewPatient(firstName As String, lastName As String) As Patient
+        TestDb.Connect()
         Dim pt As New Patient With {.FirstName = firstName, .LastName = lastName}
         pt.Save()
         Return pt

@@ -10,7 +10,11 @@ Imports Xunit
 Public Class XeroTests
     ' RateLimit is XeroSl's Friend module; its list of earlier calls is filled here to stand for calls
     ' made a while ago, so that a rule can be met without waiting a minute or a day.
-    Private Shared ReadOnly XeroBase As String = ConfigurationManager.AppSettings("XeroBaseUrl")
+    Private Shared ReadOnly Property XeroBase As String
+        Get
+            Return ConfigurationManager.AppSettings("XeroBaseUrl")
+        End Get
+    End Property
 
     Public Sub New()
         TestConfig.Use()

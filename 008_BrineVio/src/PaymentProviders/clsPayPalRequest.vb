@@ -81,9 +81,9 @@ Namespace PaymentProviders
                 Return _ExpiryMonth
             End Get
             Set(ByVal Value As String)
-                ' CInt accepts numeric text and Format pads it to two digits, so "3" is stored as
-                ' "03". Non-numeric text throws InvalidCastException.
-                _ExpiryMonth = Format(CInt(Value), "00")
+                ' Format pads the number to two digits, so "3" is stored as "03"; an empty month
+                ' (no card on file, as on AutoBill records) is stored as "00".
+                _ExpiryMonth = Format(Val(Value), "00")
             End Set
         End Property
 
@@ -93,9 +93,8 @@ Namespace PaymentProviders
             End Get
             Set(ByVal Value As String)
                 ' Keeps the last two characters, so a four-character year is stored as its final
-                ' two digits. A value shorter than two characters throws
-                ' ArgumentOutOfRangeException.
-                _ExpiryYear = Value.Substring(Value.Length - 2, 2)
+                ' two digits. A shorter value is kept as it is.
+                _ExpiryYear = Right(Value, 2)
             End Set
         End Property
 

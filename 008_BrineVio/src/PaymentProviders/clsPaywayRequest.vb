@@ -80,7 +80,7 @@ Namespace PaymentProviders
                 Return _expiryMonth
             End Get
             Set(ByVal value As String)
-                _expiryMonth = Format(CInt(value), "00")
+                _expiryMonth = Format(Val(value), "00")
             End Set
         End Property
 
@@ -89,7 +89,7 @@ Namespace PaymentProviders
                 Return _expiryYear
             End Get
             Set(ByVal value As String)
-                _expiryYear = value.Substring(value.Length - 2, 2)
+                _expiryYear = Right(value, 2)
             End Set
         End Property
 
