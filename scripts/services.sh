@@ -57,7 +57,8 @@ protocol websockets
 certfile $d/server.crt
 keyfile $d/server.key
 EOF
-  up $MQTT_PORT || start_bg mosquitto mosquitto -c "$d/mosquitto.conf"
+  # its own session, so that a test that restarts it does not take it down when the test ends
+  up $MQTT_PORT || start_bg mosquitto setsid mosquitto -c "$d/mosquitto.conf"
   wait_port $MQTT_PORT 20
 }
 

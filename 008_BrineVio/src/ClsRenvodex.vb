@@ -155,7 +155,9 @@ Public Class ClsRenvodex
                     .ClientId = clsMiscClasses.CleanInteger(settingsTable("RenvodexClientId"))
                     .AccountId = clsMiscClasses.CleanInteger(settingsTable("RenvodexAccountId"))
                     .Password = CleanString(settingsTable("RenvodexPassword"))
-                    .LastCheckDate = CleanDate(settingsTable("RenvodexLastCheckDate"))
+                    ' A practice that has never checked starts from today, so only the last two days
+                    ' are read (an empty date would start the walk in 1753).
+                    .LastCheckDate = If(IsDBNull(settingsTable("RenvodexLastCheckDate")), Date.Today, CleanDate(settingsTable("RenvodexLastCheckDate")))
                 End With
             Catch ex As Exception
                 Return Nothing

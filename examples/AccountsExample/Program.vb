@@ -5,7 +5,7 @@ Imports DAL.Models
 
 ''' <summary>
 ''' Runs the Accounts jobs that nothing in the program calls, on a family it inserts: balances and
-''' pre-paid credit, allocating that credit, a write-off, reconciling the EFTPOS takings of a domestic
+''' pre-paid credit, allocating that credit, a write-off, reconciling the card-terminal takings of a domestic
 ''' bank account with the CSV export and the posting to Xero, and moving the patient to another family.
 ''' Usage: AccountsExample.exe [folder for the CSV]
 ''' </summary>
@@ -39,18 +39,24 @@ Module Program
         Dim service As New Product With {.ProductName = "Example treatment", .ProductType = "Service", .SalePrice = 110, .GST = True}
         service.Save(True)
 
-        ' A pre-payment of 200 by EFTPOS, then two treatments priced by ProductCalculations.
+        ' A pre-payment of 200 taken on the practice's card terminal (a payment method of this run, so that the
+        ' reconcile below shows this run's takings), then three treatments priced by ProductCalculations.
+        Dim terminal As New PaymentMethod With {.Method = $"Card terminal {started:yyyyMMdd HHmmss}", .IsEFTPOS = True}
+        terminal.Save(True)
         Dim prepay As New Ledger With {.PatientID = patient.PatientID, .ParentID = family.ParentID, .PatientsCareProgramID = pcpId,
             .DoctorID = doctor.UserID, .ProductID = Product.GetSystemProduct(Product.SystemProducts.Payment).ProductID, .Total = 200}
         prepay.Save(True)
-        Dim paid = New AllocatePayment With {.Patient = patient, .Ledgers = New List(Of Ledger) From {prepay}, .Amount = 200,
-            .BankAccountId = bank.BankAccountID, .PaymentPrefix = SystemSettings.PaymentPrefixes.EFT, .Source = "Example"}.Allocate()
-        Console.WriteLine($"Payment {paid.Payment.Amount:0.00} by EFTPOS recorded as {LedgerPaymentJunction.GetListByPaymentId(paid.Payment.PaymentID).Single().PaymentNo}")
+        Dim prePayment As New Payment With {.ParentID = family.ParentID, .Amount = 200, .PaymentMethodID = terminal.PaymentMethodID, .BankAccountID = bank.BankAccountID}
+        prePayment.Save(True)
+        Dim prePaymentLpj As New LedgerPaymentJunction With {.LedgerID = prepay.LedgerID, .PaymentID = prePayment.PaymentID, .PaidAmount = 200,
+            .PaymentNo = SystemSettings.GetNextPaymentNo(SystemSettings.PaymentPrefixes.EFT)}
+        prePaymentLpj.Save(True)
+        Console.WriteLine($"Payment {prePayment.Amount:0.00} by {terminal.Method} recorded as {prePaymentLpj.PaymentNo}")
         PatientAccount.UpdateLedgers(New List(Of Guid) From {prepay.LedgerID})
         prepay = New Ledger(prepay.LedgerID)
         Console.WriteLine($"Pre-payment ledger recomputed: total {prepay.Total:0.00}, paid {prepay.PaidAmount:0.00}, settled {prepay.Paid}")
         Dim calc As New ProductCalculations()
-        For Each fee In {110D, 55D}
+        For Each fee In {110D, 55D, 55D}
             Dim item = calc.GetProductFromId(service.ProductID, fee:=fee)
             Dim charge As New Ledger With {.PatientID = patient.PatientID, .ParentID = family.ParentID, .PatientsCareProgramID = pcpId,
                 .DoctorID = doctor.UserID, .ProductID = service.ProductID, .Fee = item.Fee, .Billed = item.Billed, .Quantity = item.Quantity,
@@ -63,15 +69,15 @@ Module Program
         UnAllocatedCredit.Allocate(patient.PatientID, pcpId, bank.BankAccountID)
         PrintBalance("After allocating credit", patient.PatientID, pcpId)
 
-        Dim writeOff As New WriteOff(patient.PatientID, pcpId, 15, Today, doctor.UserID, bank.BankAccountID)
+        ' The credit fell 20 short of the charges: that much is written off.
+        Dim writeOff As New WriteOff(patient.PatientID, pcpId, 20, Today, doctor.UserID, bank.BankAccountID)
         Console.WriteLine($"Write-off {writeOff.Payment.Amount:0.00} as {writeOff.Lpj.PaymentNo} on ledger {writeOff.Ledger.LedgerID}")
         PrintBalance("After the write-off", patient.PatientID, pcpId)
 
-        ' Reconcile the EFTPOS takings from the start of this run, export the report and post it to Xero.
-        Dim eftpos = PaymentMethod.GetOneByMethod(PaymentMethod.Methods.EFTPOS)
-        Dim batch As New ReconcileBatch(bank, eftpos)
+        ' Reconcile the card terminal's takings, export the report and post it to Xero.
+        Dim batch As New ReconcileBatch(bank, terminal)
         batch.Process(started, Today.AddDays(2))
-        Dim report As New ReportData(bank, eftpos, batch, settings)
+        Dim report As New ReportData(bank, terminal, batch, settings)
         Console.WriteLine($"Reconciled {report.ReportHeader.Description} {report.ReportHeader.DateFrom:g} - {report.ReportHeader.DateTo:g}:")
         report.ReportLines.ForEach(Sub(rl) Console.WriteLine($"  {rl.Date:g}  {rl.Description,-60} {rl.Amount,10:0.00}  GST {rl.Gst:0.00}  balance {rl.RunningBalance:0.00}"))
         Dim csvFile = IO.Path.Combine(csvFolder, ExportCsv.GetFilename(report))

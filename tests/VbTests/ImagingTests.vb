@@ -35,6 +35,14 @@ Public Class ImagingTests
         Return v
     End Function
 
+    ''' <summary>Shows the patient's images of the type and waits until the image is painted.</summary>
+    Private Shared Function ShowAndWait(v As ClinicalImageViewer, img As PatientImage) As Boolean
+        Dim rendered = False
+        AddHandler v.RenderComplete, Sub() rendered = True
+        v.ShowImage(img.PatientID, img.ImageTypeID)
+        Return WaitReady(v, img.ImageID) AndAlso PumpUntil(Function() rendered)
+    End Function
+
     ''' <summary>Ready: the load finished and the navigation buttons are enabled.</summary>
     Private Shared Function WaitReady(v As ClinicalImageViewer, imageId As Guid) As Boolean
         Return PumpUntil(Function() v.GetCurrentImageId() = imageId AndAlso FindControl(Of Button)(v, "btnPrevious").Enabled)
@@ -92,8 +100,7 @@ Public Class ImagingTests
         Dim img = NewLateralDpaImage(pt, it, Now.AddDays(-1))
         Using f As New Form
             Dim v = ShowViewer(f)
-            v.ShowImage(pt.PatientID, it.ImageTypeID)
-            Assert.True(WaitReady(v, img.ImageID))
+            Assert.True(ShowAndWait(v, img))
             Assert.InRange(PaintedGrey(v, 300, 800), 90, 110)
 
             ' A box across both halves: its darkest grey (100) becomes black, its lightest (150) white.
@@ -110,10 +117,7 @@ Public Class ImagingTests
 
         Using f As New Form
             Dim v = ShowViewer(f)
-            Dim rendered = False
-            AddHandler v.RenderComplete, Sub() rendered = True
-            v.ShowImage(pt.PatientID, it.ImageTypeID)
-            Assert.True(WaitReady(v, img.ImageID) AndAlso PumpUntil(Function() rendered))
+            Assert.True(ShowAndWait(v, img))
             Assert.InRange(PaintedGrey(v, 300, 800), 0, 10)
             Assert.InRange(PaintedGrey(v, 900, 800), 245, 255)
         End Using

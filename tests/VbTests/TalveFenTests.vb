@@ -173,7 +173,7 @@ Public Class TalveFenTests
     Public Sub PdfPrintingPrintsEveryPageToThePdfPrinter()
         Dim outDir = Path.Combine(RepoRoot, ".run", "pdf")
         Dim before = Directory.GetFiles(outDir, "*.pdf")
-        Dim src = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "two-pages.pdf")
+        Dim src = Path.Combine(TestDir, "Data", "two-pages.pdf")
         Assert.True(PdfPrinting.PrintPdfFile(src, "PDF"))
 
         ' cups-pdf writes the job as a new file; it can be read once it is complete.

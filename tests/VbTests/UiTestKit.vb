@@ -39,9 +39,16 @@ Friend Module UiTestKit
         Return DirectCast(parent.Controls.Find(name, True).Single(), T)
     End Function
 
+    ''' <summary>The folder of the test assembly, where its data files are copied.</summary>
+    Friend ReadOnly Property TestDir As String
+        Get
+            Return Path.GetDirectoryName(GetType(UiTestKit).Assembly.Location)
+        End Get
+    End Property
+
     Friend ReadOnly Property RepoRoot As String
         Get
-            Dim dir = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+            Dim dir = New DirectoryInfo(TestDir)
             While Not File.Exists(Path.Combine(dir.FullName, "Clinic.sln"))
                 dir = dir.Parent
             End While

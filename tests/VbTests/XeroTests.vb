@@ -82,7 +82,8 @@ Public Class XeroTests
         Dim lines As New List(Of ReportData.ReportLine) From {
             New ReportData.ReportLine With {.Date = #2024-03-04 23:00#, .Description = "Transfer from Clearing to Cheque", .Amount = -107.8D, .ArrivalDate = #2024-03-06#},
             New ReportData.ReportLine With {.Date = #2024-03-04 10:00#, .Description = "Service, GST-included", .Amount = 110, .Gst = 10},
-            New ReportData.ReportLine With {.Date = #2024-03-04 11:00#, .Description = "Bank Fee, GST-included", .Amount = -2.2D, .Gst = -0.2D}}
+            New ReportData.ReportLine With {.Date = #2024-03-04 11:00#, .Description = "Bank Fee, GST-included", .Amount = -2.2D, .Gst = -0.2D},
+            New ReportData.ReportLine With {.Date = #2024-03-05 23:00#, .Description = "Transfer from Clearing to Cheque", .Amount = 5}}
 
         Dim poster As New ToXero()
         poster.SubmitReport(New ToXero.ToXeroReq With {.Settings = settings, .ReportLines = lines})
@@ -97,10 +98,16 @@ Public Class XeroTests
         Assert.Equal("Example Clinic", contact("Name").ToString())
         Assert.Equal(contact("ContactID").ToString(), tx("Contact")("ContactID").ToString())
 
-        Dim transfer = Assert.Single(HeldByStandIn(token, "BankTransfers"))
-        Assert.Equal(settings.TempAccountNameXeroId.ToString(), transfer("FromBankAccount")("AccountID").ToString())
-        Assert.Equal(settings.DestAccountNameXeroId.ToString(), transfer("ToBankAccount")("AccountID").ToString())
-        Assert.Equal(107.8D, CDec(transfer("Amount")))
-        Assert.Equal(#2024-03-06#, CDate(transfer("Date")))
+        Dim transfers = HeldByStandIn(token, "BankTransfers")
+        Assert.Equal(2, transfers.Count)
+        Dim payout = transfers(0), refund = transfers(1)
+        Assert.Equal(settings.TempAccountNameXeroId.ToString(), payout("FromBankAccount")("AccountID").ToString())
+        Assert.Equal(settings.DestAccountNameXeroId.ToString(), payout("ToBankAccount")("AccountID").ToString())
+        Assert.Equal(107.8D, CDec(payout("Amount")))
+        Assert.Equal(#2024-03-06#, CDate(payout("Date")))
+        ' Money back into the clearing account, in a period with no payout date.
+        Assert.Equal(settings.DestAccountNameXeroId.ToString(), refund("FromBankAccount")("AccountID").ToString())
+        Assert.Equal(5D, CDec(refund("Amount")))
+        Assert.Equal(#2024-03-05#, CDate(refund("Date")))
     End Sub
 End Class

@@ -91,8 +91,9 @@ Public Class ToXero
                     ' Pending sales and fees are sent first, so no transaction spans a transfer.
                     flushTlis(lineItems)
                     ' The amount is passed unchanged. On transfer lines built by ReportData it is
-                    ' the negated period amount.
-                    XeroSl.AccountsSl.CreateTransfer(req.Settings.TempAccountNameXeroId, req.Settings.DestAccountNameXeroId, rl.Amount, rl.ArrivalDate, token)
+                    ' the negated period amount. A period with no payout arrival date (any account
+                    ' but Stripe) is transferred on its own date.
+                    XeroSl.AccountsSl.CreateTransfer(req.Settings.TempAccountNameXeroId, req.Settings.DestAccountNameXeroId, rl.Amount, If(rl.ArrivalDate = Nothing, rl.Date, rl.ArrivalDate), token)
 
                 Case TxTypes.Fee
                     lineItems.Add(itemToTli(rl, req.Settings.BankFeesCode))
