@@ -1,13 +1,14 @@
 // Stand-in for the PubnubApi SDK's Pubnub client: publish posts a message to a channel of the relay,
-// subscribe long-polls the relay with the last timetoken on a background thread and hands every message
-// and connection change to the added listeners.
+// subscribe long-polls the relay with the last timetoken (asynchronously, so no thread waits on it) and
+// hands every message and connection change to the added listeners.
 using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Net;
+using System.Net.Http;
 using System.Text;
-using System.Threading;
+using System.Threading.Tasks;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 
@@ -62,17 +63,36 @@ namespace PubnubApi
 
         internal PNConfiguration Config => _config;
 
-        internal void RunSubscription(string[] channels)
+        internal async Task RunSubscriptionAsync(string[] channels)
         {
             var path = $"subscribe/{Uri.EscapeDataString(_config.SubscribeKey)}/{string.Join(",", channels.Select(Uri.EscapeDataString))}";
             var uuid = Uri.EscapeDataString(_config.UserId.ToString());
             string timetoken = "0";
             bool connected = false, hadError = false;
-            while (true)
+            using (var http = new HttpClient(new HttpClientHandler { UseProxy = false }) { Timeout = TimeSpan.FromSeconds(60) })
             {
-                try
+                while (true)
                 {
-                    var answer = JObject.Parse(Request("GET", $"{path}?timetoken={timetoken}&uuid={uuid}", null, 60000));
+                    JObject answer;
+                    try
+                    {
+                        answer = JObject.Parse(await http.GetStringAsync(Url($"{path}?timetoken={timetoken}&uuid={uuid}")).ConfigureAwait(false));
+                    }
+                    catch (Exception ex)
+                    {
+                        if (!hadError)
+                        {
+                            hadError = true;
+                            Notify(l => l.OnStatus(this, new PNStatus
+                            {
+                                Category = PNStatusCategory.PNNetworkIssuesCategory,
+                                Error = true,
+                                ErrorData = new PNErrorData(ex.Message, ex)
+                            }));
+                        }
+                        await Task.Delay(1000).ConfigureAwait(false);
+                        continue;
+                    }
                     timetoken = (string)answer["timetoken"];
                     if (!connected || hadError)
                     {
@@ -92,20 +112,6 @@ namespace PubnubApi
                         };
                         Notify(l => l.OnMessage(this, result));
                     }
-                }
-                catch (Exception ex) when (!(ex is ThreadAbortException))
-                {
-                    if (!hadError)
-                    {
-                        hadError = true;
-                        Notify(l => l.OnStatus(this, new PNStatus
-                        {
-                            Category = PNStatusCategory.PNNetworkIssuesCategory,
-                            Error = true,
-                            ErrorData = new PNErrorData(ex.Message, ex)
-                        }));
-                    }
-                    Thread.Sleep(1000);
                 }
             }
         }
@@ -127,7 +133,7 @@ namespace PubnubApi
         public void Execute()
         {
             var channels = _channels;
-            new Thread(() => _pubnub.RunSubscription(channels)) { IsBackground = true, Name = "PubnubSubscribe" }.Start();
+            Task.Run(() => _pubnub.RunSubscriptionAsync(channels));
         }
     }
 
