@@ -25,8 +25,4 @@ mkdir -p "$INSTALL/VelbeDex Service" && cp "$UPD" "${UPD%/*}/ServiceController.S
   cp "${UPD%/*}/ServiceController.StandIn.dll" "$INSTALL/" || exit 1
 # net start VelbeDexService (the service's self-restart, the updater) runs this script again.
 echo "$ROOT/scripts/start-service.sh" >"$WINDOWS_TOOLS_STATE/VelbeDexService.start"
-# The service's process is named BrineVio, as on Windows (ZTUpdater1 waits for that process): mono-service runs
-# on a copy of the Mono runtime under that name.
-cmp -s /usr/bin/mono-sgen "$WINDOWS_TOOLS_STATE/BrineVio" || cp /usr/bin/mono-sgen "$WINDOWS_TOOLS_STATE/BrineVio"
-cd "$BIN" && exec "$WINDOWS_TOOLS_STATE/BrineVio" /usr/lib/mono/4.5/mono-service.exe -n:VelbeDexService \
-  -l:"$WINDOWS_TOOLS_STATE/VelbeDexService.lock" BrineVio.exe
+cd "$BIN" && exec mono-service --no-daemon -n:VelbeDexService -l:"$WINDOWS_TOOLS_STATE/VelbeDexService.lock" BrineVio.exe

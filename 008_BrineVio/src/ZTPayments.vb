@@ -908,9 +908,9 @@ Public Class ZTPayments
 
     ''' <summary>
     ''' Number is 14 digits of server time (yyyyMMddHHmmss) followed by a shared counter. The
-    ''' counter rises only when a new order is created, so the first one ends in "0". Orders made in
-    ''' the same second differ by the counter, which restarts with the process. Rechecks that
-    ''' regenerate a number reuse the current counter value.
+    ''' counter rises with every number made, for new orders and for rechecks that regenerate one,
+    ''' so the first one ends in "0". Numbers made in the same second differ by the counter, which
+    ''' restarts with the process.
     ''' </summary>
     Private Class OrderDetails
         Public Property Number As String
@@ -922,7 +922,6 @@ Public Class ZTPayments
         Public Sub New(ntp As NeedsToPay)
             If String.IsNullOrWhiteSpace(ntp.OrderNumber) Then
                 GenerateOrderNumber()
-                _orderOrdinal += 1
                 PreviouslyIssued = False
                 IsPaid = False
             Else
@@ -935,6 +934,7 @@ Public Class ZTPayments
 
         Public Sub GenerateOrderNumber()
             Number = $"{MyDateAndTime.GetServerTime():yyyyMMddHHmmss}{_orderOrdinal}"
+            _orderOrdinal += 1
         End Sub
 
     End Class

@@ -19,7 +19,10 @@ Public Class CalendarEditingControl
             Return Value.ToString(CustomFormat)
         End Get
         Set(value As Object)
-            If TypeOf value Is String Then Me.Value = Date.Parse(CStr(value))
+            ' The grid hands back the text it formatted with the cell style's Format.
+            Dim s = TryCast(value, String)
+            If String.IsNullOrEmpty(s) Then Return
+            Me.Value = If(String.IsNullOrEmpty(CustomFormat), Date.Parse(s), Date.ParseExact(s, CustomFormat, Globalization.CultureInfo.CurrentCulture))
         End Set
     End Property
 

@@ -23,7 +23,9 @@ Public Class CalendarCell
     Inherits DataGridViewTextBoxCell
 
     Public Overrides Sub InitializeEditingControl(rowIndex As Integer, initialFormattedValue As Object, dataGridViewCellStyle As DataGridViewCellStyle)
-        MyBase.InitializeEditingControl(rowIndex, initialFormattedValue, dataGridViewCellStyle)
+        ' Mono's text box cell puts its own text box in as the grid's editing control, so there the
+        ' base setup is left out; Mono adds the date picker to the grid by itself.
+        If Type.GetType("Mono.Runtime") Is Nothing Then MyBase.InitializeEditingControl(rowIndex, initialFormattedValue, dataGridViewCellStyle)
         ' This relies on EditType, and DirectCast throws if the grid's editing control is of
         ' another type.
         Dim ctl As CalendarEditingControl = DirectCast(DataGridView.EditingControl, CalendarEditingControl)

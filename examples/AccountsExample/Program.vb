@@ -17,7 +17,7 @@ Module Program
         Udp.SlEvents.InitSlEventsSrvc()
         Dim csvFolder = If(args.Length > 0, args(0), IO.Path.GetTempPath())
 
-        ' A doctor, a family with one patient, a second family, and the bank account whose EFTPOS
+        ' A doctor, a family with one patient, a second family, and the bank account whose card-terminal
         ' takings are reconciled into Xero.
         Dim doctor As New User With {.Username = "example.dr", .Title = "Dr", .GivenName = "Ann", .FamilyName = "Example"}
         doctor.Save(True)
@@ -95,6 +95,7 @@ Module Program
             Console.WriteLine($"Family {f.ParentID}: {If(Parent.GetOneById(f.ParentID) Is Nothing, "removed", "kept")}, payments {String.Join(", ", payments.Select(Function(p) p.Amount.ToString("0.00")))}")
         Next
         PrintBalance("Balance in the new family", patient.PatientID, pcpId)
+        Udp.SlEventsService.SharedSlEventsService.Close()
     End Sub
 
     Private Sub PrintBalance(title As String, patientId As Guid, pcpId As Guid)

@@ -65,7 +65,7 @@ Namespace Stimulsoft.Report
             Return v.ToString().Replace(vbCr, " ").Replace(vbLf, " ")
         End Function
 
-        Public ReadOnly Property PageCount As Integer
+        Friend ReadOnly Property PageCount As Integer
             Get
                 Return If(_pages Is Nothing, 0, _pages.Count)
             End Get

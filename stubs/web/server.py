@@ -40,6 +40,7 @@ class Request:
 
 class Handler(BaseHTTPRequestHandler):
     protocol_version = 'HTTP/1.1'
+    disable_nagle_algorithm = True  # headers and body go out as separate writes; don't hold the second for an ACK
 
     def _serve(self):
         parts = urlsplit(self.path)

@@ -83,26 +83,28 @@ Public Class AccountsTests
         Dim newer = _f.Charge(50, 1)
         Dim older = _f.Charge(30, 5)
 
-        Dim res = New AllocatePayment With {.Patient = _f.Patient, .Ledgers = New List(Of Ledger) From {newer, older}, .Amount = 60,
+        Dim res = New AllocatePayment With {.Patient = _f.Patient, .Ledgers = New List(Of Ledger) From {newer, older}, .Amount = 70,
             .BankAccountId = _bank.BankAccountID, .PaymentPrefix = SystemSettings.PaymentPrefixes.EFT,
             .Last4 = "4242", .CardExpiry = #2030-12-31#, .Source = "Test", .ReceiptNumber = "R-1"}.Allocate()
 
         Dim saved = Payment.GetOneById(res.Payment.PaymentID)
-        Assert.Equal(60D, saved.Amount)
+        Assert.Equal(70D, saved.Amount)
         Assert.Equal(_f.Parent.ParentID, saved.ParentID)
         Assert.Equal(_bank.BankAccountID, saved.BankAccountID)
         Assert.Equal("R-1", saved.ReceiptNumber)
         Assert.Equal(PaymentMethod.Methods.EFTPOS, saved.PaymentMethod().GetMethod())
-        Dim lpjs = LedgerPaymentJunction.GetListByPaymentId(saved.PaymentID, "PaidAmount")
-        Assert.Equal({older.LedgerID, newer.LedgerID}, lpjs.Select(Function(j) j.LedgerID))
-        Assert.Equal({30D, 30D}, lpjs.Select(Function(j) j.PaidAmount))
+        Dim lpjs = LedgerPaymentJunction.GetListByPaymentId(saved.PaymentID)
+        Assert.Equal(2, lpjs.Count)
+        Dim lpjOf = Function(l As Ledger) lpjs.Single(Function(j) j.LedgerID = l.LedgerID)
+        Assert.Equal({30D, 40D}, {lpjOf(older).PaidAmount, lpjOf(newer).PaidAmount})
         Assert.All(lpjs, Sub(j) Assert.Matches("^EFT\d+$", j.PaymentNo))
-        Assert.NotEqual(lpjs(0).PaymentNo, lpjs(1).PaymentNo)
+        ' The older ledger is paid first, so it takes the lower payment number.
+        Assert.True(CLng(lpjOf(older).PaymentNo.Substring(3)) < CLng(lpjOf(newer).PaymentNo.Substring(3)))
         Dim olderNow = TestFamily.Reload(older), newerNow = TestFamily.Reload(newer)
         Assert.True(olderNow.Paid)
         Assert.Equal(30D, olderNow.PaidAmount)
         Assert.False(newerNow.Paid)
-        Assert.Equal(30D, newerNow.PaidAmount)
+        Assert.Equal(40D, newerNow.PaidAmount)
     End Sub
 
     <Fact>

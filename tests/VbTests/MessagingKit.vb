@@ -3,7 +3,6 @@ Imports System.Net
 Imports DAL
 Imports DAL.Models
 Imports MimeKit
-Imports Xunit
 
 ''' <summary>
 ''' What the messaging tests share: the practice set up to send through the local SMTP sink, patients with a family
@@ -79,20 +78,3 @@ Friend Module MessagingKit
         Return BrevoKeyOnce.Value
     End Function
 End Module
-
-<CollectionDefinition("Messaging")>
-Public Class MessagingCollection
-    Implements ICollectionFixture(Of MessagingEvents)
-End Class
-
-''' <summary>
-''' Closes the practice's event service that the messaging jobs start, once the collection has run, so that its
-''' relay thread does not keep the test process alive.
-''' </summary>
-Public Class MessagingEvents
-    Implements IDisposable
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Udp.SlEventsService.SharedSlEventsService?.Close()
-    End Sub
-End Class

@@ -50,7 +50,9 @@ Public Class PayPalTests
 
     Private Function ApprovedPreApproval(sender As String) As String
         Dim pp As New clsPayPal()
-        Dim key = pp.CreatePreApproval(_patient.PatientID, _baId)("PreApprovalKey")
+        Dim created = pp.CreatePreApproval(_patient.PatientID, _baId)
+        Assert.Equal("", created("Error"))
+        Dim key = created("PreApprovalKey")
         ApproveAtPayPal(key, sender)
         pp.CheckForNewlyApprovedPa(_patient.PatientID)
         Return key
@@ -139,6 +141,25 @@ Public Class PayPalTests
         Assert.Equal(15.0F, pp.ConvertCurrency("USD", "AUD", 10, rate), 3)
         Assert.Equal(1.5D, rate)
         Assert.Equal(-1.0F, pp.ConvertCurrency("USD", "XYZ", 10))
+    End Sub
+
+    <Fact>
+    Public Sub ApprovalLinkIsEmailedToThePatient()
+        MessagingKit.UsePractice()
+        Dim email = MessagingKit.UniqueEmail("paula")
+        _patient.Email = email
+        _patient.Save()
+        Sql("UPDATE BankAccounts SET PPEmailSubject = @s, PPEmailBody = @b WHERE BankAccountID = @id",
+            "@s", clsPayPal.GetDefaultEmailSubject(), "@b", clsPayPal.GetDefaultEmailBody(), "@id", _baId)
+        Dim pp As New clsPayPal()
+        Dim key = pp.CreatePreApproval(_patient.PatientID, _baId)("PreApprovalKey")
+
+        Assert.Equal("", pp.PPSendApprovalMail(key))
+        Dim mail = Assert.Single(MessagingKit.MailTo(email))
+        Assert.Equal("IMPORTANT - Authorize VelbeDex Payment at Harbour Clinic", mail.Subject)
+        Assert.Contains(pp.PPCommand_ap_preapproval & key, mail.TextBody)
+        Assert.Contains("Dear Paula,", mail.TextBody)
+        Assert.Equal("Emailed", PreApprovalRow(key, "Status"))
     End Sub
 
     <Fact>

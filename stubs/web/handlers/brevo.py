@@ -97,7 +97,7 @@ def api(acct, req, path):
     if path.startswith('/contacts/'):
         contact = find(acct, unquote(path[len('/contacts/'):]))
         if m == 'GET':
-            return reply(200, contact)
+            return reply(200, public(contact))
         if m == 'DELETE':
             del acct['contacts'][contact['id']]
             return reply(204)

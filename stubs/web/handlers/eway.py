@@ -9,15 +9,16 @@ charges the stored card and keeps the transaction: approve/decline rule, a card 
 approved, one ending in an odd digit is declined ("05,Do Not Honour"). QueryPayment lists the kept transactions
 (Result 0 approved, 1 declined; TransactionDate is the day, without time).
 """
-import datetime, itertools, threading
+import datetime, itertools, threading, time
 from handlers import _soap
 
 PREFIX = '/eway'
 LOCK = threading.Lock()
 CUSTOMERS = {}     # (eWAYCustomerID, managed id) -> dict of the customer fields sent
 PAYMENTS = {}      # (eWAYCustomerID, managed id) -> list of transactions
-CUSTOMER_IDS = itertools.count(987654321001)
-TRXN = itertools.count(10000001)
+# Numbers start from the clock, so that they do not repeat what an earlier run stored.
+CUSTOMER_IDS = itertools.count(int(time.time()) * 100)
+TRXN = itertools.count(int(time.time()) % 100000 * 10000)
 CARD_FIELDS = ('Title', 'FirstName', 'LastName', 'Country', 'CustomerRef', 'Email', 'CCNumber', 'CCNameOnCard',
                'CCExpiryMonth', 'CCExpiryYear')
 

@@ -11,7 +11,7 @@ digit cannot fund it (paymentExecStatus ERROR, payErrorList 580001); otherwise i
 the pre-approval. PaymentDetails answers the kept payment by trackingId or payKey (579051 when unknown).
 ConvertCurrency uses the rate table below (units per US dollar).
 """
-import datetime, itertools, threading
+import datetime, itertools, threading, uuid
 from urllib.parse import parse_qsl, quote
 
 PREFIX = '/paypal'
@@ -84,7 +84,7 @@ def preapproval(f):
         return failure('580001', 'Invalid request parameter: %s' % e)
     if max_total <= 0 or max_count <= 0 or end <= start:
         return failure('580001', 'Invalid request parameter: limits must be positive and endingDate after startingDate')
-    key = 'PA-%012d' % next(SEQ)
+    key = 'PA-' + uuid.uuid4().hex[:17].upper()
     PREAPPROVALS[key] = {'key': key, 'status': 'ACTIVE', 'approved': False, 'currency': f.get('currencyCode') or 'USD',
                          'start': start, 'end': end, 'max_total': max_total, 'max_count': max_count,
                          'cur_count': 0, 'cur_amount': 0.0, 'sender': None}
@@ -134,7 +134,7 @@ def pay(f):
     total = receivers[0][0] if any(p for _, _, p in receivers) else sum(a for a, _, _ in receivers)
     if pa['cur_amount'] + total > pa['max_total'] + 1e-9 or pa['cur_count'] + 1 > pa['max_count']:
         return failure('579024', 'The payment exceeds the maximum total amount or number of payments of the preapproval')
-    pay_key = 'AP-%012d' % next(SEQ)
+    pay_key = 'AP-' + uuid.uuid4().hex[:17].upper()
     local = (pa['sender'] or '').split('@')[0]
     funded = not (local[-1:].isdigit() and int(local[-1]) % 2 == 1)
     PAYMENTS[tracking or pay_key] = {'payKey': pay_key, 'status': 'COMPLETED' if funded else 'ERROR', 'amount': total,

@@ -8,13 +8,13 @@ a card number failing the Luhn check gives 14, an expired card 54, a card ending
 is refused (summaryCode 3, QD). order.type=query answers the kept result of that order, or summaryCode 2
 "No matching payment" when the order was never captured.
 """
-import datetime, itertools, threading
+import datetime, itertools, threading, time
 from urllib.parse import parse_qsl
 
 PREFIX = '/payway'
 LOCK = threading.Lock()
 ORDERS = {}        # (merchant, orderNumber) -> response dict
-RECEIPTS = itertools.count(1000000001)
+RECEIPTS = itertools.count(int(time.time()) * 100)  # from the clock: no repeats after a restart
 
 
 def luhn_ok(number):

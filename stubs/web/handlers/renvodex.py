@@ -8,7 +8,7 @@ end when Term is 0) falls on the asked date. Approve/decline rule: an authority 
 ends in an odd digit is dishonoured and settles nothing. Submit_DDR refuses an authority without a
 CustomerReference, FirstName or LastName, or whose BSB/AccountNumber is not digits (Pointer 0 with errors).
 """
-import calendar, datetime, itertools, threading
+import calendar, datetime, itertools, threading, time
 from xml.sax.saxutils import escape
 from handlers import _soap
 
@@ -16,8 +16,9 @@ PREFIX = '/renvodex'
 LOCK = threading.Lock()
 DDRS = {}          # (endpoint, CustomerReference) -> dict of the stDDR fields sent
 SETTLED = {}       # (endpoint, CustomerReference, date) -> TransactionID, so a settlement keeps its id
-POINTER = itertools.count(1001)
-TXN = itertools.count(500001)
+# Numbers start from the clock, so that they do not repeat what an earlier run stored.
+POINTER = itertools.count(int(time.time()) % 100000 * 10000)
+TXN = itertools.count(int(time.time()) % 100000 * 10000)
 DDR_ORDER = ['AccountType', 'Accepted', 'AccountName', 'AccountNumber', 'Address', 'AdminFee', 'BillingPeriod', 'BSB',
              'CardExpiryDate', 'ContractByValue', 'ContractStart', 'ContractValue', 'CustomerReference', 'CustomerID',
              'DOB', 'DriversLicense', 'Email', 'FFAID', 'FirstName', 'FirstPayment', 'FTA', 'LastName', 'LoginName',

@@ -9,7 +9,7 @@ adds a balance transaction (fee 1.75% + 30); a refund adds a negative one; a pay
 sum of all balance transactions) pays out every balance transaction not yet paid out. Lists are newest first and page with limit (1-100), starting_after, ending_before
 and created[lt|lte|gt|gte]; customers/search takes name:'..' AND email:'..' AND metadata['k']:'..'.
 """
-import itertools, json, re, threading, time
+import itertools, json, re, threading, time, uuid
 from urllib.parse import parse_qsl
 
 PREFIX = '/stripe'
@@ -57,7 +57,7 @@ def handle(req):
 
 
 def new_id(kind):
-    return '%s_%012d' % (KINDS[kind], next(SEQ))
+    return '%s_%s' % (KINDS[kind], uuid.uuid4().hex[:16])
 
 
 def put(acct, kind, obj):
@@ -398,7 +398,7 @@ def add_webhook(acct, url, events):
         raise StripeError(400, 'invalid_request_error', 'Missing required param: url.', param='url')
     return put(acct, 'webhook_endpoints', {'id': new_id('webhook_endpoints'), 'object': 'webhook_endpoint', 'url': url,
                                            'enabled_events': events or ['*'], 'status': 'enabled',
-                                           'secret': 'whsec_%012d' % next(SEQ)})
+                                           'secret': 'whsec_' + uuid.uuid4().hex})
 
 
 def lambda_service(req, path):
@@ -409,7 +409,7 @@ def lambda_service(req, path):
         body = req.json() or {}
         if not body.get('url'):
             return reply(400, {'message': 'url is required'})
-        key = '%010x' % next(SEQ)
+        key = uuid.uuid4().hex[:10]
         LINKS[key] = {'url': body['url'], 'data': body.get('data'), 'ttl': int(body.get('ttl') or 0), 'created': int(time.time())}
         base = 'http://%s/stripe/lambda/s/' % (req.headers.get('Host') or '127.0.0.1')
         return reply(200, {'key': key, 'url': base + key})
