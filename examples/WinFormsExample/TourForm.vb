@@ -91,7 +91,7 @@ Public Class TourForm
         _grid.DataTable = appts
         _grid.AddTbCol("AppointmentName", isReadOnly:=True)
         Dim dateCol As New DataGridViewDateTimeColumn With {.HeaderText = "Date", .DataPropertyName = "Date", .Width = 160}
-        dateCol.DefaultCellStyle.Format = "dd/MM/yyyy HH:mm"
+        dateCol.DefaultCellStyle.Format = "yyyy-MM-dd HH:mm"
         _grid.Columns.Add(dateCol)
         Dim expertCol As New DataGridViewComboBoxWithFilterColumn With {
             .HeaderText = "Expert", .DataPropertyName = "ExpertID", .Width = 200, .DropDownFilter = "Inactive = false",
@@ -190,7 +190,7 @@ Public Class TourForm
         picker.Value = picker.Value.AddDays(1)
         Await Pause()
         _grid.EndEdit()
-        Log($"DgvSafe date column: the first appointment moved to {_grid.Rows(0).Cells(1).Value:dd/MM/yyyy HH:mm}")
+        Log($"DgvSafe date column: the first appointment moved to {_grid.Rows(0).Cells(1).Value:yyyy-MM-dd HH:mm}")
         _grid.CurrentCell = _grid.Rows(0).Cells(2)
         _grid.BeginEdit(True)
         Dim expertBox = DirectCast(_grid.EditingControl, ComboBox)

@@ -146,7 +146,7 @@ sealed class Engine : IDisposable
             case UseStatement: case SaveTransactionStatement:
                 break;
             case ReturnStatement: throw new ReturnSignal();
-            case CreateTableStatement c: Ddl(tr.CreateTable(c)); break;
+            case CreateTableStatement c: Ddl(tr.CreateTable(c)); KeepName(c.SchemaObjectName); break;
             case AlterTableAddTableElementStatement a: Ddl(tr.AlterAdd(a)); break;
             case AlterTableAlterColumnStatement a:
                 {
@@ -185,6 +185,7 @@ sealed class Engine : IDisposable
                     int curCmd = st switch { SelectStatement => 0xC1, InsertStatement => 0xC3, DeleteStatement => 0xC4, UpdateStatement => 0xC5, _ => 0 };
                     if (FmtOnly && st is not SelectStatement) { Out.Done(curCmd, 0, false); break; }
                     Run(tr.Statement(st), curCmd);
+                    if (st is SelectStatement { Into: not null } si) KeepName(si.Into);
                     break;
                 }
         }
@@ -195,6 +196,16 @@ sealed class Engine : IDisposable
         if (sql == null || FmtOnly) return;
         Run(sql, 0);
         _stringColumns = null;
+    }
+
+    /// <summary>Keeps the name of a table just made as it was written, for the catalog views (see Catalog).</summary>
+    void KeepName(SchemaObjectName n)
+    {
+        var name = n.BaseIdentifier.Value;
+        if (FmtOnly || name.StartsWith('#') || n.DatabaseIdentifier != null) return;
+        using var cmd = new MySqlCommand($"REPLACE INTO {Catalog.Names} (lname, name) VALUES (LOWER(@n), @n)", _my);
+        cmd.Parameters.AddWithValue("@n", name);
+        cmd.ExecuteNonQuery();
     }
 
     /// <summary>Runs one MariaDB statement and sends its result sets, or its row count.</summary>
