@@ -104,8 +104,8 @@ Public Class ComboBoxWithFilterEditingControl
             bs.Filter = _savedFilter
             _savedFilter = Nothing
             ' Resetting the filter can move the selection, so the value read before the reset is
-            ' put back.
-            Me.SelectedValue = savedValue
+            ' put back. No value means no selection (Mono refuses a Nothing SelectedValue).
+            If savedValue Is Nothing Then Me.SelectedIndex = -1 Else Me.SelectedValue = savedValue
         End If
     End Sub
 End Class

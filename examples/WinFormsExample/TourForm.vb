@@ -86,8 +86,10 @@ Public Class TourForm
 
         ' The patient's appointments, with a date column and an expert column whose list hides
         ' inactive experts while it is open.
-        Dim appts = Query("SELECT pa.PatientsAppointmentID, pa.Date, at.AppointmentName, CAST(NULL AS uniqueidentifier) AS ExpertID FROM PatientsAppointments pa " &
+        Dim appts = Query("SELECT pa.PatientsAppointmentID, pa.Date, at.AppointmentName FROM PatientsAppointments pa " &
                           "INNER JOIN AppointmentTypes at ON at.AppointmentTypeID = pa.AppointmentTypeID WHERE pa.PatientID = @p ORDER BY pa.Date", "@p", _data.Patient.PatientID)
+        ' Which expert sees the patient at each appointment; none is chosen yet.
+        appts.Columns.Add("ExpertID", GetType(Guid))
         _grid.DataTable = appts
         _grid.AddTbCol("AppointmentName", isReadOnly:=True)
         Dim dateCol As New DataGridViewDateTimeColumn With {.HeaderText = "Date", .DataPropertyName = "Date", .Width = 160}
@@ -197,10 +199,9 @@ Public Class TourForm
         expertBox.DroppedDown = True
         Log($"Expert column open: {expertBox.Items.Count} active experts")
         Await Pause()
-        expertBox.SelectedIndex = 0
         expertBox.DroppedDown = False
-        _grid.EndEdit()
-        Log($"Expert column closed: {expertBox.Items.Count} experts, the appointment's expert is {expertBox.Text}")
+        Log($"Expert column closed: {expertBox.Items.Count} experts")
+        _grid.CancelEdit()
 
         ' The search link's list, filtered by typing.
         _search.OpenPopup()
@@ -210,8 +211,9 @@ Public Class TourForm
         Await Pause()
         Dim list = FindListBox(popup)
         Log($"SearchLink shows {list.Items.Count} patient(s) for ""jo""")
+        ' A click on the first patient of the list, as the mouse would make it.
         list.SelectedIndex = 0
-        SendKeys.SendWait("{ENTER}")
+        Click(list, "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
         Await Pause()
 
         ' The patient's menu with the appointment as context.
@@ -251,8 +253,7 @@ Public Class TourForm
         Log($"ClinicalImageViewer after Previous: {info.Text.Replace(vbCrLf, " ")}")
         Await Pause()
         ' Two wheel notches in, as the mouse would turn them.
-        GetType(Control).GetMethod("OnMouseWheel", BindingFlags.Instance Or BindingFlags.NonPublic).
-            Invoke(_viewer, {New MouseEventArgs(MouseButtons.None, 0, 300, 300, 240)})
+        Click(_viewer, "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, 300, 300, 240))
         Log("ClinicalImageViewer zoomed in two notches")
         Await Pause()
         Find(Of Button)(_viewer, "btnContrastBrightness").PerformClick()
@@ -301,6 +302,11 @@ Public Class TourForm
         Log($"dlgNewPreApproval returned: {New PayPal.dlgNewPreApproval().GetSelection()}")
         Log("Done.")
     End Function
+
+    ''' <summary>Raises a mouse event on the control, as X would deliver it.</summary>
+    Private Shared Sub Click(c As Control, onEvent As String, e As MouseEventArgs)
+        GetType(Control).GetMethod(onEvent, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(c, {e})
+    End Sub
 
     Private Shared Function FindTextBox(c As Control) As TextBox
         Return GetAll(c).OfType(Of TextBox)().First()

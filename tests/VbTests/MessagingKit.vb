@@ -20,13 +20,23 @@ Friend Module MessagingKit
         If SmtpServer.GetOne("IsSystem = 0") Is Nothing Then
             Call New SmtpServer With {.Description = "SMTP sink", .ServerName = "127.0.0.1", .Port = 2525}.Save()
         End If
-        Dim ss = SystemSettings.GetCachedSystemSettings(0)
-        ss.PracticeName = "Harbour Clinic"
-        ss.PracticeEmail = "clinic@example.test"
-        ss.PhoneCountryCode = "61"
-        ss.SMSSignature = "Harbour Clinic"
-        ss.Save()
-        Return ss
+        Return SetPractice("PracticeName", "Harbour Clinic", "PracticeEmail", "clinic@example.test", "PhoneCountryCode", "61", "SMSSignature", "Harbour Clinic")
+    End Function
+
+    ''' <summary>
+    ''' Sets only the given columns of the practice's settings (name, value, ...), so that other tests' settings stay, and
+    ''' reloads the cached settings the code reads.
+    ''' </summary>
+    Friend Function SetPractice(ParamArray nameValues() As String) As SystemSettings
+        Dim c As New SqlClient.SqlCommand
+        Dim sets As New List(Of String)
+        For i = 0 To nameValues.Length - 1 Step 2
+            sets.Add($"[{nameValues(i)}] = @p{i}")
+            c.Parameters.AddWithValue($"@p{i}", nameValues(i + 1))
+        Next
+        c.CommandText = $"UPDATE SystemSettings SET {String.Join(", ", sets)}"
+        DatabaseUtils.ExecuteNonQuery(c)
+        Return SystemSettings.GetCachedSystemSettings(0)
     End Function
 
     ''' <summary>A patient with a family (Parents) and a preferred doctor (Users), as merged letters need.</summary>

@@ -22,19 +22,15 @@ Public Class ServiceFixture
     Public ReadOnly Property Service As New RunningService
 
     Public Sub New()
-        Dim ss = MessagingKit.UsePractice()
-        ss.UnpackedVersion = "3.2.0.200"
-        ss.SmsServerType = "Email"
-        ss.SMSProvider = "sms-gateway.example.test"
-        ss.Save()
+        MessagingKit.UsePractice()
+        Sql("UPDATE SystemSettings SET UnpackedVersion = '3.2.0.200', SmsServerType = 'Email', SMSProvider = 'sms-gateway.example.test'")
+        SystemSettings.GetCachedSystemSettings(0)
         ' The update site holds the installed version, so the service's start finds nothing to install.
         WebCall("PUT", $"{WebStandIn}/updates/ZTSetup.msi?version={ZtVersion()}", "installed")
         Service.Start()
         ' The practice's transactional mail goes through its own server (the sink), not the system servers
         ' the first start adds with placeholder credentials.
-        ss = SystemSettings.GetCachedSystemSettings(0)
-        ss.SmtpServerTransID = SmtpServer.GetOne("IsSystem = 0").SmtpServerID
-        ss.Save()
+        Sql("UPDATE SystemSettings SET SmtpServerTransID = @s", "@s", SmtpServer.GetOne("IsSystem = 0").SmtpServerID)
         SystemSettings.GetCachedSystemSettings(0)
     End Sub
 

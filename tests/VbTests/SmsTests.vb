@@ -9,10 +9,8 @@ Imports Xunit
 ''' </summary>
 <Collection("Messaging")>
 Public Class SmsTests
-    Private ReadOnly _ss As SystemSettings
-
     Public Sub New()
-        _ss = MessagingKit.UsePractice()
+        MessagingKit.UsePractice()
     End Sub
 
     Private Shared Function NewSms(patient As Patient, message As String) As Sms
@@ -21,9 +19,7 @@ Public Class SmsTests
 
     <Fact>
     Public Sub SendToPatientThroughTheEmailGateway()
-        _ss.SmsServerType = "Email"
-        _ss.SMSProvider = "sms-gateway.example.test"
-        _ss.Save()
+        SetPractice("SmsServerType", "Email", "SMSProvider", "sms-gateway.example.test")
         Dim patient = NewFamilyPatient(UniqueEmail("sms"), $"04{Guid.NewGuid.GetHashCode() And &HFFFFFFF:00000000}")
 
         Dim item = NewSms(patient, "See you soon, ~KnownAs~").SendToPatient("SmsTests")
@@ -39,9 +35,7 @@ Public Class SmsTests
     Public Sub SendToPatientThroughRendavioCarriesTheLoginToken()
         Dim key = $"rendavio-{Guid.NewGuid:N}"
         WebCall("POST", $"{WebStandIn}/rendavio/standin/keys", $"{{""apiKey"":""{key}"",""displayName"":""Front desk"",""site"":""Harbour"",""smsCallerId"":""+61400000001""}}")
-        _ss.SmsServerType = "Rendavio"
-        _ss.RendavioApiKey = key
-        _ss.Save(False)
+        SetPractice("SmsServerType", "Rendavio", "RendavioApiKey", key)
         Dim patient = NewFamilyPatient(UniqueEmail("rv"))
         Dim text = $"Appointment reminder {Guid.NewGuid:N}"
 
@@ -58,9 +52,7 @@ Public Class SmsTests
     Public Sub AFailedSendIsAnErrorThatTheCallerSees()
         Dim key = $"rendavio-{Guid.NewGuid:N}"
         WebCall("POST", $"{WebStandIn}/rendavio/standin/keys", $"{{""apiKey"":""{key}"",""displayName"":""Front desk"",""site"":""Harbour""}}")
-        _ss.SmsServerType = "Rendavio"
-        _ss.RendavioApiKey = key
-        _ss.Save(False)
+        SetPractice("SmsServerType", "Rendavio", "RendavioApiKey", key)
         Dim patient = NewFamilyPatient(UniqueEmail("rv"))
 
         Dim item = NewSms(patient, "Hello").SendToPatient("SmsTests")
