@@ -1210,7 +1210,7 @@ CREATE TABLE [SystemSettings] (
     [SMSProvider] nvarchar(100) NULL,
     [SMSCountryCode] nvarchar(10) NULL,
     [PhoneCountryCode] nvarchar(10) NULL,
-    [SMSSignature] nvarchar(255) NULL,
+    [SMSSignature] nvarchar(255) NULL DEFAULT (''),
     [SmsServerType] nvarchar(50) NULL,
     [SmsSmtpServer] varchar(50) NOT NULL DEFAULT ('Marketing'),
     [SmtpServerTransID] uniqueidentifier NOT NULL DEFAULT ('00000000-0000-0000-0000-000000000000'),
