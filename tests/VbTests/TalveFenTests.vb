@@ -19,7 +19,7 @@ Public Class TalveFenTests
                                             Splash.SplashShow("Preparing Report...")
                                             ready.Set()
                                             Application.Run()
-                                        End Sub)
+                                        End Sub) With {.IsBackground = True}
         ui.Start()
         Assert.True(ready.Wait(20000))
         Try
