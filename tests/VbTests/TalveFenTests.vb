@@ -9,34 +9,26 @@ Public Class TalveFenTests
 
     <Fact>
     Public Sub SplashShowsAndHidesFromAnotherThread()
-        ' The splash lives on a UI thread with a message loop; the calls below come from this
-        ' thread, as the Word watchdog's timer makes them.
-        Dim host As Form = Nothing
-        Dim ready As New Threading.ManualResetEventSlim()
-        Dim ui As New Threading.Thread(Sub()
-                                            host = New Form()
-                                            Dim h = host.Handle
-                                            Splash.SplashShow("Preparing Report...")
-                                            ready.Set()
-                                            Application.Run()
-                                        End Sub) With {.IsBackground = True}
-        ui.Start()
-        Assert.True(ready.Wait(20000))
+        ' The splash belongs to this thread, whose messages are pumped below; the calls come from a
+        ' pool thread, as the Word watchdog's timer makes them.
+        Splash.SplashShow("Preparing Report...")
+        Dim seen As New List(Of Boolean)
+        Dim calls = Task.Run(Sub()
+                                 seen.Add(Splash.SplashIsShowing())
+                                 Splash.SplashSetTopmost(False)
+                                 Splash.SplashHide()
+                                 seen.Add(Splash.SplashIsShowing())
+                                 Splash.SplashShow("Shown again")
+                                 seen.Add(Splash.SplashIsShowing())
+                             End Sub)
         Try
-            Assert.True(Splash.SplashIsShowing())
-            Splash.SplashSetTopmost(False)
-            Splash.SplashHide()
-            Assert.False(Splash.SplashIsShowing())
-            Splash.SplashShow("Shown again")
-            Assert.True(Splash.SplashIsShowing())
+            Assert.True(PumpUntil(Function() calls.IsCompleted))
+            calls.Wait()
+            Assert.Equal({True, False, True}, seen.ToArray())
         Finally
-            host.Invoke(Sub()
-                            For Each f In Application.OpenForms.OfType(Of FrmActionSplashScreen)().ToList()
-                                f.Dispose()
-                            Next
-                            Application.ExitThread()
-                        End Sub)
-            ui.Join(10000)
+            For Each f In Application.OpenForms.OfType(Of FrmActionSplashScreen)().ToList()
+                f.Dispose()
+            Next
         End Try
         Assert.False(Splash.SplashIsShowing())
     End Sub
