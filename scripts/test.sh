@@ -14,7 +14,7 @@ rc=0
 mkdir -p .run/results
 for dll in tests/*/bin/Debug/net48/*Tests.dll; do
   name=$(basename "$dll" .dll)
-  xvfb-run -a mono "$RUNNER" "$dll" -noappdomain -xml ".run/results/$name.xml" || rc=1
+  xvfb-run -a mono "$RUNNER" "$dll" -noappdomain -parallel none -xml ".run/results/$name.xml" || rc=1
 done
 python3 - .run/results/*.xml <<'PY'
 import sys, xml.etree.ElementTree as ET
