@@ -91,7 +91,7 @@ start() {
   # CUPS with one queue, PDF (cups-pdf), the default printer: each job becomes a PDF in $RUN/pdf.
   mkdir -p "$RUN/pdf"
   sed -i "s|^Out .*|Out $RUN/pdf|" /etc/cups/cups-pdf.conf
-  [ -S /run/cups/cups.sock ] || { start_bg cupsd cupsd -f; for _ in $(seq 1 50); do [ -S /run/cups/cups.sock ] && break; sleep 0.2; done; }
+  lpstat -r 2>/dev/null | grep -q "scheduler is running" || { start_bg cupsd cupsd -f; for _ in $(seq 1 50); do lpstat -r 2>/dev/null | grep -q "scheduler is running" && break; sleep 0.2; done; }
   lpstat -p PDF >/dev/null 2>&1 || lpadmin -p PDF -E -v cups-pdf:/ -P /usr/share/ppd/cups-pdf/CUPS-PDF_opt.ppd 2>/dev/null || return 1
   lpadmin -d PDF
 
