@@ -10,13 +10,13 @@ namespace CsTests
         [Fact]
         public void WrongArgumentCountIsLoggedAsFailedUpdate()
         {
-            // The updater logs under <Program Files>/Ixmenex; on Mono Program Files is "", so the folder is taken from the working directory.
-            var dir = Path.Combine(Path.GetTempPath(), "ztupdater-" + Guid.NewGuid().ToString("N"));
-            Directory.CreateDirectory(Path.Combine(dir, "Ixmenex"));
+            // The updater logs under <Program Files>/Ixmenex, its installation folder.
+            var dir = Path.Combine(Microsoft.VisualBasic.FileIO.SpecialDirectories.ProgramFiles, "Ixmenex");
+            Directory.CreateDirectory(dir);
             var exe = Path.Combine(Path.GetDirectoryName(typeof(ZTUpdater1Tests).Assembly.Location), "ZTUpdater1.exe");
-            var psi = new ProcessStartInfo("mono", "\"" + exe + "\" only-one-argument") { WorkingDirectory = dir, UseShellExecute = false };
+            var psi = new ProcessStartInfo("mono", "\"" + exe + "\" only-one-argument") { UseShellExecute = false };
             using (var p = Process.Start(psi)) { Assert.True(p.WaitForExit(60000)); }
-            var log = File.ReadAllText(Path.Combine(dir, "Ixmenex", "ZTUpdaterLog.txt"));
+            var log = File.ReadAllText(Path.Combine(dir, "ZTUpdaterLog.txt"));
             Assert.Contains("UPDATE FAILED: args.length <> 3", log);
             Assert.Contains("Completed", log);
         }
