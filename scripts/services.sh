@@ -98,7 +98,7 @@ start() {
   start_mqtt || return 1
 
   start_bg web python3 "$ROOT/stubs/web/server.py" $WEB_PORT
-  start_bg smtp /usr/bin/python3 -m aiosmtpd -n -c aiosmtpd.handlers.Mailbox "$RUN/mail" -l 127.0.0.1:$SMTP_PORT
+  start_bg smtp /usr/bin/python3 "$ROOT/stubs/smtp/sink.py" "$RUN/mail" $SMTP_PORT
   wait_port $WEB_PORT 20 && wait_port $SMTP_PORT 20
 }
 
