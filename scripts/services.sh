@@ -33,12 +33,13 @@ stop_one() {
 
 # MQTT broker: Debian's mosquitto with a websockets+TLS listener on 127.0.0.1:$MQTT_PORT, as MqttSl
 # speaks wss only. Its certificate (for localhost) is signed by a local CA made here, which is added to
-# Mono's trust store of this user.
+# Mono's trust store of this user. Each CA gets its own name: Mono's store files a CA under the hash of
+# its name, and cert-sync keeps an older file of the same name rather than the new CA.
 start_mqtt() {
   local d=$RUN/mqtt
   mkdir -p "$d"
   if [ ! -f "$d/server.crt" ]; then
-    { openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=Clinic local MQTT CA" -keyout "$d/ca.key" -out "$d/ca.crt" \
+    { openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=Clinic local MQTT CA $(date +%s%N)" -keyout "$d/ca.key" -out "$d/ca.crt" \
         -addext "basicConstraints=critical,CA:TRUE" -addext "keyUsage=critical,keyCertSign,cRLSign" &&
       openssl req -newkey rsa:2048 -nodes -subj "/CN=localhost" -keyout "$d/server.key" -out "$d/server.csr" &&
       printf 'subjectAltName=DNS:localhost,IP:127.0.0.1\nextendedKeyUsage=serverAuth\n' >"$d/ext.cnf" &&
