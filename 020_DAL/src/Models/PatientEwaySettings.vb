@@ -1,5 +1,3 @@
-Imports Newtonsoft.Json
-
 Namespace Models
 ''' <summary>
 ''' A patient's eWay token and masked card for one bank account, kept as JSON in their
@@ -19,14 +17,13 @@ Public Class PatientEwaySettings
     ''' </summary>
     Public Shared Function GetOne(patientId As Guid, bankAccountId As Guid) As PatientEwaySettings
         Dim row = PatientPayerSetting.GetOrCreateOne(patientId, bankAccountId, PatientPayerSetting.PatientPayerTypes.eWay)
-        Dim settings = If(String.IsNullOrEmpty(row.Json), New PatientEwaySettings, JsonConvert.DeserializeObject(Of PatientEwaySettings)(row.Json))
+        Dim settings = row.GetJson(Of PatientEwaySettings)()
         settings._row = row
         Return settings
     End Function
 
     Public Sub Save()
-        _row.Json = JsonConvert.SerializeObject(Me)
-        _row.Save()
+        _row.SaveJson(Me)
     End Sub
 End Class
 End Namespace

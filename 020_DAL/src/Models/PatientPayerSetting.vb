@@ -44,6 +44,18 @@ Namespace Models
             Return one
         End Function
 
+        ''' <summary>
+        ''' The payer's settings kept as JSON in this row; new, empty ones when the row has none.
+        ''' </summary>
+        Public Function GetJson(Of T As New)() As T
+            Return If(String.IsNullOrEmpty(Json), New T, Newtonsoft.Json.JsonConvert.DeserializeObject(Of T)(Json))
+        End Function
+
+        Public Sub SaveJson(settings As Object)
+            Json = Newtonsoft.Json.JsonConvert.SerializeObject(settings)
+            Save()
+        End Sub
+
         Public Property PatientPayerSettingID As Guid
         Public Property PatientID As Guid
         Public Property BankAccountID As Guid

@@ -1,5 +1,3 @@
-Imports Newtonsoft.Json
-
 Namespace Models
 ''' <summary>
 ''' A patient's Stripe customer and saved card for one bank account, kept as JSON in their
@@ -51,14 +49,13 @@ Public Class PatientStripeSettings
     ''' </summary>
     Public Shared Function GetOne(patientId As Guid, bankAccountId As Guid) As PatientStripeSettings
         Dim row = PatientPayerSetting.GetOrCreateOne(patientId, bankAccountId, PatientPayerSetting.PatientPayerTypes.stripe)
-        Dim settings = If(String.IsNullOrEmpty(row.Json), New PatientStripeSettings, JsonConvert.DeserializeObject(Of PatientStripeSettings)(row.Json))
+        Dim settings = row.GetJson(Of PatientStripeSettings)()
         settings._row = row
         Return settings
     End Function
 
     Public Sub Save()
-        _row.Json = JsonConvert.SerializeObject(Me)
-        _row.Save()
+        _row.SaveJson(Me)
     End Sub
 End Class
 End Namespace
