@@ -48,7 +48,9 @@ Public Class DalFileTests
         Assert.NotEqual(secret, enc)
         Assert.Equal(secret, Encryption.Encryption.TripleDesDecode(enc))
         Assert.Equal("", Encryption.Encryption.TripleDesDecode(Nothing))
-        Assert.ThrowsAny(Of Exception)(Function() Encryption.Encryption.TripleDesDecode("bm90IGVuY3J5cHRlZA=="))
+        Assert.Equal("", Encryption.Encryption.TripleDesDecode("bm90IGVuY3J5cHRlZA=="))
+        ' An edition that is not encrypted is no licensed edition.
+        Assert.Equal(CType(0, IxmenexSKU), DAL.Models.SlClient.SkuFromEncrypted("Unlimited"))
 
         ' Nothing in the practice database holds a licensed edition, so the check gives Express.
         Assert.Equal(IxmenexSKU.Express, Encryption.Security.GetSKU(Properties.SlbeConnectionString))

@@ -84,6 +84,22 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub Pass_StripeAndPayPalDeclinedOnTheLastRetry_SendTheNotices()
+        ' Their records hold no encrypted card number: "**** 4242" and the pre-approval key.
+        Dim records = {StripeRecord(36, "4000000000000001", 3, $"{Now:yyyyMMddHHmmss}7"), PayPalRecord(37, "pat1@example.com", 3, $"{Now:yyyyMMddHHmmss}8")}
+
+        Pass()
+
+        For Each ntp In records
+            Assert.Equal(NeedsToPay.Statuses.Failed, Reload(ntp).GetStatus())
+            Dim sms = EmailSmsItem.GetOne($"PatientID = '{ntp.PatientID}' AND MessageType = 'Sms'")
+            Assert.Contains("has failed after 3 retries", sms.Subject)
+            Dim lastName = CStr(Scalar("SELECT LastName FROM Patients WHERE PatientID = @p", "@p", ntp.PatientID))
+            Assert.Contains(MailTo("clinic@example.test"), Function(m) m.Subject.EndsWith($"permanently failed for Anna {lastName}"))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub Pass_FirstDecline_SchedulesTheNextRetryForTomorrow()
         Dim patient = NewFamilyPatient(UniqueEmail("rhea"), "0412 555 002")
         Dim ntp = DueNeedsToPay(patient, NewPayWayAccount(), 45, CardNumber(False))
@@ -133,7 +149,7 @@ Public Class ServiceTests
         Assert.Equal(NeedsToPay.Statuses.Errored, Reload(withoutOrder).GetStatus())
     End Sub
 
-    Private Shared Function StripeRecord(amount As Decimal) As NeedsToPay
+    Private Shared Function StripeRecord(amount As Decimal, Optional cardNumber As String = "4242424242424242", Optional retryCount As Integer = 0, Optional orderNumber As String = Nothing) As NeedsToPay
         Dim key = "sk_test_" & Guid.NewGuid().ToString("N")
         Dim ba As New BankAccount With {.Name = "Stripe", .AccountType = "stripe", .StripeApikey = key, .StripeCurrency = "aud",
                                         .StripePK = "pk_test_" & Guid.NewGuid().ToString("N")}
@@ -142,14 +158,14 @@ Public Class ServiceTests
         Dim client As New Stripe.StripeClient(key, apiBase:=ConfigurationManager.AppSettings("StripeApiBase"))
         Dim config As New StripeSl.Config(patient.PatientID, ba.BankAccountID)
         Dim pm = New Stripe.PaymentMethodService(client).Create(New Stripe.PaymentMethodCreateOptions With {
-            .Type = "card", .Card = New Stripe.PaymentMethodCardOptions With {.Number = "4242424242424242", .ExpMonth = 12, .ExpYear = 2030}})
+            .Type = "card", .Card = New Stripe.PaymentMethodCardOptions With {.Number = cardNumber, .ExpMonth = 12, .ExpYear = 2030}})
         Dim si = New Stripe.SetupIntentService(client).Create(New Stripe.SetupIntentCreateOptions With {
             .Customer = config.CurrentPatientStripeConfig.Settings.Id, .PaymentMethod = pm.Id, .Confirm = True})
         config.CurrentPatientStripeConfig.SetCard(New StripeSl.PaymentMethod(config).GetFromSetupIntentId(si.Id))
-        Return DueNeedsToPay(patient, ba.BankAccountID, amount, "**** 4242")
+        Return DueNeedsToPay(patient, ba.BankAccountID, amount, "**** 4242", retryCount, orderNumber)
     End Function
 
-    Private Shared Function PayPalRecord(amount As Decimal) As NeedsToPay
+    Private Shared Function PayPalRecord(amount As Decimal, Optional sender As String = "pam@example.com", Optional retryCount As Integer = 0, Optional orderNumber As String = Nothing) As NeedsToPay
         Dim baId = Guid.NewGuid()
         Sql("INSERT INTO BankAccounts (BankAccountID, Name, AccountType, ZTInactive, PPReceiverEmail, PPCurrency, ExchangeRate, " &
             "PPmaxTotalAmountOfAllPayments, PPmaxNumberOfPaymentsPerPeriod, PPpreApprovalDuration) " &
@@ -158,9 +174,9 @@ Public Class ServiceTests
         Dim pp As New PayPal.clsPayPal()
         Dim key = pp.CreatePreApproval(patient.PatientID, baId)("PreApprovalKey")
         Dim page = ConfigurationManager.AppSettings("PPEndpoint").Replace("AdaptivePayments/", "webscr")
-        WebCall("GET", $"{page}?cmd=_ap-preapproval&preapprovalkey={key}&sender=pam@example.com")
+        WebCall("GET", $"{page}?cmd=_ap-preapproval&preapprovalkey={key}&sender={sender}")
         pp.CheckForNewlyApprovedPa(patient.PatientID)
-        Dim ntp = DueNeedsToPay(patient, baId, amount, key)
+        Dim ntp = DueNeedsToPay(patient, baId, amount, key, retryCount, orderNumber)
         Sql("UPDATE NeedsToPay SET CCExpiryMonth = '', CCExpiryYear = '' WHERE NeedsToPayID = @id", "@id", ntp.NeedstoPayID)
         Return ntp
     End Function

@@ -26,11 +26,15 @@ Namespace Global.Encryption
         End Function
 
         ''' <summary>
-        ''' Throws on text that is not the output of TripleDesEncode.
+        ''' Text that is not the output of TripleDesEncode (a masked card number, a PayPal key) gives "".
         ''' </summary>
         Public Shared Function TripleDesDecode(s As String) As String
             If String.IsNullOrEmpty(s) Then Return ""
-            Return Encoding.UTF8.GetString(Transform(Convert.FromBase64String(s), False))
+            Try
+                Return Encoding.UTF8.GetString(Transform(Convert.FromBase64String(s), False))
+            Catch ex As Exception
+                Return ""
+            End Try
         End Function
     End Class
 
