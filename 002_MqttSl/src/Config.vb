@@ -14,7 +14,21 @@ Public Module Config
     End Enum
 
     Public Property Status As Statuses = Statuses.Pending
+    Private _failureReason As String
+
+    ''' <summary>
+    ''' Why the connection failed. Subscription.Init reads it to throw it; that sets the status back to
+    ''' Pending, so that the next Init (the service's next start attempt) connects again.
+    ''' </summary>
     Public Property FailureReason As String
+        Get
+            If Status = Statuses.Failed Then Status = Statuses.Pending
+            Return _failureReason
+        End Get
+        Set(value As String)
+            _failureReason = value
+        End Set
+    End Property
     ''' <summary>
     ''' Where MQTT failures are reported; the host program sets it, and nothing is reported while it
     ''' is Nothing.

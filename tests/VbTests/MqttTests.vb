@@ -6,7 +6,8 @@ Imports Xunit
 
 ''' <summary>
 ''' MqttSl against the local mosquitto (wss): the client's QoS 1 publish that comes back on its own
-''' subscription, also after the broker restarts under it; and a typed subscription to the practice topic.
+''' subscription, also after the broker restarts under it; and a typed subscription to the practice topic,
+''' which connects again after a connection that failed.
 ''' </summary>
 Public Class MqttTests
 
@@ -65,6 +66,24 @@ Public Class MqttTests
         Assert.Equal(first, p.Text)
         Assert.True(received.TryTake(p, TimeSpan.FromSeconds(15)))
         Assert.Equal(second, p.Text)
+        subscription.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub InitAfterAFailedConnection_ConnectsAgain()
+        TestConfig.Use()
+        Dim endpoint = ConfigurationManager.AppSettings("MqttEndpoint")
+        Config.Status = Config.Statuses.Pending
+        TestConfig.SetAppSetting("MqttEndpoint", "127.0.0.1:9")
+        Try
+            Assert.ThrowsAny(Of Exception)(Sub() Call New Subscription(Of Ping)().Init())
+        Finally
+            TestConfig.SetAppSetting("MqttEndpoint", endpoint)
+        End Try
+
+        Dim subscription As New Subscription(Of Ping)
+        subscription.Init()
+        Assert.Equal(Config.Statuses.Listening, Config.Status)
         subscription.Dispose()
     End Sub
 

@@ -5,7 +5,7 @@ Imports Xunit
 
 ''' <summary>
 ''' PubnubSl: a typed subscription to the practice channel gets what Publish sends through the relay
-''' and passes over a message that is not a payload.
+''' and passes over a message that is not a payload; a connection that failed is tried again.
 ''' </summary>
 Public Class PubnubTests
     Public Class Ping
@@ -36,6 +36,26 @@ Public Class PubnubTests
         Assert.Equal(first, p.Text)
         Assert.True(received.TryTake(p, TimeSpan.FromSeconds(15)))
         Assert.Equal(second, p.Text)
+        subscription.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub InitAfterAFailedConnection_ConnectsAgain()
+        TestConfig.Use()
+        Dim origin = ConfigurationManager.AppSettings("PubnubOrigin")
+        ' As at the service's start with the relay down: no connection yet, and nothing answers.
+        PubnubSl.Config.Status = PubnubSl.Config.Statuses.Pending
+        TestConfig.SetAppSetting("PubnubOrigin", "127.0.0.1:9")
+        Try
+            Assert.Throws(Of Exception)(Sub() Call New PubnubSl.Subscription(Of Ping)().Init())
+        Finally
+            TestConfig.SetAppSetting("PubnubOrigin", origin)
+        End Try
+
+        ' The relay is back: the next start attempt's Init connects.
+        Dim subscription As New PubnubSl.Subscription(Of Ping)
+        subscription.Init()
+        Assert.Equal(PubnubSl.Config.Statuses.Listening, PubnubSl.Config.Status)
         subscription.Dispose()
     End Sub
 End Class

@@ -15,6 +15,14 @@ Public NotInheritable Class TestConfig
         If Not Installed Then Throw New InvalidOperationException("test configuration not installed")
     End Sub
 
+    ''' <summary>Changes a setting of the test configuration, for the code that reads it next.</summary>
+    Public Shared Sub SetAppSetting(name As String, value As String)
+        Use()
+        _cfg.AppSettings.Settings(name).Value = value
+    End Sub
+
+    Private Shared _cfg As Configuration
+
     Private Shared Function Install() As Boolean
         Dim path = GetType(TestConfig).Assembly.Location & ".config"
         If String.Equals(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile, path, StringComparison.OrdinalIgnoreCase) Then Return True
@@ -22,6 +30,7 @@ Public NotInheritable Class TestConfig
         ' so that happens first, and this one goes in after it.
         System.Web.HttpUtility.UrlEncode("a b")
         Dim cfg = ConfigurationManager.OpenMappedExeConfiguration(New ExeConfigurationFileMap With {.ExeConfigFilename = path}, ConfigurationUserLevel.None)
+        _cfg = cfg
         Dim field = GetType(ConfigurationManager).GetField("configSystem", BindingFlags.Static Or BindingFlags.NonPublic)
         field.SetValue(Nothing, New FileConfigSystem(cfg))
         Return True
