@@ -3,8 +3,9 @@
 // its file. For a .docx (an Open XML package) DocumentFormat.OpenXml does the work: the mail merge fills the
 // MERGEFIELDs from the tab-separated data source (a header line, then one data line), pictures are embedded at
 // a bookmark or beside a shape, and field codes can be read and changed. Other formats are carried unchanged.
-// PDF export runs LibreOffice (soffice) headless. Fields.Update leaves field results as stored; windows,
-// printing, alerts and the printer only keep the values they are given.
+// PDF export runs LibreOffice (soffice) headless. Fields.Update puts the picture of its file into each INCLUDEPICTURE
+// field and leaves other field results as stored; windows, printing, alerts and the printer only keep the values
+// they are given.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -325,6 +326,24 @@ namespace Microsoft.Office.Interop.Word
             if (Simple != null) { Simple.Instruction = text; return; }
             for (var i = 0; i < Codes.Count; i++) Codes[i].Text = i == 0 ? text : "";
         }
+
+        /// <summary>Makes the run the field's result, in place of the result it had; the field stays.</summary>
+        internal void SetResult(W.Run result)
+        {
+            if (Simple != null) { Simple.RemoveAllChildren(); Simple.Append(result); return; }
+            var depth = 0;
+            var separate = Runs.FindIndex(r =>
+            {
+                var type = r.GetFirstChild<W.FieldChar>()?.FieldCharType?.Value;
+                if (type == W.FieldCharValues.Begin) depth++;
+                if (type == W.FieldCharValues.End) depth--;
+                return depth == 1 && type == W.FieldCharValues.Separate;
+            });
+            var end = Runs[Runs.Count - 1];
+            if (separate < 0) end.InsertBeforeSelf(new W.Run(new W.FieldChar { FieldCharType = W.FieldCharValues.Separate }));
+            else Runs.Skip(separate + 1).Take(Runs.Count - separate - 2).ToList().ForEach(r => r.Remove());
+            end.InsertBeforeSelf(result);
+        }
     }
 
     public class Fields : IEnumerable<Field>
@@ -332,7 +351,26 @@ namespace Microsoft.Office.Interop.Word
         private readonly _Document _doc;
         internal Fields(_Document doc) { _doc = doc; }
 
-        public int Update() => 0;
+        /// <summary>
+        /// As Word does for the main document's fields: each INCLUDEPICTURE field whose file is there gets the picture as
+        /// its result. The file name's doubled backslashes (as field codes write one) and single ones are path separators.
+        /// Other fields keep their results.
+        /// </summary>
+        public int Update()
+        {
+            if (!_doc.IsOpenXml) return 0;
+            _doc.Edit(wd =>
+            {
+                foreach (var field in FieldSpan.FindAll(wd).Where(f => (f.Simple ?? (OpenXmlElement)f.Runs[0]).Ancestors<W.Body>().Any()))
+                {
+                    var m = Regex.Match(field.Instruction, "^\\s*INCLUDEPICTURE\\s+(\"([^\"]*)\"|(\\S+))", RegexOptions.IgnoreCase);
+                    if (!m.Success) continue;
+                    var file = Regex.Replace(m.Groups[2].Success ? m.Groups[2].Value : m.Groups[3].Value, @"\\\\?", Path.DirectorySeparatorChar.ToString());
+                    if (File.Exists(file)) field.SetResult(new W.Run(Pictures.NewDrawing(wd.MainDocumentPart, file)));
+                }
+            });
+            return 0;
+        }
 
         public IEnumerator<Field> GetEnumerator()
         {
@@ -447,37 +485,8 @@ namespace Microsoft.Office.Interop.Word
             doc.Edit(wd =>
             {
                 var main = wd.MainDocumentPart;
-                string contentType;
-                switch (Path.GetExtension(fileName).ToLowerInvariant())
-                {
-                    case ".png": contentType = "image/png"; break;
-                    case ".gif": contentType = "image/gif"; break;
-                    case ".bmp": contentType = "image/bmp"; break;
-                    default: contentType = "image/jpeg"; break;
-                }
-                var part = main.AddImagePart(contentType);
-                using (var fs = File.OpenRead(fileName)) part.FeedData(fs);
-                long cx, cy;
-                using (var img = System.Drawing.Image.FromFile(fileName))
-                {
-                    cx = cxEmu ?? (long)(img.Width * 914400L / Math.Max(1f, img.HorizontalResolution));
-                    cy = cyEmu ?? (long)(img.Height * 914400L / Math.Max(1f, img.VerticalResolution));
-                }
-                newId = main.Document.Descendants<DW.DocProperties>().Select(p => p.Id.Value).DefaultIfEmpty(0u).Max() + 1;
-                var name = System.Security.SecurityElement.Escape(Path.GetFileName(fileName));
-                var drawing = new W.Drawing(
-                    "<w:drawing xmlns:w=\"http://schemas.openxmlformats.org/wordprocessingml/2006/main\"" +
-                    " xmlns:wp=\"http://schemas.openxmlformats.org/drawingml/2006/wordprocessingDrawing\"" +
-                    " xmlns:a=\"http://schemas.openxmlformats.org/drawingml/2006/main\"" +
-                    " xmlns:pic=\"http://schemas.openxmlformats.org/drawingml/2006/picture\"" +
-                    " xmlns:r=\"http://schemas.openxmlformats.org/officeDocument/2006/relationships\">" +
-                    $"<wp:inline distT=\"0\" distB=\"0\" distL=\"0\" distR=\"0\"><wp:extent cx=\"{cx}\" cy=\"{cy}\"/>" +
-                    $"<wp:docPr id=\"{newId}\" name=\"Picture {newId}\"/>" +
-                    "<a:graphic><a:graphicData uri=\"http://schemas.openxmlformats.org/drawingml/2006/picture\"><pic:pic>" +
-                    $"<pic:nvPicPr><pic:cNvPr id=\"{newId}\" name=\"{name}\"/><pic:cNvPicPr/></pic:nvPicPr>" +
-                    $"<pic:blipFill><a:blip r:embed=\"{main.GetIdOfPart(part)}\"/><a:stretch><a:fillRect/></a:stretch></pic:blipFill>" +
-                    $"<pic:spPr><a:xfrm><a:off x=\"0\" y=\"0\"/><a:ext cx=\"{cx}\" cy=\"{cy}\"/></a:xfrm><a:prstGeom prst=\"rect\"><a:avLst/></a:prstGeom></pic:spPr>" +
-                    "</pic:pic></a:graphicData></a:graphic></wp:inline></w:drawing>");
+                var drawing = NewDrawing(main, fileName, cxEmu, cyEmu);
+                newId = Id(drawing);
                 var run = new W.Run(drawing);
                 var at = range?.Locate(wd);
                 if (at == null)
@@ -490,6 +499,43 @@ namespace Microsoft.Office.Interop.Word
                     at.InsertAfterSelf(run);
             });
             return newId;
+        }
+
+        /// <summary>Embeds the picture file in the main document and returns the inline drawing of it, at its own size when none is given.</summary>
+        internal static W.Drawing NewDrawing(MainDocumentPart main, string fileName, long? cxEmu = null, long? cyEmu = null)
+        {
+            string contentType;
+            switch (Path.GetExtension(fileName).ToLowerInvariant())
+            {
+                case ".png": contentType = "image/png"; break;
+                case ".gif": contentType = "image/gif"; break;
+                case ".bmp": contentType = "image/bmp"; break;
+                default: contentType = "image/jpeg"; break;
+            }
+            var part = main.AddImagePart(contentType);
+            using (var fs = File.OpenRead(fileName)) part.FeedData(fs);
+            long cx, cy;
+            using (var img = System.Drawing.Image.FromFile(fileName))
+            {
+                // A picture that gives no resolution (as Mono writes a JPEG) is 96 dpi, as in Word.
+                cx = cxEmu ?? (long)(img.Width * 914400L / (img.HorizontalResolution > 0 ? img.HorizontalResolution : 96));
+                cy = cyEmu ?? (long)(img.Height * 914400L / (img.VerticalResolution > 0 ? img.VerticalResolution : 96));
+            }
+            var newId = main.Document.Descendants<DW.DocProperties>().Select(p => p.Id.Value).DefaultIfEmpty(0u).Max() + 1;
+            var name = System.Security.SecurityElement.Escape(Path.GetFileName(fileName));
+            return new W.Drawing(
+                "<w:drawing xmlns:w=\"http://schemas.openxmlformats.org/wordprocessingml/2006/main\"" +
+                " xmlns:wp=\"http://schemas.openxmlformats.org/drawingml/2006/wordprocessingDrawing\"" +
+                " xmlns:a=\"http://schemas.openxmlformats.org/drawingml/2006/main\"" +
+                " xmlns:pic=\"http://schemas.openxmlformats.org/drawingml/2006/picture\"" +
+                " xmlns:r=\"http://schemas.openxmlformats.org/officeDocument/2006/relationships\">" +
+                $"<wp:inline distT=\"0\" distB=\"0\" distL=\"0\" distR=\"0\"><wp:extent cx=\"{cx}\" cy=\"{cy}\"/>" +
+                $"<wp:docPr id=\"{newId}\" name=\"Picture {newId}\"/>" +
+                "<a:graphic><a:graphicData uri=\"http://schemas.openxmlformats.org/drawingml/2006/picture\"><pic:pic>" +
+                $"<pic:nvPicPr><pic:cNvPr id=\"{newId}\" name=\"{name}\"/><pic:cNvPicPr/></pic:nvPicPr>" +
+                $"<pic:blipFill><a:blip r:embed=\"{main.GetIdOfPart(part)}\"/><a:stretch><a:fillRect/></a:stretch></pic:blipFill>" +
+                $"<pic:spPr><a:xfrm><a:off x=\"0\" y=\"0\"/><a:ext cx=\"{cx}\" cy=\"{cy}\"/></a:xfrm><a:prstGeom prst=\"rect\"><a:avLst/></a:prstGeom></pic:spPr>" +
+                "</pic:pic></a:graphicData></a:graphic></wp:inline></w:drawing>");
         }
     }
 

@@ -1,3 +1,4 @@
+Imports System.Drawing
 Imports System.IO
 Imports DAL
 Imports DAL.Models
@@ -17,8 +18,11 @@ Public Class DocumentTests
         MessagingKit.UsePractice()
     End Sub
 
-    ''' <summary>A letter with merge fields as Word writes them (a complex and a simple field) and a barcode bookmark.</summary>
-    Private Shared Function NewLetterTemplate() As String
+    ''' <summary>
+    ''' A letter with merge fields as Word writes them (a complex and a simple field) and a barcode bookmark; given a
+    ''' picture field's code, that field (its result empty) ends the letter.
+    ''' </summary>
+    Private Shared Function NewLetterTemplate(Optional pictureFieldCode As String = Nothing) As String
         Dim file = Path.Combine(Path.GetTempPath(), $"Letter {Guid.NewGuid:N}.docx")
         Using doc = WordprocessingDocument.Create(file, WordprocessingDocumentType.Document)
             doc.AddMainDocumentPart().Document = New W.Document(New W.Body(
@@ -35,6 +39,13 @@ Public Class DocumentTests
                     New W.Run(New W.Text("Diagnosis: ") With {.Space = SpaceProcessingModeValues.Preserve}),
                     New W.SimpleField(New W.Run(New W.Text("«Diagnosis»"))) With {.Instruction = " MERGEFIELD Diagnosis "}),
                 New W.Paragraph(New W.BookmarkStart With {.Name = "BarcodeBookmarkHorizontal", .Id = "1"}, New W.BookmarkEnd With {.Id = "1"})))
+            If pictureFieldCode IsNot Nothing Then
+                doc.MainDocumentPart.Document.Body.Append(New W.Paragraph(
+                    New W.Run(New W.FieldChar With {.FieldCharType = W.FieldCharValues.Begin}),
+                    New W.Run(New W.FieldCode(pictureFieldCode)),
+                    New W.Run(New W.FieldChar With {.FieldCharType = W.FieldCharValues.Separate}),
+                    New W.Run(New W.FieldChar With {.FieldCharType = W.FieldCharValues.End})))
+            End If
         End Using
         Return file
     End Function
@@ -63,6 +74,31 @@ Public Class DocumentTests
             Assert.Equal("Diagnosis: low back pain after a fall; not LBPX", body.Elements(Of W.Paragraph)().ElementAt(1).InnerText)
             Assert.Single(body.Descendants(Of W.Drawing)())
             Assert.Single(letter.MainDocumentPart.ImageParts)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PutsThePatientsImageInALetterWithImages()
+        Dim patient = NewFamilyPatient(UniqueEmail("posture"))
+        Using bm = TwoTone(300, 400, 100, 150)
+            AddImage(patient.PatientID, NewImageType("Posture").ImageTypeID, bm, Date.Now)
+        End Using
+        Dim template As New DocumentTemplate With {.Extension = ".docx", .Images = True}
+        template.MoveFileIn(NewLetterTemplate(" INCLUDEPICTURE ""C:\\MergeImages\\Posture.jpg"" \* MERGEFORMAT "))
+        template.Save()
+
+        Dim docs = New DocumentTemplateRendering With {.PatientId = patient.PatientID}.RenderFromTemplatesIds({template.DocumentTemplateID}.ToList())
+
+        Using letter = WordprocessingDocument.Open(PatientDocument.GetOneById(docs.Single().PatientDocumentID).GetFileName(), False)
+            ' The barcode, and in the picture field's paragraph the patient's 300 x 400 image.
+            Dim body = letter.MainDocumentPart.Document.Body
+            Assert.Equal(2, body.Descendants(Of W.Drawing)().Count())
+            Dim blip = body.Elements(Of W.Paragraph)().Last().Descendants(Of DocumentFormat.OpenXml.Drawing.Blip)().Single()
+            Using s = letter.MainDocumentPart.GetPartById(blip.Embed.Value).GetStream(), img = Image.FromStream(s)
+                Assert.Equal(New Size(300, 400), img.Size)
+            End Using
+            ' Mono writes the JPEG without a resolution: it is taken at 96 dpi, so 300 pixels are 3.125 inches.
+            Assert.Equal(2857500L, blip.Ancestors(Of DocumentFormat.OpenXml.Drawing.Wordprocessing.Inline)().Single().Extent.Cx.Value)
         End Using
     End Sub
 
