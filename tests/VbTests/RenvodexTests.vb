@@ -13,8 +13,8 @@ Public Class RenvodexTests
         TestConfig.Use()
     End Sub
 
-    Private Shared Function Connect(type As Creds.CredsType) As IRenvodex
-        Global.RenvoDex.Renvodex.Initialize(New Creds With {.AccountId = 11, .ClientId = 22, .Password = "pw", .ConnectionType = type}, "")
+    Private Shared Function Connect(type As Creds.CredsType, Optional clientId As Integer = 22, Optional password As String = "pw") As IRenvodex
+        Global.RenvoDex.Renvodex.Initialize(New Creds With {.AccountId = 11, .ClientId = clientId, .Password = password, .ConnectionType = type}, "")
         Return Global.RenvoDex.Renvodex.Proxy
     End Function
 
@@ -27,6 +27,13 @@ Public Class RenvodexTests
             .Dob = New Date(1980, 2, 3), .CardExpiryDate = New Date(2030, 1, 1)
         }
     End Function
+
+    <Fact>
+    Public Sub TestConnection_AnswersFromTheCredentialsSent()
+        Assert.True(Connect(Creds.CredsType.Live).TestConnection())
+        Assert.False(Connect(Creds.CredsType.Live, clientId:=0).TestConnection())
+        Assert.False(Connect(Creds.CredsType.Live, password:="").TestConnection())
+    End Sub
 
     <Fact>
     Public Sub GetPayments_ListsTheDaysSettlements_Live()

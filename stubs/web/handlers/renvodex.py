@@ -7,6 +7,8 @@ and List_DDR* read them back, and List_SettlementPaymentsForDate settles each au
 end when Term is 0) falls on the asked date. Approve/decline rule: an authority whose account (AccountNumber)
 ends in an odd digit is dishonoured and settles nothing. Submit_DDR refuses an authority without a
 CustomerReference, FirstName or LastName, or whose BSB/AccountNumber is not digits (Pointer 0 with errors).
+Test_Connection answers from the InterLinkCredentials header: true for a client id and account id above 0 and a
+password, else false.
 """
 import calendar, datetime, itertools, threading, time
 from xml.sax.saxutils import escape
@@ -90,17 +92,18 @@ def ddr_xml(ddr):
 
 def handle(req):
     endpoint = req.path.strip('/').split('/')[0]
-    op, ns, args, _ = _soap.parse(req.body)
+    op, ns, args, creds = _soap.parse(req.body)
     with LOCK:
-        inner = dispatch(endpoint, op, args)
+        inner = dispatch(endpoint, op, args, creds)
     if inner is None:
         return _soap.fault('%s is not served by the stand-in' % op)
     return _soap.answer(op, ns, inner)
 
 
-def dispatch(endpoint, op, a):
+def dispatch(endpoint, op, a, creds):
     if op == 'Test_Connection':
-        return '<Test_ConnectionResult>true</Test_ConnectionResult>'
+        ok = int(creds.get('Client_ID') or 0) > 0 and int(creds.get('Account_ID') or 0) > 0 and bool((creds.get('Password') or '').strip())
+        return '<Test_ConnectionResult>%s</Test_ConnectionResult>' % ('true' if ok else 'false')
     if op == 'Submit_DDR':
         ddr = a.get('oDDR') or {}
         errors = []
