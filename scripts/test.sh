@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # The one test command: installs what is missing, builds the solution, starts the local services
-# and runs every test project under Mono, then stops the services.
+# and runs every test project under Mono, in the practice's locale (en-AU) as the service runs, then stops the services.
 set -u
 ROOT=$(cd "$(dirname "$0")/.." && pwd)
 cd "$ROOT"
@@ -14,7 +14,7 @@ rc=0
 mkdir -p .run/results
 for dll in tests/*/bin/Debug/net48/*Tests.dll; do
   name=$(basename "$dll" .dll)
-  xvfb-run -a mono "$RUNNER" "$dll" -noappdomain -parallel none -xml ".run/results/$name.xml" || rc=1
+  LANG=en_AU.UTF-8 xvfb-run -a mono "$RUNNER" "$dll" -noappdomain -parallel none -xml ".run/results/$name.xml" || rc=1
 done
 python3 - .run/results/*.xml <<'PY'
 import sys, xml.etree.ElementTree as ET
