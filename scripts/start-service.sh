@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # Starts the service BrineVio (VelbeDexService) the way Windows' service control manager would: the local
-# services first (scripts/services.sh), then BrineVio.exe under mono-service in the foreground, from its bin
-# folder, with the stand-ins of the Windows tools it runs (stubs/windows-tools: cmd.exe, net, msiexec) on the
+# services first (scripts/services.sh), then BrineVio.exe in the foreground, from its bin folder, under the service
+# host stand-in (stubs/windows-tools/ServiceHost: the process ends once the service has stopped, also when it stops
+# itself), with the stand-ins of the Windows tools it runs (stubs/windows-tools: cmd.exe, net, msiexec) on the
 # PATH and its event log in Mono's local event log store. Stop it with Ctrl-C or `kill $(cat .run/windows-tools/VelbeDexService.lock)`.
 # Usage: scripts/start-service.sh
 set -u
@@ -10,8 +11,10 @@ ROOT=$(cd "$(dirname "$0")/.." && pwd)
 bash "$ROOT/scripts/services.sh" start || exit 1
 BIN=$ROOT/008_BrineVio/src/bin/Debug/net48
 UPD=$ROOT/012_ZTUpdater1/src/bin/Debug/net48/ZTUpdater1.exe
-[ -f "$BIN/BrineVio.exe" ] && [ -f "$UPD" ] || { dotnet build "$ROOT/008_BrineVio/src/BrineVio.vbproj" -v q -nologo &&
-  dotnet build "$ROOT/012_ZTUpdater1/src/ZTUpdater1.csproj" -v q -nologo; } >"$ROOT/.run/service-build.log" 2>&1 ||
+HOST=$ROOT/stubs/windows-tools/ServiceHost/bin/Debug/net48/ServiceHost.StandIn.exe
+[ -f "$BIN/BrineVio.exe" ] && [ -f "$UPD" ] && [ -f "$HOST" ] || { dotnet build "$ROOT/008_BrineVio/src/BrineVio.vbproj" -v q -nologo &&
+  dotnet build "$ROOT/012_ZTUpdater1/src/ZTUpdater1.csproj" -v q -nologo &&
+  dotnet build "$ROOT/stubs/windows-tools/ServiceHost/ServiceHost.csproj" -v q -nologo; } >"$ROOT/.run/service-build.log" 2>&1 ||
   { cat "$ROOT/.run/service-build.log"; exit 1; }
 
 export WINDOWS_TOOLS_STATE=$ROOT/.run/windows-tools
@@ -25,4 +28,7 @@ mkdir -p "$INSTALL/VelbeDex Service" && cp "$UPD" "${UPD%/*}/ServiceController.S
   cp "${UPD%/*}/ServiceController.StandIn.dll" "$INSTALL/" || exit 1
 # net start VelbeDexService (the service's self-restart, the updater) runs this script again.
 echo "$ROOT/scripts/start-service.sh" >"$WINDOWS_TOOLS_STATE/VelbeDexService.start"
-cd "$BIN" && exec mono-service --no-daemon -n:VelbeDexService -l:"$WINDOWS_TOOLS_STATE/VelbeDexService.lock" BrineVio.exe
+# On Windows the service's process is BrineVio.exe, which ZTUpdater1 waits for by name before it installs; Mono names
+# a process after its executable file, so the host runs from a copy of mono by that name.
+cp -u "$(readlink -f "$(command -v mono)")" "$WINDOWS_TOOLS_STATE/BrineVio" || exit 1
+cd "$BIN" && exec "$WINDOWS_TOOLS_STATE/BrineVio" "$HOST" VelbeDexService BrineVio.exe

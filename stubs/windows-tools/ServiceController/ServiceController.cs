@@ -1,7 +1,8 @@
 // Stand-in for System.ServiceProcess.ServiceController, the members ZTUpdater1 calls, over the Windows-tool
 // stand-ins beside this folder: a service is one registered by its start script ($WINDOWS_TOOLS_STATE/<name>.start,
-// written by scripts/start-service.sh); it is Running while the process whose id is in <name>.lock (mono-service's
-// lock file) is alive, else Stopped; Start runs "net start <name>" (stubs/windows-tools/net).
+// written by scripts/start-service.sh); it is Running while the process whose id is in <name>.lock (kept by the
+// service host stand-in, ServiceHost/, whose process ends once the service has stopped) is alive, else Stopped;
+// Start runs "net start <name>" (stubs/windows-tools/net).
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
