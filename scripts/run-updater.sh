@@ -9,7 +9,7 @@ set -u
 ROOT=$(cd "$(dirname "$0")/.." && pwd)
 UPD=$ROOT/012_ZTUpdater1/src/bin/Debug/net48/ZTUpdater1.exe
 [ -f "$UPD" ] || dotnet build "$ROOT/012_ZTUpdater1/src/ZTUpdater1.csproj" -v q -nologo >/dev/null || exit 1
-export WINDOWS_TOOLS_STATE=$ROOT/.run/windows-tools
+export LANG=en_AU.UTF-8 WINDOWS_TOOLS_STATE=$ROOT/.run/windows-tools
 export PATH=$ROOT/stubs/windows-tools:$PATH
 mkdir -p "$WINDOWS_TOOLS_STATE" /opt/Ixmenex
 exec mono "$UPD" "$(realpath "$1")" "$(realpath "$2")"

@@ -17,6 +17,8 @@ HOST=$ROOT/stubs/windows-tools/ServiceHost/bin/Debug/net48/ServiceHost.StandIn.e
   dotnet build "$ROOT/stubs/windows-tools/ServiceHost/ServiceHost.csproj" -v q -nologo; } >"$ROOT/.run/service-build.log" 2>&1 ||
   { cat "$ROOT/.run/service-build.log"; exit 1; }
 
+# The practice's locale (Mono takes the culture from LANG): money in dollars, dates day first.
+export LANG=en_AU.UTF-8
 export WINDOWS_TOOLS_STATE=$ROOT/.run/windows-tools
 export MONO_EVENTLOG_TYPE=local:$ROOT/.run/eventlog
 export PATH=$ROOT/stubs/windows-tools:$PATH
