@@ -102,7 +102,9 @@ def handle(req):
 
 def dispatch(endpoint, op, a, creds):
     if op == 'Test_Connection':
-        ok = int(creds.get('Client_ID') or 0) > 0 and int(creds.get('Account_ID') or 0) > 0 and bool((creds.get('Password') or '').strip())
+        # Mono's WCF writes the header with the data contract's field names (client_IDField, ...).
+        cred = lambda n: creds.get(n) or creds.get(n[0].lower() + n[1:] + 'Field') or ''
+        ok = int(cred('Client_ID') or 0) > 0 and int(cred('Account_ID') or 0) > 0 and bool(cred('Password').strip())
         return '<Test_ConnectionResult>%s</Test_ConnectionResult>' % ('true' if ok else 'false')
     if op == 'Submit_DDR':
         ddr = a.get('oDDR') or {}
