@@ -68,7 +68,9 @@ Public Class ServiceTests
     <Fact>
     Public Sub Pass_DeclinedOnTheLastRetry_FailsWithNotices()
         Dim patient = NewFamilyPatient(UniqueEmail("dan"), "0412 555 001")
-        Dim ntp = DueNeedsToPay(patient, NewPayWayAccount(), 40, CardNumber(False), retryCount:=3, orderNumber:=$"{Now:yyyyMMddHHmmss}9")
+        ' The last retry's order, from an earlier day: the program numbers new orders by the time and a count, and the
+        ' PayWay stand-in keeps every order of the test merchant.
+        Dim ntp = DueNeedsToPay(patient, NewPayWayAccount(), 40, CardNumber(False), retryCount:=3, orderNumber:=$"{Now.AddDays(-1):yyyyMMddHHmmss}9")
 
         Pass()
 
@@ -86,7 +88,7 @@ Public Class ServiceTests
     <Fact>
     Public Sub Pass_StripeAndPayPalDeclinedOnTheLastRetry_SendTheNotices()
         ' Their records hold no encrypted card number: "**** 4242" and the pre-approval key.
-        Dim records = {StripeRecord(36, "4000000000000001", 3, $"{Now:yyyyMMddHHmmss}7"), PayPalRecord(37, "pat1@example.com", 3, $"{Now:yyyyMMddHHmmss}8")}
+        Dim records = {StripeRecord(36, "4000000000000001", 3, $"{Now.AddDays(-1):yyyyMMddHHmmss}7"), PayPalRecord(37, "pat1@example.com", 3, $"{Now.AddDays(-1):yyyyMMddHHmmss}8")}
 
         Pass()
 
