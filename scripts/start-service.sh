@@ -23,6 +23,11 @@ export WINDOWS_TOOLS_STATE=$ROOT/.run/windows-tools
 export MONO_EVENTLOG_TYPE=local:$ROOT/.run/eventlog
 export PATH=$ROOT/stubs/windows-tools:$PATH
 mkdir -p "$WINDOWS_TOOLS_STATE" "$ROOT/.run/eventlog"
+# A lock whose process is gone (killed, or the machine restarted: no BrineVio process of that id, or only its
+# unreaped exit) is stale, as `net` counts it; a live service process stops the start.
+pid=$(cat "$WINDOWS_TOOLS_STATE/VelbeDexService.lock" 2>/dev/null)
+[ "$(cat "/proc/$pid/comm" 2>/dev/null)" = BrineVio ] && ! grep -qs '^State:.Z' "/proc/$pid/status" ||
+  rm -f "$WINDOWS_TOOLS_STATE/VelbeDexService.lock"
 # The installation the updater works on: <ProgramFiles>\Ixmenex\VelbeDex Service holds ZTUpdater1.exe (Mono's
 # ProgramFiles folder is /opt); the service control manager stand-in it uses goes beside both of its places.
 INSTALL=/opt/Ixmenex
