@@ -20,6 +20,7 @@ namespace Rendavio
         /// Log in again once the token is within 10 minutes of jwtExpiry.
         /// </summary>
         private readonly TimeSpan _jwtRefreshBefore = new TimeSpan(0, 10, 0);
+        private bool _inTimeCheck;
 
         public AuthObjectDef AuthObject
         {
@@ -64,9 +65,12 @@ namespace Rendavio
             // Sent without an auth header, so GetJwt is not re-entered.
             var ret = HttpPost("/login", body, "x-www-form-urlencoded", false);
             _authObject = JsonConvert.DeserializeObject<AuthObjectDef>(ret);
-            // HttpGet calls GetJwt; _authObject is already set here, so this does not log in
-            // again.
-            if (!TimeOk())
+            // HttpGet calls GetJwt; _authObject is already set here and _inTimeCheck blocks a
+            // renewal, so this does not log in again.
+            bool timeOk;
+            _inTimeCheck = true;
+            try { timeOk = TimeOk(); } finally { _inTimeCheck = false; }
+            if (!timeOk)
             {
                 // A failed clock check leaves no token, so the next request logs in and checks
                 // again.
@@ -112,7 +116,7 @@ namespace Rendavio
                     var expiryUTC = LocalToUtc(_authObject.user.jwtExpiry);
                     // With a 12:00 UTC expiry, renewal starts after 11:50 UTC.
                     var upliftedExpiryUTC = expiryUTC.Subtract(_jwtRefreshBefore);
-                    if (DateTime.UtcNow > upliftedExpiryUTC) LogIn();
+                    if (DateTime.UtcNow > upliftedExpiryUTC && !_inTimeCheck) LogIn();
                 }
                 // Null only if a login did not complete; LogIn throws in that case, so this is
                 // normally the token.
@@ -163,9 +167,9 @@ namespace Rendavio
                 if (useAuthHeader) request.Headers.Add("Authorization", "Bearer " + GetJwt());
                 request.ContentType = $"application/{mediaType}";
                 request.Method = "POST";
-                // ASCII turns any non-ASCII character in the body, such as an accented name or
-                // emoji in an SMS, into '?'.
-                var bytes = Encoding.ASCII.GetBytes(body);
+                // UTF-8 keeps any non-ASCII character in the body, such as an accented name or
+                // emoji in an SMS.
+                var bytes = Encoding.UTF8.GetBytes(body);
                 request.ContentLength = bytes.Length;
 
                 using (var dataStream = request.GetRequestStream())
