@@ -17,10 +17,10 @@ namespace CsTests
 
         public RendavioTests() { TestConfig.Use(); }
 
-        private static string NewKey(string callerId)
+        private static string NewKey(string callerId, int tokenMinutes = 60)
         {
             var key = "rendavio-" + Guid.NewGuid().ToString("N");
-            var account = new JObject { ["apiKey"] = key, ["displayName"] = "Front desk", ["site"] = "Harbour", ["smsCallerId"] = callerId };
+            var account = new JObject { ["apiKey"] = key, ["displayName"] = "Front desk", ["site"] = "Harbour", ["smsCallerId"] = callerId, ["tokenMinutes"] = tokenMinutes };
             using (var wc = new WebClient()) wc.UploadString(StandIn + "/standin/keys", account.ToString());
             return key;
         }
@@ -35,7 +35,7 @@ namespace CsTests
         public void SendSmsPostsTheEventWithTheLoginToken()
         {
             var key = NewKey("+61400000002");
-            var body = "Your appointment is tomorrow at 9:30. " + new string('x', 100);
+            var body = "Zoë, your appointment is tomorrow at 9:30. " + new string('x', 100);
 
             new Actions(key).SendSms("client-7", "Sam", "Lee", "+61400111222", body);
             new Actions(key).SendSms("", "", "", "+61400111333", "Second");
@@ -50,6 +50,11 @@ namespace CsTests
             Assert.Matches("^Bearer [0-9a-f]{32}$", (string)events[0]["authorization"]);
             // The second Actions for the same key reuses the token it logged in for.
             Assert.Equal((string)events[0]["authorization"], (string)events[1]["authorization"]);
+
+            // Tokens that last under the ten-minute renewal margin: each request logs in again, once.
+            var shortKey = NewKey("+61400000002", 5);
+            new Actions(shortKey).SendSms("", "", "", "+61400111555", "Short");
+            Assert.Single(EventsOf(shortKey));
         }
 
         [Fact]

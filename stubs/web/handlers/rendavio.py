@@ -2,13 +2,14 @@
 RendavioUrl / RendavioTestUrl are http://127.0.0.1:8765/rendavio:
 
   POST /login                    form apiKey=... -> {jwt, user{_id, displayName, currentSite, jwtExpiry}}; 401 for an
-                                 unknown key. A token lasts one hour (jwtExpiry in local time, as the client reads it).
+                                 unknown key. A token lasts one hour, or the key's tokenMinutes (jwtExpiry in local time,
+                                 as the client reads it).
   GET  /api/system/current-time  {"t": now, UTC}
   POST /api/events               (Bearer token) stores the event; an "sms" event needs the site's default SMS
                                  caller id, else 400 "No default SMS CallerId"
   GET  /api/events               (Bearer token) the events stored for the key
   GET  /api/sites                (Bearer token) the key's site
-  POST /standin/keys             how a run sets up an account: {apiKey, displayName, site[, smsCallerId]}
+  POST /standin/keys             how a run sets up an account: {apiKey, displayName, site[, smsCallerId, tokenMinutes]}
   GET  /standin/events           every stored event, with the Authorization header it came with
 
 A missing or unknown token answers 401.
@@ -17,7 +18,7 @@ import datetime, itertools, json, secrets, threading
 
 PREFIX = '/rendavio'
 LOCK = threading.Lock()
-KEYS = {}     # apiKey -> {displayName, site, smsCallerId, _id}
+KEYS = {}     # apiKey -> {displayName, site, smsCallerId, tokenMinutes, _id}
 TOKENS = {}   # jwt -> (apiKey, expiry UTC)
 EVENTS = []   # stored events, each with apiKey and authorization
 SEQ = itertools.count(1)
@@ -33,7 +34,8 @@ def handle(req):
         if req.method == 'POST' and path == '/standin/keys':
             k = req.json()
             KEYS[k['apiKey']] = {'_id': 'u%d' % next(SEQ), 'displayName': k.get('displayName', ''),
-                                 'site': k.get('site', ''), 'smsCallerId': k.get('smsCallerId')}
+                                 'site': k.get('site', ''), 'smsCallerId': k.get('smsCallerId'),
+                                 'tokenMinutes': k.get('tokenMinutes', 60)}
             return reply(201, KEYS[k['apiKey']])
         if req.method == 'GET' and path == '/standin/events':
             return reply(200, EVENTS)
@@ -64,7 +66,7 @@ def login(api_key):
     if user is None:
         return reply(401, {'message': 'Invalid API key'})
     jwt = secrets.token_hex(16)
-    expiry = datetime.datetime.now(datetime.timezone.utc) + datetime.timedelta(hours=1)
+    expiry = datetime.datetime.now(datetime.timezone.utc) + datetime.timedelta(minutes=user['tokenMinutes'])
     TOKENS[jwt] = (api_key, expiry)
     local = expiry.astimezone().replace(tzinfo=None).isoformat(timespec='seconds')
     return reply(200, {'jwt': jwt, 'user': {'_id': user['_id'], 'displayName': user['displayName'],
