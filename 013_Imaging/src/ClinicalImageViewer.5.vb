@@ -144,10 +144,10 @@ Partial Public Class ClinicalImageViewer
                 Case "AP Cervico-Thoracic"
                     state.CollectLandmarkPoints()
                     Dim apCervicoThoracicSpecificLine As New List(Of Point) _
-                        (New Point() {state.L2SpinousPoint, state.L1SpinousPoint, state.Landmark08,
-                                      state.Landmark09, state.Landmark10, state.Landmark11, state.Landmark12,
-                                      state.Landmark13, state.Landmark14, state.Landmark15, state.Landmark16,
-                                      state.Landmark17, state.Landmark18, state.Landmark19,
+                        (New Point() {state.L2SpinousPoint, state.L1SpinousPoint, state.T12SpinousPoint,
+                                      state.T11SpinousPoint, state.T10SpinousPoint, state.T9SpinousPoint, state.T8SpinousPoint,
+                                      state.T7SpinousPoint, state.T6SpinousPoint, state.T5SpinousPoint, state.T4SpinousPoint,
+                                      state.T3SpinousPoint, state.T2SpinousPoint, state.T1SpinousPoint,
                                       state.C7SpinousPoint, state.C6SpinousPoint, state.C5SpinousPoint,
                                       state.C4SpinousPoint, state.C3SpinousPoint, state.C2SpinousPoint,
                                       state.AxisOdontoidPoint})
@@ -155,12 +155,12 @@ Partial Public Class ClinicalImageViewer
                 Case "AP Lumbo-Pelvic"
                     state.CollectLandmarkPoints()
                     Dim apLumboPelvicSpecificLine As New List(Of Point) _
-                        (New Point() {state.Landmark01, state.Landmark02,
+                        (New Point() {state.S2SpinousPoint, state.S1SpinousPoint,
                                       state.L5SpinousPoint, state.L4SpinousPoint, state.L3SpinousPoint,
-                                      state.L2SpinousPoint, state.L1SpinousPoint, state.Landmark08,
-                                      state.Landmark09, state.Landmark10, state.Landmark11, state.Landmark12,
-                                      state.Landmark13, state.Landmark14, state.Landmark15, state.Landmark16,
-                                      state.Landmark17, state.Landmark18, state.Landmark19})
+                                      state.L2SpinousPoint, state.L1SpinousPoint, state.T12SpinousPoint,
+                                      state.T11SpinousPoint, state.T10SpinousPoint, state.T9SpinousPoint, state.T8SpinousPoint,
+                                      state.T7SpinousPoint, state.T6SpinousPoint, state.T5SpinousPoint, state.T4SpinousPoint,
+                                      state.T3SpinousPoint, state.T2SpinousPoint, state.T1SpinousPoint})
                     state.DrawLandmarkPath(gp, apLumboPelvicSpecificLine)
                     ' An empty point means the iliac crest was not collected. The crest line is
                     ' drawn only when both sides are present.
@@ -171,12 +171,12 @@ Partial Public Class ClinicalImageViewer
                 Case "Full Spine"
                     state.CollectLandmarkPoints()
                     Dim fullSpine As New List(Of Point) _
-                        (New Point() {state.Landmark01, state.Landmark02,
+                        (New Point() {state.S2SpinousPoint, state.S1SpinousPoint,
                                       state.L5SpinousPoint, state.L4SpinousPoint, state.L3SpinousPoint,
-                                      state.L2SpinousPoint, state.L1SpinousPoint, state.Landmark08,
-                                      state.Landmark09, state.Landmark10, state.Landmark11, state.Landmark12,
-                                      state.Landmark13, state.Landmark14, state.Landmark15, state.Landmark16,
-                                      state.Landmark17, state.Landmark18, state.Landmark19,
+                                      state.L2SpinousPoint, state.L1SpinousPoint, state.T12SpinousPoint,
+                                      state.T11SpinousPoint, state.T10SpinousPoint, state.T9SpinousPoint, state.T8SpinousPoint,
+                                      state.T7SpinousPoint, state.T6SpinousPoint, state.T5SpinousPoint, state.T4SpinousPoint,
+                                      state.T3SpinousPoint, state.T2SpinousPoint, state.T1SpinousPoint,
                                       state.C7SpinousPoint, state.C6SpinousPoint, state.C5SpinousPoint,
                                       state.C4SpinousPoint, state.C3SpinousPoint, state.C2SpinousPoint,
                                       state.AxisOdontoidPoint})

@@ -71,7 +71,7 @@ Partial Public Class ClinicalImageViewer
                                     End Sub}
             Dim makeLinesShape As Func(Of GraphicsPath) = AddressOf lineState.BuildShoulderHipPath
             Dim makeLineShape As Func(Of GraphicsPath) = AddressOf lineState.BuildAnkleLinePath
-            Dim addDefaultLineToShapePath = Sub(gp As System.Drawing.Drawing2D.GraphicsPath) lineState.DrawOptimalLine2(gp)
+            Dim addDefaultLineToShapePath = Sub(gp As System.Drawing.Drawing2D.GraphicsPath) lineState.DrawOptimalLineShape(gp)
             Dim addLineShapePath = Sub(gp As System.Drawing.Drawing2D.GraphicsPath) lineState.DrawSpecialLine(gp)
             ' A null imageType gives Nothing, no Case matches and nothing is drawn.
             Select Case imageType?.Name

@@ -254,11 +254,11 @@ Partial Public Class ClinicalImageViewer
     Public Shared Sub RenderSingleImageToFile(imageId As Guid, filename As String)
         Dim ctx As New ImageExportContext(Nothing) With {.FilePath = filename}
         If Not {".jpg", ".jpeg"}.Any(AddressOf ctx.HasExtension) Then Throw New ArgumentException($"File extension must be .jpg or .jpeg: {filename}")
-        ctx.Image3 = ObjectCrud(Of PatientImage).GetOneById(imageId)
-        If ctx.Image3 Is Nothing Then Throw New IO.InvalidDataException($"Image {imageId} not found")
+        ctx.SourceImage = ObjectCrud(Of PatientImage).GetOneById(imageId)
+        If ctx.SourceImage Is Nothing Then Throw New IO.InvalidDataException($"Image {imageId} not found")
         ctx.Points = ObjectCrud(Of ImageRegistrationPoint).GetList($"ImageID='{imageId}'", Nothing)
-        ctx.ImageType2 = ObjectCrud(Of ImageType).GetOneById(ctx.Image3.ImageTypeID)
-        Using bm = ImageUtil.GetBitmapFromFile(ctx.Image3.GetFileName())
+        ctx.SourceImageType = ObjectCrud(Of ImageType).GetOneById(ctx.SourceImage.ImageTypeID)
+        Using bm = ImageUtil.GetBitmapFromFile(ctx.SourceImage.GetFileName())
             If bm Is Nothing Then Throw New IO.InvalidDataException($"File of image {imageId} not found")
             ctx.SaveRendered(bm)
         End Using

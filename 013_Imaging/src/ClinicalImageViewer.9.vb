@@ -7,25 +7,25 @@ Partial Public Class ClinicalImageViewer
 
     Partial Friend NotInheritable Class LineDrawingState
         Public RegisteredPoints As List(Of ImageRegistrationPoint)
-        Public Landmark01 As Point
-        Public Landmark02 As Point
+        Public S2SpinousPoint As Point
+        Public S1SpinousPoint As Point
         Public L5SpinousPoint As Point
         Public L4SpinousPoint As Point
         Public L3SpinousPoint As Point
         Public L2SpinousPoint As Point
         Public L1SpinousPoint As Point
-        Public Landmark08 As Point
-        Public Landmark09 As Point
-        Public Landmark10 As Point
-        Public Landmark11 As Point
-        Public Landmark12 As Point
-        Public Landmark13 As Point
-        Public Landmark14 As Point
-        Public Landmark15 As Point
-        Public Landmark16 As Point
-        Public Landmark17 As Point
-        Public Landmark18 As Point
-        Public Landmark19 As Point
+        Public T12SpinousPoint As Point
+        Public T11SpinousPoint As Point
+        Public T10SpinousPoint As Point
+        Public T9SpinousPoint As Point
+        Public T8SpinousPoint As Point
+        Public T7SpinousPoint As Point
+        Public T6SpinousPoint As Point
+        Public T5SpinousPoint As Point
+        Public T4SpinousPoint As Point
+        Public T3SpinousPoint As Point
+        Public T2SpinousPoint As Point
+        Public T1SpinousPoint As Point
         Public C7SpinousPoint As Point
         Public C6SpinousPoint As Point
         Public C5SpinousPoint As Point
@@ -53,9 +53,9 @@ Partial Public Class ClinicalImageViewer
             For Each regPoint As ImageRegistrationPoint In RegisteredPoints
                 Select Case regPoint.Name
                     Case "S2 Spinous Process"
-                        Landmark01 = regPoint.GetPoint()
+                        S2SpinousPoint = regPoint.GetPoint()
                     Case "S1 Spinous Process"
-                        Landmark02 = regPoint.GetPoint()
+                        S1SpinousPoint = regPoint.GetPoint()
                     Case "L5 Spinous Process"
                         L5SpinousPoint = regPoint.GetPoint()
                     Case "L4 Spinous Process"
@@ -67,29 +67,29 @@ Partial Public Class ClinicalImageViewer
                     Case "L1 Spinous Process"
                         L1SpinousPoint = regPoint.GetPoint()
                     Case "T12 Spinous Process"
-                        Landmark08 = regPoint.GetPoint()
+                        T12SpinousPoint = regPoint.GetPoint()
                     Case "T11 Spinous Process"
-                        Landmark09 = regPoint.GetPoint()
+                        T11SpinousPoint = regPoint.GetPoint()
                     Case "T10 Spinous Process"
-                        Landmark10 = regPoint.GetPoint()
+                        T10SpinousPoint = regPoint.GetPoint()
                     Case "T9 Spinous Process"
-                        Landmark11 = regPoint.GetPoint()
+                        T9SpinousPoint = regPoint.GetPoint()
                     Case "T8 Spinous Process"
-                        Landmark12 = regPoint.GetPoint()
+                        T8SpinousPoint = regPoint.GetPoint()
                     Case "T7 Spinous Process"
-                        Landmark13 = regPoint.GetPoint()
+                        T7SpinousPoint = regPoint.GetPoint()
                     Case "T6 Spinous Process"
-                        Landmark14 = regPoint.GetPoint()
+                        T6SpinousPoint = regPoint.GetPoint()
                     Case "T5 Spinous Process"
-                        Landmark15 = regPoint.GetPoint()
+                        T5SpinousPoint = regPoint.GetPoint()
                     Case "T4 Spinous Process"
-                        Landmark16 = regPoint.GetPoint()
+                        T4SpinousPoint = regPoint.GetPoint()
                     Case "T3 Spinous Process"
-                        Landmark17 = regPoint.GetPoint()
+                        T3SpinousPoint = regPoint.GetPoint()
                     Case "T2 Spinous Process"
-                        Landmark18 = regPoint.GetPoint()
+                        T2SpinousPoint = regPoint.GetPoint()
                     Case "T1 Spinous Process"
-                        Landmark19 = regPoint.GetPoint()
+                        T1SpinousPoint = regPoint.GetPoint()
                     Case "C7 Spinous Process"
                         C7SpinousPoint = regPoint.GetPoint()
                     Case "C6 Spinous Process"
@@ -112,13 +112,13 @@ Partial Public Class ClinicalImageViewer
             Next
         End Sub
 
-        Friend Sub DrawLandmarkPath(path1 As GraphicsPath, aplpPts1 As List(Of Point))
+        Friend Sub DrawLandmarkPath(path As GraphicsPath, points As List(Of Point))
             Dim builder As PathSegmentBuilder = New PathSegmentBuilder(Nothing)
             builder.Owner = Me
-            builder.Path = path1
+            builder.Path = path
             ' Point.IsEmpty is true only at (0,0), so landmarks never set by CollectLandmarkPoints
             ' drop out here; a point marked exactly at the origin is dropped too.
-            Dim remaining As List(Of Point) = aplpPts1.Where(Function(pt) Not pt.IsEmpty).ToList()
+            Dim remaining As List(Of Point) = points.Where(Function(pt) Not pt.IsEmpty).ToList()
             ' A path needs at least two points. With zero or one remaining, nothing is added and
             ' CurrentPathPoint keeps its old value.
             If remaining.Count > 1 Then
@@ -176,10 +176,10 @@ Partial Public Class ClinicalImageViewer
         End Function
 
         Friend Function GetRegisteredPoints() As List(Of ImageRegistrationPoint)
-            Return ImagePoints.Where(Function(irp1) irp1.Registered).ToList()
+            Return ImagePoints.Where(Function(irp) irp.Registered).ToList()
         End Function
 
-        Friend Sub DrawAndDisposePath(path2 As GraphicsPath, pen As Pen)
+        Friend Sub DrawAndDisposePath(path As GraphicsPath, pen As Pen)
             ' An explicit OverlayTransform takes precedence. If it is Nothing and
             ' UseOverlayTransform is False, the canvas keeps its current transform.
             If OverlayTransform Is Nothing Then
@@ -189,12 +189,12 @@ Partial Public Class ClinicalImageViewer
             End If
             ' Exceptions from drawing are swallowed, so the path and pen below are still disposed.
             Try
-                Canvas.DrawPath(pen, path2)
+                Canvas.DrawPath(pen, path)
             Catch ex As Exception
             End Try
             ' This method owns both objects from here on, so callers must not use them again after
             ' the call.
-            path2.Dispose()
+            path.Dispose()
             pen.Dispose()
         End Sub
     End Class
@@ -205,8 +205,8 @@ Partial Public Class ClinicalImageViewer
         ''' <summary>
         ''' Unregistered points never match, even when the name is equal.
         ''' </summary>
-        Friend Function MatchesTargetName(irp1 As ImageRegistrationPoint) As Boolean
-            Return irp1.Registered AndAlso irp1.Name = TargetName
+        Friend Function MatchesTargetName(irp As ImageRegistrationPoint) As Boolean
+            Return irp.Registered AndAlso irp.Name = TargetName
         End Function
     End Class
 
@@ -216,15 +216,15 @@ Partial Public Class ClinicalImageViewer
         Public AreBothRegistered As PointsConverter(Of List(Of Point), Boolean)
         Public RenderContext As OptimalLineContext
 
-        Friend Sub DrawOptimalLine2(path2 As GraphicsPath)
+        Friend Sub DrawOptimalLineShape(path As GraphicsPath)
             ' A line width of 0 means unset and falls back to 2.
             Dim linePen As New Pen(ClinicalImageViewer.OptimalLineColour, If(RenderContext.LineWidth = 0.0F, 2.0F, RenderContext.LineWidth))
-            DrawPathCallback.Invoke(path2, linePen)
+            DrawPathCallback.Invoke(path, linePen)
         End Sub
 
-        Friend Sub DrawSpecialLine(path2 As GraphicsPath)
+        Friend Sub DrawSpecialLine(path As GraphicsPath)
             Dim linePen As New Pen(ClinicalImageViewer.SpecialColour, If(RenderContext.LineWidth = 0.0F, 2.0F, RenderContext.LineWidth))
-            DrawPathCallback.Invoke(path2, linePen)
+            DrawPathCallback.Invoke(path, linePen)
         End Sub
 
         Friend Function BuildAnkleLinePath() As GraphicsPath
@@ -317,8 +317,8 @@ Partial Public Class ClinicalImageViewer
             If other IsNot Nothing Then ImageContext = other.ImageContext
         End Sub
 
-        Friend Function MatchesCalculatedName(icv1 As ImageCalculatedValue) As Boolean
-            Return icv1.ImageID = ImageContext.Image.ImageID AndAlso icv1.Name = RowContext.Row("Name")
+        Friend Function MatchesCalculatedName(icv As ImageCalculatedValue) As Boolean
+            Return icv.ImageID = ImageContext.Image.ImageID AndAlso icv.Name = RowContext.Row("Name")
         End Function
     End Class
 
@@ -340,16 +340,16 @@ Partial Public Class ClinicalImageViewer
 
     Friend NotInheritable Class ImageExportContext
         Public FilePath As String
-        Public Image3 As PatientImage
+        Public SourceImage As PatientImage
         Public Points As List(Of ImageRegistrationPoint)
-        Public ImageType2 As ImageType
+        Public SourceImageType As ImageType
 
         Public Sub New(other As ImageExportContext)
             If other IsNot Nothing Then
                 FilePath = other.FilePath
-                Image3 = other.Image3
+                SourceImage = other.SourceImage
                 Points = other.Points
-                ImageType2 = other.ImageType2
+                SourceImageType = other.SourceImageType
             End If
         End Sub
 
@@ -360,7 +360,7 @@ Partial Public Class ClinicalImageViewer
         End Function
 
         Friend Sub SaveRendered(bm As Bitmap)
-            Using rendered As Bitmap = ClinicalImageViewer.GetRenderedBitmap(bm, True, CSng(Image3.Rotation), Points, ImageType2)
+            Using rendered As Bitmap = ClinicalImageViewer.GetRenderedBitmap(bm, True, CSng(SourceImage.Rotation), Points, SourceImageType)
                 ' Any existing file is deleted before saving. The output is always JPEG, whatever
                 ' the file extension.
                 FileUtils.DeleteFile(FilePath, False)
