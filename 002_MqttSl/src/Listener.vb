@@ -118,8 +118,7 @@ Class Listener
     Private Function IsLingoPresence(json As String) As Boolean
         ' Matches only this exact prefix, so any change in field order or spacing stops presence
         ' filtering.
-        Dim nLingo As Boolean = json.Contains("{""dataType"":""SlEventArgsString"",""data"":{""StringData"":""11")
-        Return nLingo
+        Return json.Contains("{""dataType"":""SlEventArgsString"",""data"":{""StringData"":""11")
     End Function
 
 

@@ -500,8 +500,7 @@ Public Class ZTPService
             Dim date2 = ToSqlQueryDate(MyDateAndTime.GetServerTime)
             .Add($"(ZtNextRetryAt <= {date2} OR ZtNextRetryAt = '1900-01-01')")
         End With
-        Dim res = NeedsToPay.GetOneWithStatus(NeedsToPay.Statuses.Pending, NeedsToPay.Statuses.Processing, where.GetWhereClause(True), OrderBy:="Date")
-        Return res
+        Return NeedsToPay.GetOneWithStatus(NeedsToPay.Statuses.Pending, NeedsToPay.Statuses.Processing, where.GetWhereClause(True), OrderBy:="Date")
     End Function
 
     Private Function GetThrottledNtpIds() As List(Of Guid)
@@ -596,8 +595,7 @@ Public Class ZTPService
         If expiryYear < 2000 Then expiryYear += 2000
         Dim cd1 = cardNumber.Trim.Substring(cardNumber.Trim.Length - 4)
 
-        Dim cd = $"{cd1} {expiryMonth:D2}/{expiryYear:D2}"
-        Return cd
+        Return $"{cd1} {expiryMonth:D2}/{expiryYear:D2}"
     End Function
 
     Private Sub RemoveOldThrottleItems()

@@ -353,8 +353,7 @@ Public Module Misc
         ' The interval goes to the timer in whole milliseconds. For example, 1.5 s gives 1500. A
         ' Windows Forms timer rejects anything below 1.
         Dim i = interval.TotalMilliseconds
-        Dim t = New Timer With {.Interval = CInt(i), .Enabled = True}
-        Return t
+        Return New Timer With {.Interval = CInt(i), .Enabled = True}
     End Function
 
     Public Enum ReportAction
@@ -566,8 +565,7 @@ Public Module Misc
         ' BindingList wraps the given list rather than copying it, so adds and removes through the
         ' source change data.
         Dim bindingList = New BindingList(Of T)(data)
-        Dim bs = New BindingSource(bindingList, Nothing)
-        Return bs
+        Return New BindingSource(bindingList, Nothing)
     End Function
 
     ''' <summary>
@@ -578,8 +576,7 @@ Public Module Misc
     ''' <returns></returns>
     Public Function GetCurrentOfBs(Of T)(bs As BindingSource) As T
         If bs Is Nothing OrElse bs.Position = -1 OrElse bs.Current Is Nothing Then Return Nothing
-        Dim zz As T = DirectCast(bs.Current, T)
-        Return zz
+        Return DirectCast(bs.Current, T)
     End Function
 
     ''' <summary>
@@ -606,8 +603,7 @@ Public Module Misc
             Dim box = CObj(drvDr)
             ' A DataRow that is not a T makes the DirectCast throw. The error is logged and
             ' Nothing is returned.
-            Dim unbox = DirectCast(box, T)
-            Return unbox
+            Return DirectCast(box, T)
         Catch ex As Exception
             Logging.ReportError("Misc - GetCurrentOfBsAsDr(Of T)", ex)
             Return Nothing
@@ -638,8 +634,7 @@ Public Module Misc
         If bs.Position = -1 OrElse bs.Current Is Nothing Then Return Nothing
 
         ' return result
-        Dim drv As DataRowView = CType(bs.Current, DataRowView)
-        Return drv
+        Return CType(bs.Current, DataRowView)
     End Function
 
     Public Function GetCurrentOfVue(vue As DataView, bc As BindingContext) As DataRowView
@@ -1234,8 +1229,7 @@ Public Module Misc
         sb.Append(message)
 
         ' append a space because the server still doesn't save correctly
-        Dim a = Clean.TrimString(sb.ToString(), maxLength) & " "
-        Return a
+        Return Clean.TrimString(sb.ToString(), maxLength) & " "
     End Function
 
     ''' <summary>

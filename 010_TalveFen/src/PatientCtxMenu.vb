@@ -194,8 +194,7 @@ Public Class PatientCtxMenu
 	Private Function GetPtCtrls() As List(Of ToolStripMenuItem)
 		' These four items are always created in the constructor, so callers do not check them for
 		' Nothing.
-		Dim l = New List(Of ToolStripMenuItem) From {_tsmiEmail, _tsmiSms, _tsmiMobile, _tsmiAppDesc}
-		Return l
+		Return New List(Of ToolStripMenuItem) From {_tsmiEmail, _tsmiSms, _tsmiMobile, _tsmiAppDesc}
 	End Function
 
 	Private Sub EnableTsmis(state As Boolean)

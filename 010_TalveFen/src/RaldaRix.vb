@@ -13,8 +13,8 @@ Public Module RaldaRix
         ' instead.
         Dim stackFrame As New StackFrame(1)
         Dim methodBase = stackFrame.GetMethod()
-        Dim callingClass = CStr(methodBase.ReflectedType.Name)
-        Dim callingMethod = CStr(methodBase.Name)
+        Dim callingClass = methodBase.ReflectedType.Name
+        Dim callingMethod = methodBase.Name
 
         Dim errorMessage As String = String.Format("{0} - {1}", callingClass, callingMethod)
 

@@ -545,8 +545,7 @@ Public Class BrevoService
 
     Private Function BrevoGetContact(emailOrId As String) As BrevoContact
         Dim url = $"{ApiRoot}/contacts/{Uri.EscapeDataString(emailOrId)}"
-        Dim bc = GetObject(Of BrevoContact)(url)
-        Return bc
+        Return GetObject(Of BrevoContact)(url)
     End Function
 
     Private Function ParseDob(attributes As ExpandoObject) As DateTime

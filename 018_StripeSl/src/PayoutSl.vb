@@ -92,7 +92,6 @@ Public Class PayoutSl
   End Function
 
   Public Function GetDataFrameEnd(created As Date) As Date
-    Dim ed = MyDateAndTime.ToUtcStartOfDay(created)
-    Return ed
+    Return MyDateAndTime.ToUtcStartOfDay(created)
   End Function
 End Class

@@ -154,8 +154,7 @@ ORDER BY DateCreated"
 
     Private Function GetNextLocalContact() As Contact
         Dim crmPatient = ObjectCrud(Of CrmPatient).GetOne($"Changed = 1 AND CrmId = '{CrmId}'", "DateChanged")
-        Dim result = If(crmPatient Is Nothing, Nothing, New Contact(crmPatient))
-        Return result
+        Return If(crmPatient Is Nothing, Nothing, New Contact(crmPatient))
     End Function
 
     Private Sub LocalContactProcessed(localContact As Contact)

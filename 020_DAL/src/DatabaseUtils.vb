@@ -938,8 +938,7 @@ Public Module DatabaseUtils
         If drIdXml Is Nothing Then
             Return Nothing
         End If
-        Dim obj As T = CType(Activator.CreateInstance(GetType(T), drIdXml), T)
-        Return obj
+        Return CType(Activator.CreateInstance(GetType(T), drIdXml), T)
     End Function
 
     ''' <summary>
@@ -975,8 +974,7 @@ Public Module DatabaseUtils
     ''' </summary>
     Public Function CleanApostrophes(s As String) As String
         If s Is Nothing Then Return ""
-        Dim sOut As String = System.Text.RegularExpressions.Regex.Replace(s, "(?<!')'(?!')", "''")
-        Return sOut
+        Return System.Text.RegularExpressions.Regex.Replace(s, "(?<!')'(?!')", "''")
     End Function
     Public Class WhereElements
         Public Property SqlParams As List(Of SqlParameter)

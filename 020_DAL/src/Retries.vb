@@ -422,8 +422,7 @@ Public Module Retries
 	End Class
 
 	Public Async Function SqlRetryAsync(Of T)(f As Func(Of Task(Of T))) As Task(Of T)
-		Dim res As T = Await RetryAsync(f, SqlExIgnorePhrases)
-		Return res
+		Return Await RetryAsync(f, SqlExIgnorePhrases)
 	End Function
 
 	Public Async Function RetryAsync(Of T)(f As Func(Of Task(Of T)), ignorePhrases As List(Of String)) As Task(Of T)

@@ -105,8 +105,7 @@ namespace Rendavio
                     }
                 }
             };
-            var json = JsonConvert.SerializeObject(obj, serializerSettings);
-            return json;
+            return JsonConvert.SerializeObject(obj, serializerSettings);
         }
 
         /// <summary>
@@ -114,8 +113,7 @@ namespace Rendavio
         /// </summary>
         private string FormatTo(string knownAs, string lastName, string number)
         {
-            var formattedNumber = $"{knownAs} {lastName} <{number}>";
-            return formattedNumber;
+            return $"{knownAs} {lastName} <{number}>";
         }
 
         /// <summary>

@@ -93,8 +93,7 @@ namespace Rendavio
             var cur = arr[3];
             var dt1 = DateTime.Parse(cur).ToUniversalTime();
             var dt2 = DateTime.UtcNow;
-            var check = ((dt1 - dt2).Duration() < new TimeSpan(0, 15, 0));
-            return check;
+            return ((dt1 - dt2).Duration() < new TimeSpan(0, 15, 0));
         }
 
         private DateTime LocalToUtc(DateTime input)
@@ -251,8 +250,7 @@ namespace Rendavio
                         var content = res.Content.ReadAsStreamAsync().Result;
                         using (var reader = new StreamReader(content))
                         {
-                            var msg = reader.ReadToEnd().Trim();
-                            return msg;
+                            return reader.ReadToEnd().Trim();
                         }
                     }
                 }

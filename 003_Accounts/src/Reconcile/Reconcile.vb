@@ -183,8 +183,7 @@ WHERE pay.Date >= {DAL.DatabaseUtils.ToSqlQueryDate(fromDate)} AND pay.Date < {D
 AND {idClause}
 ORDER BY pay.Date"
         Dim dt = DAL.DatabaseUtils.GetDataTable(where)
-        Dim items = DAL.DatabaseUtils.TableToList(Of Item)(dt)
-        Return items
+        Return DAL.DatabaseUtils.TableToList(Of Item)(dt)
     End Function
 
     Public Class Response

@@ -221,8 +221,7 @@ Public Class ClsStripe
 
     Public Function GenerateLogText() As String Implements IPaymentProvider.GenerateLogText
         ' The "c" format uses the current culture's currency format.
-        Dim s As String = $"OrderNo {OrderNumber} | Amount {Amount:c}"
-        Return s
+        Return $"OrderNo {OrderNumber} | Amount {Amount:c}"
     End Function
 End Class
 End Namespace

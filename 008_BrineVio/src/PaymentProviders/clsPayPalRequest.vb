@@ -128,8 +128,7 @@ Namespace PaymentProviders
         ''' PayPal needs no local setup, so both paths are ignored and this always reports success.
         ''' </summary>
         Public Function Initialise(ByVal PayWayCertificatePath As String, ByVal PayWayLogPath As String) As Boolean Implements IPaymentProvider.Initialise
-            Dim RetVal As Boolean = True
-            Return RetVal
+            Return True
         End Function
 
         Public Function ProcessPayment() As GatewayResponse Implements IPaymentProvider.ProcessPayment

@@ -60,8 +60,7 @@ Public Class AppointmentType
 
     Public Function GetSoundFilename() As String
         ' Keep the key root, ID and ".wav" extension the same as in AddSoundFileToCache.
-        Dim result = FileUtils.GetCacheFilename(ModifiedUtc, FileUtils.KeyRoots.SoundsAppointmentTypes, AppointmentTypeID, ".wav")
-        Return result
+        Return FileUtils.GetCacheFilename(ModifiedUtc, FileUtils.KeyRoots.SoundsAppointmentTypes, AppointmentTypeID, ".wav")
     End Function
 
     Public Sub AddSoundFileToCache(filename As String)

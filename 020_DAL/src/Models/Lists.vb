@@ -50,8 +50,7 @@ Public Class Lists(Of T As New)
         If dr Is Nothing Then Return Nothing
         Dim x As Object
         x = Activator.CreateInstance(GetType(T), New Object() {dr})
-        Dim retVal = CType(x, T)
-        Return retVal
+        Return CType(x, T)
     End Function
 
     Public Shared Async Function GetListAsync(tableName As String, Optional where As String = Nothing, Optional orderBy As String = Nothing) As Task(Of List(Of T))

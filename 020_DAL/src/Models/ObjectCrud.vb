@@ -382,8 +382,7 @@ Public Class ObjectCrud(Of T As New)
 
     Public Function GetId() As Object
         Dim idFieldName As String = DatabaseUtils.GetIdFieldName(_tableName)
-        Dim id As Object = CallByName(Me, idFieldName, CallType.Get)
-        Return id
+        Return CallByName(Me, idFieldName, CallType.Get)
     End Function
 
     Public Enum AuditTypes

@@ -96,8 +96,7 @@ Public Class Table
         Dim sql = $"select top(1) UnLoadedTime from arrivals 
                 where UnloadedTime is not null and PatientID = (select LastPatientID from tables where TableID = '{TableID}')
                 order by UnloadedTime desc"
-        Dim dt = ExecuteScalarAsDate(sql)
-        Return dt
+        Return ExecuteScalarAsDate(sql)
     End Function
 
     Public Sub SetAndSavePid()
