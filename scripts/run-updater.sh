@@ -7,8 +7,8 @@
 set -u
 [ $# -eq 2 ] || { echo "usage: $0 CURRENT.msi NEW.msi" >&2; exit 2; }
 ROOT=$(cd "$(dirname "$0")/.." && pwd)
-UPD=$ROOT/012_ZTUpdater1/src/bin/Debug/net48/ZTUpdater1.exe
-[ -f "$UPD" ] || dotnet build "$ROOT/012_ZTUpdater1/src/ZTUpdater1.csproj" -v q -nologo >/dev/null || exit 1
+UPD=$ROOT/ZTUpdater1/src/bin/Debug/net48/ZTUpdater1.exe
+[ -f "$UPD" ] || dotnet build "$ROOT/ZTUpdater1/src/ZTUpdater1.csproj" -v q -nologo >/dev/null || exit 1
 export LANG=en_AU.UTF-8 WINDOWS_TOOLS_STATE=$ROOT/.run/windows-tools
 export PATH=$ROOT/stubs/windows-tools:$PATH
 mkdir -p "$WINDOWS_TOOLS_STATE" /opt/Ixmenex

@@ -75,13 +75,13 @@ start() {
     --sql-mode=NO_BACKSLASH_ESCAPES,PIPES_AS_CONCAT,ANSI_QUOTES --pid-file="$RUN/mariadbd.pid"
   wait_port $MARIADB_PORT 60 || return 1
 
-  # SQL Server stand-in. Started afresh, it first loads 020_DAL/db/schema.sql into a new, empty
+  # SQL Server stand-in. Started afresh, it first loads DAL/db/schema.sql into a new, empty
   # database Ixmenex (the one ixmenex.json names); while it runs, the database is left alone.
   local sqldll=$ROOT/stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll
   [ -f "$sqldll" ] || dotnet build "$ROOT/stubs/SqlServer/SqlServer.csproj" -v q -nologo >"$RUN/sqlserver-build.log" 2>&1 \
     || { cat "$RUN/sqlserver-build.log"; return 1; }
   if ! up $SQLSERVER_PORT; then
-    dotnet "$sqldll" --script "$ROOT/020_DAL/db/schema.sql" --database Ixmenex --recreate --mariadb-port $MARIADB_PORT >"$RUN/schema.log" 2>&1 \
+    dotnet "$sqldll" --script "$ROOT/DAL/db/schema.sql" --database Ixmenex --recreate --mariadb-port $MARIADB_PORT >"$RUN/schema.log" 2>&1 \
       || { cat "$RUN/schema.log"; return 1; }
     mkdir -p "$RUN/data"
     mariadb --no-defaults -h127.0.0.1 -P$MARIADB_PORT -uroot Ixmenex -e "UPDATE SystemSettings SET DataStoragePath = '$RUN/data'" || return 1

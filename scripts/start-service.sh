@@ -9,11 +9,11 @@ set -u
 ROOT=$(cd "$(dirname "$0")/.." && pwd)
 . "$ROOT/scripts/env.sh"
 bash "$ROOT/scripts/services.sh" start || exit 1
-BIN=$ROOT/008_BrineVio/src/bin/Debug/net48
-UPD=$ROOT/012_ZTUpdater1/src/bin/Debug/net48/ZTUpdater1.exe
+BIN=$ROOT/BrineVio/src/bin/Debug/net48
+UPD=$ROOT/ZTUpdater1/src/bin/Debug/net48/ZTUpdater1.exe
 HOST=$ROOT/stubs/windows-tools/ServiceHost/bin/Debug/net48/ServiceHost.StandIn.exe
-[ -f "$BIN/BrineVio.exe" ] && [ -f "$UPD" ] && [ -f "$HOST" ] || { dotnet build "$ROOT/008_BrineVio/src/BrineVio.vbproj" -v q -nologo &&
-  dotnet build "$ROOT/012_ZTUpdater1/src/ZTUpdater1.csproj" -v q -nologo &&
+[ -f "$BIN/BrineVio.exe" ] && [ -f "$UPD" ] && [ -f "$HOST" ] || { dotnet build "$ROOT/BrineVio/src/BrineVio.vbproj" -v q -nologo &&
+  dotnet build "$ROOT/ZTUpdater1/src/ZTUpdater1.csproj" -v q -nologo &&
   dotnet build "$ROOT/stubs/windows-tools/ServiceHost/ServiceHost.csproj" -v q -nologo; } >"$ROOT/.run/service-build.log" 2>&1 ||
   { cat "$ROOT/.run/service-build.log"; exit 1; }
 
