@@ -200,25 +200,25 @@ Partial Public Class ClinicalImageViewer
                 Case "Ferguson"
                     ' Each flag records one of the four landmarks below. The extension lines need
                     ' all four.
-                    Dim hasAnkle = False, hasGreaterTrochanter = False, hasAcromion = False, hasEar = False
+                    Dim hasFemoralHeadLeft = False, hasFemoralHeadRight = False, hasSacralBaseLeft = False, hasSacralBaseRight = False
                     For Each irp As ImageRegistrationPoint In state.RegisteredPoints
                         Select Case irp.Name
                             Case "Femoral Head Left Top"
                                 cFemoralHeadLeftTop = irp.GetPoint
-                                hasAnkle = True
+                                hasFemoralHeadLeft = True
                             Case "Femoral Head Right Top"
                                 cFemoralHeadRightTop = irp.GetPoint
-                                hasGreaterTrochanter = True
+                                hasFemoralHeadRight = True
                             Case "Sacral Base Left"
                                 cSacralBaseLeft = irp.GetPoint
-                                hasAcromion = True
+                                hasSacralBaseLeft = True
                             Case "Sacral Base Right"
                                 cSacralBaseRight = irp.GetPoint
-                                hasEar = True
+                                hasSacralBaseRight = True
                         End Select
                     Next
 
-                    If hasGreaterTrochanter = True And hasAnkle = True And hasEar = True And hasAcromion = True Then
+                    If hasFemoralHeadRight = True And hasFemoralHeadLeft = True And hasSacralBaseRight = True And hasSacralBaseLeft = True Then
                         Try
                             gp.AddLine(cSacralBaseLeft, cSacralBaseRight)
                             Dim dif_x, dif_y As Integer
@@ -374,7 +374,7 @@ Partial Public Class ClinicalImageViewer
                     gp.AddLine(cAcromionLeft, cAcromionRight)
             End Select
             ' A line width of 0 means the default width of 2.
-            Using actualPen As New Pen(ActualLineColour, If(lineWidth = 0, 2, lineWidth))
+            Using actualPen As New Pen(ActualLineColour, If(lineWidth = 0, ActualLineWidth, lineWidth))
                 If doPresentationTransform Then
                     Dim presentationTransform = GetPresentationTransform(currentDto, Nothing)
                     ' If the presentation transform cannot be applied, the path is still drawn

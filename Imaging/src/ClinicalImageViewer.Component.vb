@@ -492,11 +492,7 @@ Partial Public Class ClinicalImageViewer
         w = CType(d_left, Integer)
         height = CType(d_top, Integer)
 
-        Dim Size As Size
-
-        Size = New Size(CType(w, Integer), CType(height, Integer))
-
-        Return (Size)
+        Return New Size(CType(w, Integer), CType(height, Integer))
 
     End Function
 #End Region

@@ -211,19 +211,19 @@ Partial Public Class ClinicalImageViewer
     End Class
 
     Friend NotInheritable Class OptimalLineState
-        Public DrawPathCallback As PathPenAction(Of GraphicsPath, Pen)
-        Public GetPointByName As PointNameResolver(Of String, Point)
-        Public AreBothRegistered As PointsConverter(Of List(Of Point), Boolean)
+        Public DrawPathCallback As Action(Of GraphicsPath, Pen)
+        Public GetPointByName As Func(Of String, Point)
+        Public AreBothRegistered As Func(Of List(Of Point), Boolean)
         Public RenderContext As OptimalLineContext
 
         Friend Sub DrawOptimalLineShape(path As GraphicsPath)
             ' A line width of 0 means unset and falls back to 2.
-            Dim linePen As New Pen(ClinicalImageViewer.OptimalLineColour, If(RenderContext.LineWidth = 0.0F, 2.0F, RenderContext.LineWidth))
+            Dim linePen As New Pen(ClinicalImageViewer.OptimalLineColour, If(RenderContext.LineWidth = 0.0F, ClinicalImageViewer.OptimalLineWidth, RenderContext.LineWidth))
             DrawPathCallback.Invoke(path, linePen)
         End Sub
 
         Friend Sub DrawSpecialLine(path As GraphicsPath)
-            Dim linePen As New Pen(ClinicalImageViewer.SpecialColour, If(RenderContext.LineWidth = 0.0F, 2.0F, RenderContext.LineWidth))
+            Dim linePen As New Pen(ClinicalImageViewer.SpecialColour, If(RenderContext.LineWidth = 0.0F, ClinicalImageViewer.SpecialColourWidth, RenderContext.LineWidth))
             DrawPathCallback.Invoke(path, linePen)
         End Sub
 
@@ -387,12 +387,6 @@ Partial Public Class ClinicalImageViewer
             IsSet = True
         End Sub
     End Class
-
-    Friend Delegate Sub PathPenAction(Of T1, T2)(arg1 As T1, arg2 As T2)
-
-    Friend Delegate Function PointNameResolver(Of TIn, TOut)(arg As TIn) As TOut
-
-    Friend Delegate Function PointsConverter(Of TIn, TOut)(arg As TIn) As TOut
 
     Public Delegate Sub AnalysisDoneEventHandler()
 

@@ -89,12 +89,12 @@ Partial Public Class ClinicalImageViewer
 	End Sub
 
 	Public Sub ShowImage(ByVal patientId As Guid,
-					ByVal imageTypeId1 As Guid,
+					ByVal imageTypeId As Guid,
 					Optional ByVal forceRefresh As Boolean = False,
 					 Optional blnShowToolButtons As Boolean = True)
 		Try
-			Dim Sql As String = String.Format("Select * From Images Where PatientID='{0}' AND ImageTypeID='{1}'", patientId, imageTypeId1)
-			ShowImageCommon(Sql, blnShowToolButtons, imageTypeId:=imageTypeId1)
+			Dim Sql As String = String.Format("Select * From Images Where PatientID='{0}' AND ImageTypeID='{1}'", patientId, imageTypeId)
+			ShowImageCommon(Sql, blnShowToolButtons, imageTypeId:=imageTypeId)
 
 		Catch ex As Exception
 			ErrorSender.SendError("ClinicalImageViewer - ShowImage", ex)
@@ -118,11 +118,11 @@ Partial Public Class ClinicalImageViewer
 
 	End Sub
 
-	Public Sub ShowImage(ByVal patientId As Guid, ByVal imageTypeID1 As Guid,
+	Public Sub ShowImage(ByVal patientId As Guid, ByVal imageTypeId As Guid,
 		ByVal imageId As Guid, ByVal dummyValue As Integer, Optional blnShowToolButtons As Boolean = True)
 
-		Dim sql As String = String.Format("Select * From Images Where PatientID = '{0}' AND ImageTypeID = '{1}'", patientId, imageTypeID1)
-		ShowImageCommon(sql, blnShowToolButtons, firstImageId:=imageId, imageTypeId:=imageTypeID1)
+		Dim sql As String = String.Format("Select * From Images Where PatientID = '{0}' AND ImageTypeID = '{1}'", patientId, imageTypeId)
+		ShowImageCommon(sql, blnShowToolButtons, firstImageId:=imageId, imageTypeId:=imageTypeId)
 
 	End Sub
 

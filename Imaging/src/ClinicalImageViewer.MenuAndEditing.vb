@@ -134,8 +134,7 @@ Partial Public Class ClinicalImageViewer
     ''' gives 500.5, which becomes 500.
     ''' </summary>
     Private Shared Function GetBmCentre(bm As Bitmap) As Point
-        Dim p As New Point(bm.Width / 2, bm.Height / 2)
-        Return p
+        Return New Point(bm.Width / 2, bm.Height / 2)
     End Function
 
     ''' <summary>
@@ -187,9 +186,7 @@ Partial Public Class ClinicalImageViewer
     End Sub
 
     Private Function GetRenderedBitmap(dto As ImageDto, Optional includeLines As Boolean = False) As Bitmap
-        Dim bm = dto.Bm
-        Dim rot = dto.Image.Rotation
-        Return GetRenderedBitmap(bm, includeLines, rot, dto.RegistrationPoints, DataManager.ImageType)
+        Return GetRenderedBitmap(dto.Bm, includeLines, dto.Image.Rotation, dto.RegistrationPoints, DataManager.ImageType)
     End Function
 
     ''' <summary>
@@ -712,7 +709,7 @@ Partial Public Class ClinicalImageViewer
                 tasks(0) = Task.Run(Sub() Icvs = ObjectCrud(Of ImageCalculatedValue).GetList($"ImageID='{imageId}'", Nothing))
                 tasks(1) = Task.Run(Sub() Contrasting = ObjectCrud(Of ImageContrasting).GetOne($"ImageID='{imageId}'"))
                 tasks(2) = Task.Run(Sub() RegistrationPoints = ObjectCrud(Of ImageRegistrationPoint).GetList($"ImageID='{imageId}'", Nothing))
-                Task.WaitAll(tasks.ToArray())
+                Task.WaitAll(tasks)
             Catch ex As Exception
                 ErrorSender.SendError("ClinicalImageViewer - LoadMetadata", ex, {$"imageId: {imageId}"})
             End Try

@@ -190,10 +190,10 @@ Partial Public Class ClinicalImageViewer
                     If pointExists(New List(Of Point) From {cl}) AndAlso ct.IsValid() Then
                         ' Extends 10% of ct.Length past LowY and HighY; a Length of 500 reaches 50
                         ' beyond each.
-                        Dim curveLine = New Point(cl.X, (ct.LowY - (ct.Length * 0.1)))
-                        Dim t4SP = New Point(cl.X, (ct.HighY + (ct.Length * 0.1)))
+                        Dim newStartPoint = New Point(cl.X, (ct.LowY - (ct.Length * 0.1)))
+                        Dim newEndPoint = New Point(cl.X, (ct.HighY + (ct.Length * 0.1)))
                         Dim shapePath = New GraphicsPath()
-                        shapePath.AddLine(curveLine, t4SP)
+                        shapePath.AddLine(newStartPoint, newEndPoint)
                         addDefaultLineToShapePath(shapePath)
                     End If
 
@@ -287,7 +287,7 @@ Partial Public Class ClinicalImageViewer
                         startPoint1.Y = CInt(Math.Max(endPoint.Y, rs.Y) + (ys2 * 0.2))
                         endPoint1.Y = CInt(rhc.Y - (ys2 * 0.2))
                         shapePath2.AddLine(startPoint1, endPoint1)
-                        ' Leg lines use lineShapePen, not the default pen.
+                        ' Leg lines use the special (yellow) pen, not the default pen.
                         addLineShapePath(shapePath2)
                     End If
 
@@ -465,10 +465,10 @@ Partial Public Class ClinicalImageViewer
 
             ' "Lift used" is always added last. The lift loop and the units lookup both rely on it
             ' being the final row.
-            Dim row13 = optimalTable.NewRow
-            row13("Name") = "Lift used"
-            row13("Optimal") = "0 mm"
-            optimalTable.Rows.Add(row13)
+            Dim liftRow = optimalTable.NewRow
+            liftRow("Name") = "Lift used"
+            liftRow("Optimal") = "0 mm"
+            optimalTable.Rows.Add(liftRow)
 
 
             '// Columns are just differently Named. One column per Image
@@ -493,10 +493,10 @@ Partial Public Class ClinicalImageViewer
             Next
 
             '// Lift rows
-            Dim row14 = ColumnTable.Rows(ColumnTable.Rows.Count - 1)
+            Dim liftValuesRow = ColumnTable.Rows(ColumnTable.Rows.Count - 1)
             For i As Integer = 0 To ColumnTable.Columns.Count - 1
                 Dim img = DataManager.Dtos(i).Image
-                row14(i) = $"{img.LiftUsed} {img.LiftSide.Substring(0, 1)}"
+                liftValuesRow(i) = $"{img.LiftUsed} {img.LiftSide.Substring(0, 1)}"
             Next
 
 

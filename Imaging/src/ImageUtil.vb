@@ -293,10 +293,10 @@ Public Module ImageUtil
     Public Function ResizeBitmap(sourceBm As Bitmap, destSize As Size) As Bitmap
         If (destSize.Width < 1 OrElse destSize.Height < 1) Then Return Nothing
         If sourceBm Is Nothing Then Return Nothing
-        Dim wid As Double = destSize.Height / destSize.Width
+        Dim aspectRatio As Double = destSize.Height / destSize.Width
         ' A square target counts as landscape. Only one side of destSize is kept, and the other
         ' follows the source aspect ratio.
-        If wid > 1 Then ' portrait format, so make the height bigger
+        If aspectRatio > 1 Then ' portrait format, so make the height bigger
             Return ResizeBitmap(sourceBm, 0, destSize.Height)
         End If
         ' Landscape format, so make the width bigger
@@ -397,18 +397,16 @@ Public Module ImageUtil
         Dim qrCode As New QRCoder.QRCode(qrCodeData)
         ' The output side equals the module count times pixelsPerModule. This bitmap is not
         ' registered with AddBitmapPressure.
-        Dim qrCodeImage As Bitmap = qrCode.GetGraphic(pixelsPerModule)
-        Return qrCodeImage
+        Return qrCode.GetGraphic(pixelsPerModule)
     End Function
 
     Public Function GetLogo() As Bitmap
-        Dim fn As String = GetLogoFilename()
-        Return GetBitmapFromFile(fn)
+        Return GetBitmapFromFile(GetLogoFilename())
     End Function
 
-    Private ReadOnly LogoId As Object = New Guid("b58ae662-1f88-4fa3-92e0-3875adee7be3")
+    Private ReadOnly LogoId As Guid = New Guid("b58ae662-1f88-4fa3-92e0-3875adee7be3")
     Public Function IsLogoId(id As Guid) As Boolean
-        Return (id = CType(LogoId, Guid))
+        Return (id = LogoId)
     End Function
     Public Function GetLogoFilename() As String
         Dim sett As DAL.Models.SystemSettings = DAL.Models.SystemSettings.GetCachedSystemSettings(10)
