@@ -13,8 +13,7 @@ Module Config
     Public Sub ReportError(source As String, ex As Exception, Optional additionalInfo As String() = Nothing)
         ' This overload fetches the singleton itself and does not depend on _errorSender being
         ' set.
-        Dim errSender = ErrorReporter.ErrorReporterSingleton.GetInstance()
-        errSender.SendError(source, ex, additionalInfo)
+        ErrorReporter.ErrorReporterSingleton.GetInstance().SendError(source, ex, additionalInfo)
     End Sub
 
     Public Sub LogAndReportError(ex As Exception, Optional additionalInfo As List(Of String) = Nothing)
@@ -56,8 +55,7 @@ Module Config
     Private Function GetAddInfo(additionalInfo As List(Of String)) As String()
         If _errorSender Is Nothing Then _errorSender = ErrorReporter.ErrorReporterSingleton.GetInstance
         ' A null list is passed on as Nothing, not as an empty array.
-        Dim addInfo As String() = If(additionalInfo Is Nothing, Nothing, additionalInfo.ToArray)
-        Return addInfo
+        Return If(additionalInfo Is Nothing, Nothing, additionalInfo.ToArray)
     End Function
 
     Public Sub LogError(ex As Exception, Optional additionalInfo As List(Of String) = Nothing, Optional skipFrames As Integer = 4)

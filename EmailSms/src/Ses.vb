@@ -140,9 +140,9 @@ Public Class Ses
         ' Need to disable any Parent that is set to receive emails with bad address.
         ' ... and any Patient.
         For Each bouncedEmail In bouncedEmails
-            ' Despite its name, this list holds patient IDs. Those patients' families are messaged
+            ' The families of these patients are messaged
             ' below. The list is rebuilt for each bounced address.
-            Dim parentsOfPatientsChanged As New List(Of Guid)
+            Dim changedPatientIds As New List(Of Guid)
 
             ' First Patients
             Dim patients = ObjectCrud(Of Patient).GetList($"Email = '{CleanApostrophes(bouncedEmail)}'", Nothing)
@@ -151,7 +151,7 @@ Public Class Ses
                     .AppendNote($"Bounced email removed from patient: {bouncedEmail}", True, "System")
                     .Email = ""
                     .Save(True)
-                    parentsOfPatientsChanged.Add(.PatientID)
+                    changedPatientIds.Add(.PatientID)
                 End With
             Next
 
@@ -174,12 +174,12 @@ Public Class Ses
                                                  End With
                                              End Sub)
                     Dim patientIdsOfParent = (From familyPatient In patientsOfParent Select familyPatient.PatientID).ToList
-                    parentsOfPatientsChanged.AddRange(patientIdsOfParent)
+                    changedPatientIds.AddRange(patientIdsOfParent)
                 End With
             Next
 
             ' Now let the parents of the relevant patients below about the situation.
-            Dim uniqueIds = parentsOfPatientsChanged.Distinct.ToList
+            Dim uniqueIds = changedPatientIds.Distinct.ToList
             uniqueIds.ForEach(Sub(patientId)
                                   Dim pm As New PatientsMessage()
                                   With pm

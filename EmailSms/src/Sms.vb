@@ -274,7 +274,7 @@ Public Class Sms
     Public Shared Function GetSmsDescription(message As String) As String
         Dim sb As New StringBuilder
         sb.AppendFormat("{0}", StringProcessing.PluralizeAsRequired(message.Length(), "character"))
-        Dim numSMS As String = GetNumberOfSmsS(message)
+        Dim numSMS As Integer = GetNumberOfSmsS(message)
         sb.AppendFormat(" ({0})", StringProcessing.PluralizeAsRequired(numSMS, "SMS"))
         Return sb.ToString()
     End Function

@@ -1064,10 +1064,10 @@ Partial Public Class WordInterop
 
             Dim wrdDoc As Word.Document
             Dim wrdApp = GetWordForMerge()
-            Dim wrderDdocs As Word.Documents = wrdApp.Documents
-            Dim wrderDdoc As Word.Document
-            wrderDdoc = wrderDdocs.Open(documentTemplateFilename, AddToRecentFiles:=False)
-            With wrderDdoc.MailMerge
+            Dim wrdDocs As Word.Documents = wrdApp.Documents
+            Dim templateDoc As Word.Document
+            templateDoc = wrdDocs.Open(documentTemplateFilename, AddToRecentFiles:=False)
+            With templateDoc.MailMerge
                 ' Ensures that each field line is counted as a row
                 ' and we refer to each field on a row with
                 ' a number eg {NEXT} {MERGEFIELD 1 \* MERGEFORMAT} {MERGEFIELD 2 \* MERGEFORMAT}
@@ -1077,9 +1077,9 @@ Partial Public Class WordInterop
                 .Destination = Word.WdMailMergeDestination.wdSendToNewDocument
                 .Execute(False)
             End With
-            wrderDdoc.Saved = True 'supress SaveAs dialog
-            wrderDdoc.Close(Word.WdSaveOptions.wdDoNotSaveChanges)
-            wrderDdoc = Nothing
+            templateDoc.Saved = True 'supress SaveAs dialog
+            templateDoc.Close(Word.WdSaveOptions.wdDoNotSaveChanges)
+            templateDoc = Nothing
 
             ' With the template closed, the mail merge output is the active document. This relies
             ' on nothing else taking focus in this instance between Execute and here.

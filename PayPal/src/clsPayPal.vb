@@ -110,11 +110,11 @@ Public Class clsPayPal
     ''' <remarks></remarks>
     Public Sub WriteToTxtLog(ByVal Message As String)
         Dim sLogPath As String
-        Dim sErrorTime As String
+        Dim sLogFileName As String
 
         sLogPath = System.IO.Path.Combine(FileIO.SpecialDirectories.ProgramFiles, "Ixmenex\VelbeDex Service\Logs")
         ' One log file per day, appended to.
-        sErrorTime = "ZTPService_Log_" & Format(Now.Date, "yyyy-MM-dd") & ".txt"
+        sLogFileName = "ZTPService_Log_" & Format(Now.Date, "yyyy-MM-dd") & ".txt"
 
         Dim sPathName As String
         ' Logging failures are swallowed so they never interrupt a payment.
@@ -124,7 +124,7 @@ Public Class clsPayPal
                 Directory.CreateDirectory(sLogPath)
             End If
 
-            sPathName = Path.Combine(sLogPath, sErrorTime)
+            sPathName = Path.Combine(sLogPath, sLogFileName)
             Dim sw As StreamWriter = New StreamWriter(sPathName, True)
             Message = Now.ToString + vbTab + Message
             sw.WriteLine(Message)
@@ -292,7 +292,7 @@ Public Class clsPayPal
             ' responseEnvelope.ack; on an exception it is FailureWithWarning with the exception
             ' text under "message", which callers match as a failure.
             response.Add("responseEnvelope.ack", PPAckCodes.FailureWithWarning.ToString)
-            response.Add("message", ex.Message.ToString)
+            response.Add("message", ex.Message)
         End Try
         Return response
 
@@ -491,19 +491,19 @@ Public Class clsPayPal
             End If
 
             'make the request for payment
-            Dim Request As NameValueCollection = MakePayment(CType(drPA("PreApprovalKey"), String), CType(drPA("Currency"), String), ReceiverEmail, AmountToPay, FeeToPay, TrackingID, Memo)
+            Dim Reply As NameValueCollection = MakePayment(CType(drPA("PreApprovalKey"), String), CType(drPA("Currency"), String), ReceiverEmail, AmountToPay, FeeToPay, TrackingID, Memo)
 
             Dim Successful As Boolean = False
-            If IsNothing(Request) Then
+            If IsNothing(Reply) Then
             Else
-                Select Case Request("responseEnvelope.ack")
+                Select Case Reply("responseEnvelope.ack")
                     Case Nothing
                     Case PPAckCodes.Success.ToString
                         ' Only Success with paymentExecStatus COMPLETED counts as paid.
                         ' SuccessWithWarning, or Success with any other execution status, falls
                         ' through to the not-completed branch; with no error ids it is reported as
                         ' DECLINED.
-                        If Request("paymentExecStatus") = "COMPLETED" Then
+                        If Reply("paymentExecStatus") = "COMPLETED" Then
                             Successful = True
                         End If
                     Case PPAckCodes.SuccessWithWarning.ToString
@@ -544,11 +544,11 @@ Public Class clsPayPal
 
                 'Send response
                 With Response
-                    .StatusNotes = String.Format("PayPal COMPLETED. Details: {0}", NVCtoString(Request))
+                    .StatusNotes = String.Format("PayPal COMPLETED. Details: {0}", NVCtoString(Reply))
                     .Status = PP_PaymentDetailsStatus.COMPLETED.ToString
                     ' The timestamp comes from PayPal's response envelope, not the local clock.
-                    .TimeStamp = CType(Request("responseEnvelope.timestamp"), Date)
-                    .PayKey = Request("payKey")
+                    .TimeStamp = CType(Reply("responseEnvelope.timestamp"), Date)
+                    .PayKey = Reply("payKey")
                 End With
                 Return Response
             Else
@@ -558,26 +558,26 @@ Public Class clsPayPal
                     ' Top-level envelope errors are checked before per-receiver payErrorList
                     ' errors. Only 520002 and unlisted top-level error ids come back as ERROR.
                     ' Everything else, including a response with no error id at all, is DECLINED.
-                    Select Case Request("error(0).errorId")
+                    Select Case Reply("error(0).errorId")
                         Case Nothing
 
-                            Select Case Request("payErrorList.payError(0).error.errorId")
+                            Select Case Reply("payErrorList.payError(0).error.errorId")
                                 Case Nothing
                                     'Payment has been DECLINED
                                     .Status = PP_PaymentDetailsStatus.DECLINED.ToString
-                                    .StatusNotes = String.Format("PayPal DECLINED. Details: {0}", NVCtoString(Request))
+                                    .StatusNotes = String.Format("PayPal DECLINED. Details: {0}", NVCtoString(Reply))
                                 Case "580036"
                                     'Payment has been DECLINED
                                     .Status = PP_PaymentDetailsStatus.DECLINED.ToString
-                                    .StatusNotes = String.Format("PayPal DECLINED. Has patient card expired?: {0}. Details: {1}", Request("payErrorList.payError(0).error.message"), NVCtoString(Request))
+                                    .StatusNotes = String.Format("PayPal DECLINED. Has patient card expired?: {0}. Details: {1}", Reply("payErrorList.payError(0).error.message"), NVCtoString(Reply))
                                 Case "520002"
                                     'Account sending money restricted or cannot receive funds - error for the practice
                                     .Status = "ERROR"
-                                    .StatusNotes = String.Format("PayPal ERROR. Practice or Patient Paypal Account Error: {0}. Details: {1}", Request("payErrorList.payError(0).error.message"), NVCtoString(Request))
+                                    .StatusNotes = String.Format("PayPal ERROR. Practice or Patient Paypal Account Error: {0}. Details: {1}", Reply("payErrorList.payError(0).error.message"), NVCtoString(Reply))
                                 Case Else
                                     'Payment has been DECLINED
                                     .Status = PP_PaymentDetailsStatus.DECLINED.ToString
-                                    .StatusNotes = String.Format("PayPal DECLINED. Practice or Patient Paypal Account Error: {0}. Details: {1}", Request("payErrorList.payError(0).error.message"), NVCtoString(Request))
+                                    .StatusNotes = String.Format("PayPal DECLINED. Practice or Patient Paypal Account Error: {0}. Details: {1}", Reply("payErrorList.payError(0).error.message"), NVCtoString(Reply))
                             End Select
 
                         Case "589009"
@@ -585,14 +585,14 @@ Public Class clsPayPal
 
                             'Payment has been DECLINED
                             .Status = PP_PaymentDetailsStatus.DECLINED.ToString
-                            .StatusNotes = String.Format("PayPal DECLINED: {0} - ErrorID: {1}. Details: {2}", Request("error(0).message"), Request("error(0).errorId"), NVCtoString(Request))
+                            .StatusNotes = String.Format("PayPal DECLINED: {0} - ErrorID: {1}. Details: {2}", Reply("error(0).message"), Reply("error(0).errorId"), NVCtoString(Reply))
                         Case Else
                             .Status = "ERROR"
-                            .StatusNotes = String.Format("PayPal ERROR: {0} - ErrorID: {1}. Details: {2}", Request("error(0).message"), Request("error(0).errorId"), NVCtoString(Request))
+                            .StatusNotes = String.Format("PayPal ERROR: {0} - ErrorID: {1}. Details: {2}", Reply("error(0).message"), Reply("error(0).errorId"), NVCtoString(Reply))
                     End Select
                     .TimeStamp = Now
                     ' A payKey can be present even when the payment did not complete.
-                    .PayKey = If(String.IsNullOrEmpty(Request("payKey")), "", Request("payKey"))
+                    .PayKey = If(String.IsNullOrEmpty(Reply("payKey")), "", Reply("payKey"))
                 End With
                 Return Response
             End If
@@ -716,11 +716,11 @@ Public Class clsPayPal
         ' Both the outgoing request and PayPal's reply go to the daily text log.
         WriteToTxtLog(ReqData)
 
-        Dim Request As NameValueCollection = PayPalHttpRequest(ReqData)
+        Dim Reply As NameValueCollection = PayPalHttpRequest(ReqData)
 
-        WriteToTxtLog(ConstructQueryString(Request))
+        WriteToTxtLog(ConstructQueryString(Reply))
 
-        Return Request
+        Return Reply
     End Function
 
     ''' <summary>
@@ -732,37 +732,37 @@ Public Class clsPayPal
     Public Function PP_PaymentDetails(TrackingID As String) As PP_PayResponse
 
         Dim Response As New PP_PayResponse
-        Dim Request As NameValueCollection = GetPaymentDetails(TrackingID)
+        Dim Reply As NameValueCollection = GetPaymentDetails(TrackingID)
 
-        If IsNothing(Request) Then
+        If IsNothing(Reply) Then
             With Response
-                .StatusNotes = String.Format("PayPal Re-Check FAILED: {0}. Details: {1}", Request("status"), NVCtoString(Request))
+                .StatusNotes = String.Format("PayPal Re-Check FAILED: {0}. Details: {1}", Reply("status"), NVCtoString(Reply))
                 .Status = PP_PaymentDetailsStatus.FAILED.ToString
-                .TimeStamp = CType(Request("responseEnvelope.timestamp"), Date)
-                .PayKey = Request("payKey")
+                .TimeStamp = CType(Reply("responseEnvelope.timestamp"), Date)
+                .PayKey = Reply("payKey")
             End With
             Return Response
         End If
 
-        Select Case Request("responseEnvelope.ack")
+        Select Case Reply("responseEnvelope.ack")
             Case Nothing
                 With Response
-                    .StatusNotes = String.Format("PayPal Re-Check FAILED: {0}. Details: {1}", Request("status"), NVCtoString(Request))
+                    .StatusNotes = String.Format("PayPal Re-Check FAILED: {0}. Details: {1}", Reply("status"), NVCtoString(Reply))
                     .Status = PP_PaymentDetailsStatus.FAILED.ToString
-                    .TimeStamp = CType(Request("responseEnvelope.timestamp"), Date)
-                    .PayKey = Request("payKey")
+                    .TimeStamp = CType(Reply("responseEnvelope.timestamp"), Date)
+                    .PayKey = Reply("payKey")
                 End With
                 Return Response
             Case PPAckCodes.Success.ToString, PPAckCodes.SuccessWithWarning.ToString
                 ' This branch is only reached on a Success or SuccessWithWarning ack.
-                Select Case Request("status").ToString
+                Select Case Reply("status").ToString
                     Case PaymentDetailsStatus.COMPLETED.ToString
                         'payment was completed
                         With Response
-                            .StatusNotes = String.Format("PayPal Re-Check COMPLETED. Details: {0}", NVCtoString(Request))
+                            .StatusNotes = String.Format("PayPal Re-Check COMPLETED. Details: {0}", NVCtoString(Reply))
                             .Status = PP_PaymentDetailsStatus.COMPLETED.ToString
-                            .TimeStamp = CType(Request("responseEnvelope.timestamp"), Date)
-                            .PayKey = Request("payKey")
+                            .TimeStamp = CType(Reply("responseEnvelope.timestamp"), Date)
+                            .PayKey = Reply("payKey")
                         End With
                         Return Response
                     ' CREATED means no funds moved, so it is reported as DECLINED rather than
@@ -770,32 +770,32 @@ Public Class clsPayPal
                     Case PaymentDetailsStatus.CREATED.ToString
                         'this means that the funds were not sufficient or some other reason. Treat as declined per Ixmenex policy only not to double bill
                         With Response
-                            .StatusNotes = String.Format("PayPal Re-Check CREATED only: No Funds. Details: {0}", NVCtoString(Request))
+                            .StatusNotes = String.Format("PayPal Re-Check CREATED only: No Funds. Details: {0}", NVCtoString(Reply))
                             .Status = PP_PaymentDetailsStatus.DECLINED.ToString
-                            .TimeStamp = CType(Request("responseEnvelope.timestamp"), Date)
-                            .PayKey = Request("payKey")
+                            .TimeStamp = CType(Reply("responseEnvelope.timestamp"), Date)
+                            .PayKey = Reply("payKey")
                         End With
                         Return Response
                     Case Else
                         With Response
-                            .StatusNotes = String.Format("PayPal Re-Check FAILED: {0}. Details: {1}", Request("status"), NVCtoString(Request))
+                            .StatusNotes = String.Format("PayPal Re-Check FAILED: {0}. Details: {1}", Reply("status"), NVCtoString(Reply))
                             .Status = PP_PaymentDetailsStatus.FAILED.ToString
-                            .TimeStamp = CType(Request("responseEnvelope.timestamp"), Date)
-                            .PayKey = Request("payKey")
+                            .TimeStamp = CType(Reply("responseEnvelope.timestamp"), Date)
+                            .PayKey = Reply("payKey")
                         End With
                         Return Response
                 End Select
             Case Else
                 With Response
-                    Select Case Request("error(0).errorId")
+                    Select Case Reply("error(0).errorId")
                         Case Nothing
-                            .StatusNotes = String.Format("PayPal Re-Check FAILED. Details: {0}", NVCtoString(Request))
+                            .StatusNotes = String.Format("PayPal Re-Check FAILED. Details: {0}", NVCtoString(Reply))
                             .Status = PP_PaymentDetailsStatus.FAILED.ToString
                         Case "579051"
-                            .StatusNotes = String.Format("PayPal Re-Check TRACKINGID NOT PRESENT: {0}. Details: {1}", Request("status"), NVCtoString(Request))
+                            .StatusNotes = String.Format("PayPal Re-Check TRACKINGID NOT PRESENT: {0}. Details: {1}", Reply("status"), NVCtoString(Reply))
                             .Status = PP_PaymentDetailsStatus.NOTPRESENT.ToString
                         Case Else
-                            .StatusNotes = String.Format("PayPal Re-Check FAILED: {0}. Details: {1}", Request("error(0).message"), NVCtoString(Request))
+                            .StatusNotes = String.Format("PayPal Re-Check FAILED: {0}. Details: {1}", Reply("error(0).message"), NVCtoString(Reply))
                             .Status = PP_PaymentDetailsStatus.FAILED.ToString
                     End Select
                     .TimeStamp = Now
@@ -818,8 +818,7 @@ Public Class clsPayPal
         Dim ReqData As String = "trackingId=" & TrackingID
         ReqData &= "&requestEnvelope.errorLanguage=en_US"
 
-        Dim response As NameValueCollection = PayPalHttpRequest(ReqData)
-        Return response
+        Return PayPalHttpRequest(ReqData)
     End Function
 #End Region
 
@@ -891,7 +890,7 @@ Public Class clsPayPal
                     Results.Add("PreApprovalKey", "")
             End Select
         Catch ex As Exception
-            Results.Add("Error", "Cannot connect to database: " & ex.Message.ToString)
+            Results.Add("Error", "Cannot connect to database: " & ex.Message)
             Results.Add("PreApprovalKey", "")
         Finally
             If conSLDB.State = ConnectionState.Open Then
@@ -1295,7 +1294,7 @@ Public Class clsPayPal
                     conSLDB.Open()
                     existingStatus = existingStatusSQL.ExecuteScalar.ToString
                 Catch ex As Exception
-                    Return "Can't connect to Ixmenex database: " & ex.Message.ToString
+                    Return "Can't connect to Ixmenex database: " & ex.Message
                 Finally
                     If conSLDB.State = ConnectionState.Open Then
                         conSLDB.Close()
@@ -1343,7 +1342,7 @@ Public Class clsPayPal
                     End Select
                     conSLDB.Close()
                 Catch ex As Exception
-                    UpdatePADetails = "Cannot connect to database: " & ex.Message.ToString
+                    UpdatePADetails = "Cannot connect to database: " & ex.Message
                 Finally
                     If conSLDB.State = ConnectionState.Open Then
                         conSLDB.Close()
@@ -1366,8 +1365,7 @@ Public Class clsPayPal
         Dim ReqData As String = "preapprovalKey=" & PreApprovalKey
         ReqData &= "&requestEnvelope.errorLanguage=en_US"
 
-        Dim response As NameValueCollection = PayPalHttpRequest(ReqData)
-        Return response
+        Return PayPalHttpRequest(ReqData)
     End Function
 
     ''' <summary>
@@ -1404,7 +1402,7 @@ Public Class clsPayPal
                             CancelPreapproval = "Could not write to database"
                     End Select
                 Catch ex As Exception
-                    CancelPreapproval = "Cannot connect to database: " & ex.Message.ToString
+                    CancelPreapproval = "Cannot connect to database: " & ex.Message
                 Finally
                     If conSLDB.State = ConnectionState.Open Then
                         conSLDB.Close()
@@ -1427,8 +1425,7 @@ Public Class clsPayPal
         Dim ReqData As String = "preapprovalKey=" & PreApprovalKey
         ReqData &= "&requestEnvelope.errorLanguage=en_US"
 
-        Dim response As NameValueCollection = PayPalHttpRequest(ReqData)
-        Return response
+        Return PayPalHttpRequest(ReqData)
     End Function
 
 #End Region
@@ -1451,33 +1448,33 @@ Public Class clsPayPal
         ' gives the rate to four places.
         Dim Response As NameValueCollection = PPConvertCurrency(FromCurrency, ToCurrency, 100)
 
-        Dim newCode As Decimal = 0
-        Dim RequiredCode As Decimal = 0
+        Dim newRate As Decimal = 0
+        Dim rateUsed As Decimal = 0
 
         Select Case Response("responseEnvelope.ack")
             Case PPAckCodes.Success.ToString, PPAckCodes.SuccessWithWarning.ToString
                 ' The per-unit rate is the converted amount divided by 100. For example, 100 AUD
                 ' returning 65.00 USD gives 0.65.
-                newCode = CDec(Response("estimatedAmountTable.currencyConversionList(0).currencyList.currency(0).amount")) / 100
+                newRate = CDec(Response("estimatedAmountTable.currencyConversionList(0).currencyList.currency(0).amount")) / 100
 
                 If LastExchangeRate = 0 Then
                     'New rate given
-                    RequiredCode = newCode
-                    LastExchangeRate = newCode
+                    rateUsed = newRate
+                    LastExchangeRate = newRate
                 Else
                     ' A stored rate is kept unless the new one differs by more than 10% of it.
                     ' With 0.60 stored, 0.65 (8.3% off) keeps 0.60, while 0.70 (16.7% off)
                     ' replaces it and updates LastExchangeRate.
-                    If Math.Abs((newCode - LastExchangeRate) / LastExchangeRate) > CurrencyFluctuationAllowed Then
-                        RequiredCode = newCode
-                        LastExchangeRate = newCode
+                    If Math.Abs((newRate - LastExchangeRate) / LastExchangeRate) > CurrencyFluctuationAllowed Then
+                        rateUsed = newRate
+                        LastExchangeRate = newRate
 
                     Else
                         'don't need to change the rate
-                        RequiredCode = LastExchangeRate
+                        rateUsed = LastExchangeRate
                     End If
                 End If
-                Return Amount * CSng(RequiredCode)
+                Return Amount * CSng(rateUsed)
             Case Else
                 ' On any failed lookup the result is -1 and LastExchangeRate is left untouched.
                 Return -1
@@ -1642,7 +1639,7 @@ Public Class clsPayPal
 
 
             Catch ex As Exception
-                Return ex.Message.ToString
+                Return ex.Message
             End Try
             ' The status moves to Emailed only after the email or SMS was sent without error. A
             ' failed send leaves the status unchanged.
@@ -1651,7 +1648,7 @@ Public Class clsPayPal
             Try
                 PADA.Update(ds, "PA")
             Catch ex As Exception
-                Return "Email sent but unable to update record status: " & ex.Message.ToString
+                Return "Email sent but unable to update record status: " & ex.Message
             End Try
             Return ""
         End If
