@@ -221,7 +221,7 @@ Public Class DataTableWithAdapter
         Await FillDataTableAsync(Me, Me._getFullSchema)
     End Function
 
-    Public Async Function ReloadAysnc(origId As Guid, newId As Guid) As Task
+    Public Async Function ReloadAsync(origId As Guid, newId As Guid) As Task
         Await ReloadAsync(origId.ToString, newId.ToString)
     End Function
 

@@ -186,8 +186,7 @@ Public Module DatabaseUtils
         End Using
     End Function
     Public Function ExecuteScalarAsString(sql As String, Optional cacheSec As Integer = 0) As String
-        Dim obj = ExecuteScalar(sql, cacheSec)
-        Return Clean.CleanString(obj)
+        Return Clean.CleanString(ExecuteScalar(sql, cacheSec))
     End Function
 
     Public ReadOnly Property SqlSupportsMaxGrantPercent As Boolean
@@ -197,33 +196,27 @@ Public Module DatabaseUtils
     End Property
 
     Public Function ExecuteScalarAsGuid(sql As String) As Guid
-        Dim obj = ExecuteScalar(sql)
-        Return Clean.CleanGuid(obj)
+        Return Clean.CleanGuid(ExecuteScalar(sql))
     End Function
 
     Public Function ExecuteScalarAsDate(sql As String) As DateTime
-        Dim obj = ExecuteScalar(sql)
-        Return Clean.CleanDate(obj)
+        Return Clean.CleanDate(ExecuteScalar(sql))
     End Function
 
     Public Function ExecuteScalarAsInteger(sql As String) As Integer
-        Dim obj = ExecuteScalar(sql)
-        Return Clean.CleanNumberInteger(obj)
+        Return Clean.CleanNumberInteger(ExecuteScalar(sql))
     End Function
 
     Public Function ExecuteScalarAsInteger(cmd As SqlCommand) As Integer
-        Dim obj = ExecuteScalar(cmd)
-        Return Clean.CleanNumberInteger(obj)
+        Return Clean.CleanNumberInteger(ExecuteScalar(cmd))
     End Function
 
     Public Function ExecuteScalarAsBoolean(sql As String) As Boolean
-        Dim obj = ExecuteScalar(sql)
-        Return Clean.CleanBoolean(obj)
+        Return Clean.CleanBoolean(ExecuteScalar(sql))
     End Function
 
     Public Function ExecuteScalarAsDecimal(sql As String) As Decimal
-        Dim obj = ExecuteScalar(sql)
-        Return Clean.CleanNumber(obj)
+        Return Clean.CleanNumber(ExecuteScalar(sql))
     End Function
 
     ''' <summary>
@@ -511,7 +504,6 @@ Public Module DatabaseUtils
     End Function
 
     Private Function RowsDiffer(cols As List(Of DataColumn), dr1 As DataRow, dr2 As DataRow) As Boolean
-        Dim dt As DataTable = dr1.Table
         For Each col In cols
             Dim colName As String = col.ColumnName
             If dr1(colName) Is Nothing And dr2(colName) Is Nothing Then
@@ -1359,44 +1351,37 @@ IF @cn IS NOT NULL EXEC('ALTER TABLE [{tableName}] DROP CONSTRAINT [' + @cn + ']
 
     <DebuggerStepThrough()>
     Public Async Function ExecuteScalarAsStringAsync(sql As String, Optional cacheSec As Integer = 0) As Task(Of String)
-        Dim r = Await ExecuteScalarAsync(sql, cacheSec)
-        Return Clean.CleanString(r)
+        Return Clean.CleanString(Await ExecuteScalarAsync(sql, cacheSec))
     End Function
 
     <DebuggerStepThrough()>
     Public Async Function ExecuteScalarAsGuidAsync(sql As String) As Task(Of Guid)
-        Dim r = Await ExecuteScalarAsync(sql)
-        Return Clean.CleanGuid(r)
+        Return Clean.CleanGuid(Await ExecuteScalarAsync(sql))
     End Function
 
     <DebuggerStepThrough()>
     Public Async Function ExecuteScalarAsDateAsync(sql As String) As Task(Of DateTime)
-        Dim r = Await ExecuteScalarAsync(sql)
-        Return Clean.CleanDate(r)
+        Return Clean.CleanDate(Await ExecuteScalarAsync(sql))
     End Function
 
     <DebuggerStepThrough()>
     Public Async Function ExecuteScalarAsIntegerAsync(sql As String) As Task(Of Integer)
-        Dim r = Await ExecuteScalarAsync(sql)
-        Return Clean.CleanNumberInteger(r)
+        Return Clean.CleanNumberInteger(Await ExecuteScalarAsync(sql))
     End Function
 
     <DebuggerStepThrough()>
     Public Async Function ExecuteScalarAsIntegerAsync(cmd As SqlCommand) As Task(Of Integer)
-        Dim r = Await ExecuteScalarAsync(cmd)
-        Return Clean.CleanNumberInteger(r)
+        Return Clean.CleanNumberInteger(Await ExecuteScalarAsync(cmd))
     End Function
 
     <DebuggerStepThrough()>
     Public Async Function ExecuteScalarAsBooleanAsync(sql As String) As Task(Of Boolean)
-        Dim r = Await ExecuteScalarAsync(sql)
-        Return Clean.CleanBoolean(r)
+        Return Clean.CleanBoolean(Await ExecuteScalarAsync(sql))
     End Function
 
     <DebuggerStepThrough()>
     Public Async Function ExecuteScalarAsDecimalAsync(sql As String) As Task(Of Decimal)
-        Dim r = Await ExecuteScalarAsync(sql)
-        Return Clean.CleanNumber(r)
+        Return Clean.CleanNumber(Await ExecuteScalarAsync(sql))
     End Function
 
     ''' <summary>

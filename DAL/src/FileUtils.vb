@@ -168,7 +168,7 @@ Public Module FileUtils
         End Select
         ' Root adds no prefix. For example, GetKey(SoundsCallingTones, "a.wav") gives
         ' "Sounds/CallingTones/a.wav", and backslashes in the filename also become "/".
-        If keyRoot <> KeyRoots.Root Then keyStrings.Insert(0, keyRoot_.ToString())
+        If keyRoot <> KeyRoots.Root Then keyStrings.Insert(0, keyRoot_)
         Dim key = String.Join("/", keyStrings)
         Dim keyGood = key.Replace("\", "/")
         Return keyGood
@@ -437,8 +437,7 @@ Public Module FileUtils
     Public Function GetFileMd5(filename As String) As String
         Using fs = New FileStream(filename, FileMode.Open, FileAccess.Read)
             Using md5 = New MD5CryptoServiceProvider
-                Dim retVal As Byte() = md5.ComputeHash(fs)
-                Return ByteArrayToString(retVal)
+                Return ByteArrayToString(md5.ComputeHash(fs))
             End Using
         End Using
     End Function

@@ -45,7 +45,7 @@ Public Class PatientCareProgram
 	End Function
 
 	Public Sub New(drOrId As Object)
-		MyBase.New(drOrId, "PatientsCarePrograms")
+		MyBase.New(drOrId, TableName)
 		' The stored values may carry a time. Stripping it here keeps Status and ContainsDate
 		' comparing whole days.
 		StartDate = StartDate.Date
@@ -53,7 +53,7 @@ Public Class PatientCareProgram
 	End Sub
 
 	Public Sub New()
-		MyBase.New("PatientsCarePrograms")
+		MyBase.New(TableName)
 		' A new record gets its own ID at once, so Status and GetDescription do not treat it as
 		' off-program.
 		PatientsCareProgramID = Guid.NewGuid

@@ -79,8 +79,7 @@ Public Class PaymentMethod
     ''' Items read from the cache are at most maxAgeSec seconds old, 10 by default.
     ''' </summary>
     Public Shared Function GetCached(id As Guid, Optional maxAgeSec As Integer = 10) As PaymentMethod
-        Dim r = _cache.GetObject(id, maxAgeSec, True)
-        Return r.Value
+        Return _cache.GetObject(id, maxAgeSec, True).Value
     End Function
 
     ''' <summary>

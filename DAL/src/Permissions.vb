@@ -84,18 +84,18 @@ Public Module Permissions
     ''' </summary>
     Public Function CanReportOthersLookbackDays() As Integer
         Dim groups = DAL.GetGroups()
-        Dim success = 0
+        Dim lookbackDays = 0
         For Each groupRow As DataRow In groups.Rows
             If groupRow.Item("CanReportOthersLookbackDays") = 0 Then
-                success = 0
+                lookbackDays = 0
                 Exit For
             Else
-                If groupRow.Item("CanReportOthersLookbackDays") > success Then
-                    success = groupRow.Item("CanReportOthersLookbackDays")
+                If groupRow.Item("CanReportOthersLookbackDays") > lookbackDays Then
+                    lookbackDays = groupRow.Item("CanReportOthersLookbackDays")
                 End If
             End If
         Next
-        Return success
+        Return lookbackDays
     End Function
 
     Public Sub ShowNoPermissionMessage(p As Permission)

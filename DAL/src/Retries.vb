@@ -97,8 +97,7 @@ Public Module Retries
 	'Anonymous methods are also Delegates - therefore we can use them to cast Delegate early bound to a Func(Of T)
 	Public Function SqlRetry(Of T)(ByVal d As [Delegate]) As T
 		' The delegate must be a Func(Of T), or the cast throws.
-		Dim ff As Func(Of T) = CType(d, Func(Of T))
-		Return Retry(Of T)(ff, SqlExIgnorePhrases)
+		Return Retry(Of T)(CType(d, Func(Of T)), SqlExIgnorePhrases)
 	End Function
 
 	'Retrying actions

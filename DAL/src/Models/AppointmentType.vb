@@ -50,9 +50,7 @@ Public Class AppointmentType
         ' Only new records get a fresh ID; records loaded through the other constructor keep their
         ' stored ID.
         AppointmentTypeID = Guid.NewGuid()
-        ' The default colour is parsed from text when the object is built, so a malformed string
-        ' here would throw in this constructor.
-        TextColour = CInt("-12582848")
+        TextColour = -12582848
         Adjust = True
         GiveReminder = True
     End Sub
@@ -72,8 +70,7 @@ Public Class AppointmentType
     ''' A cached entry is reused for up to maxAgeSec seconds, 10 by default.
     ''' </summary>
     Public Shared Function GetCachedAppointmentType(id As Guid, Optional maxAgeSec As Integer = 10) As AppointmentType
-        Dim cacheData = _cache.GetObject(id, maxAgeSec, True)
-        Return cacheData.Value
+        Return _cache.GetObject(id, maxAgeSec, True).Value
     End Function
 
     Public Shared Function GetAdjustmentType() As AppointmentType

@@ -137,8 +137,7 @@ Public Class Arrival
     End Function
 
     Shared Function GetCachedArrival(id As Guid, Optional maxAgeSec As Integer = 10) As Arrival
-        Dim response = _cache.GetObject(id, maxAgeSec, True)
-        Return response.Value
+        Return _cache.GetObject(id, maxAgeSec, True).Value
     End Function
 
     ''' <summary>
@@ -208,14 +207,14 @@ Public Class Arrival
 
         ' The message is trimmed to 200 before the duplicate check, so it is compared in the same
         ' form as the stored text.
-        Dim pendingApptMessageClean = StringProcessing.MyTrim(message, 200, False, True)
+        Dim messageClean = StringProcessing.MyTrim(message, 200, False, True)
         Dim existingArrival As Arrival
 
         If Not allowDuplicates Then
-            Dim pendingApptMessageToSql = DatabaseUtils.CleanApostrophes(pendingApptMessageClean)
+            Dim messageToSql = DatabaseUtils.CleanApostrophes(messageClean)
 
             ' Only because a stop exists with this message text does not mean it is for the SAME patient
-            existingArrival = GetOne($"PatientID = '{patient.PatientID}' AND ReasonForDepartureStop = '{pendingApptMessageToSql}' AND StopOnDeparture = 1", Nothing)
+            existingArrival = GetOne($"PatientID = '{patient.PatientID}' AND ReasonForDepartureStop = '{messageToSql}' AND StopOnDeparture = 1", Nothing)
 
             If existingArrival IsNot Nothing Then Return
         End If
@@ -233,15 +232,15 @@ Public Class Arrival
         ' Unloading is set to the arrival time, so this record has zero duration.
         newArrival.UnLoadedTime = newArrival.ArrivalTime
         newArrival.StopOnDeparture = True
-        newArrival.ReasonForDepartureStop = pendingApptMessageClean
+        newArrival.ReasonForDepartureStop = messageClean
         newArrival.Save()
     End Sub
 
     Shared Sub RemoveDepartureStopsByPrefix(patientId As Guid, reasonPrefix As String)
 
-        Dim cleanAutoJoin = DatabaseUtils.CleanApostrophes(reasonPrefix)
+        Dim cleanPrefix = DatabaseUtils.CleanApostrophes(reasonPrefix)
         ' Only because a stop exists with this message text does not mean it is for the SAME patient
-        Dim existingArrivals = GetList($"PatientID = '{patientId}' AND StopOnDeparture = 1 AND ReasonForDepartureStop LIKE '{cleanAutoJoin}%'", Nothing)
+        Dim existingArrivals = GetList($"PatientID = '{patientId}' AND StopOnDeparture = 1 AND ReasonForDepartureStop LIKE '{cleanPrefix}%'", Nothing)
 
         For Each existingArrival In existingArrivals
             existingArrival.StopOnDeparture = False

@@ -33,8 +33,7 @@ Public Class CareProgramDetail
         Try
             ' Any exception from the cache lookup is swallowed and returned as Nothing, so callers
             ' cannot tell a missing record from a failed read.
-            Dim result = _cache.GetObject(id, maxAgeSec, True)
-            Return result.Value
+            Return _cache.GetObject(id, maxAgeSec, True).Value
         Catch
             Return Nothing
         End Try

@@ -179,7 +179,7 @@ Public Class ChangeSet
                                        ' The shared column list is looked up once per call and
                                        ' reused for every row.
                                        If sharedColumnNames Is Nothing Then
-                                           Dim dtColumns = dt.Columns.Cast(Of DataColumn).Select(Function(dc) String.Format("{0}", dc.ColumnName)).ToList()
+                                           Dim dtColumns = dt.Columns.Cast(Of DataColumn).Select(Function(dc) dc.ColumnName).ToList()
                                            Dim tableColumns = DatabaseUtils.GetTableColumnNames(tableName)
                                            sharedColumnNames = dtColumns.Intersect(tableColumns).ToList()
                                        End If

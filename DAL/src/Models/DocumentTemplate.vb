@@ -86,8 +86,7 @@ Namespace Models
 
         Public Overloads Shared Function GetCachedDocumentTemplate(id As Guid, Optional maxAgeSec As Integer = 10) As DocumentTemplate
             ' A cached copy up to maxAgeSec old may be returned. The default is 10 seconds.
-            Dim r = _cache.GetObject(id, maxAgeSec, True)
-            Return r.Value
+            Return _cache.GetObject(id, maxAgeSec, True).Value
         End Function
 
         Public Overloads Shared Sub SaveDataTableChanges(dt As DataTable)

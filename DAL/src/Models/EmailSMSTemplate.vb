@@ -43,8 +43,7 @@ Public Class EmailSmsTemplate
 
     Public Shared Function GetCachedEmailSmsTemplate(id As Guid, Optional maxAgeSec As Integer = 10) As EmailSmsTemplate
         ' The cached entry may be up to maxAgeSec seconds old, 10 by default.
-        Dim r = Cache.GetObject(id, maxAgeSec, True)
-        Return r.Value
+        Return Cache.GetObject(id, maxAgeSec, True).Value
     End Function
 
     Public Shared Sub SaveDataTableChanges(dt As DataTable)

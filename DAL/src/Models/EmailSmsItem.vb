@@ -229,8 +229,7 @@ Public Class EmailSmsItem
     Public Shared Function GetCachedEmailSmsItem(id As Guid, Optional maxAgeSec As Integer = 10) As EmailSmsItem
         ' Cached entries older than maxAgeSec (10 seconds by default) are not accepted as they
         ' are.
-        Dim cs As Cache(Of EmailSmsItem).ResponseObject = Cache.GetObject(id, maxAgeSec, True)
-        Return cs.Value
+        Return Cache.GetObject(id, maxAgeSec, True).Value
     End Function
     ''' <summary>
     ''' Saves the changes to the DataTable to the EmailSmsItem

@@ -54,9 +54,8 @@ Public Class EmailSmsItemState
 		Other
 	End Enum
 
-	Public Shared Function GetCachedEmailSmsItem(id As Guid, Optional maxAgeSec As Integer = 10) As EmailSmsItemState
-		Dim es = Cache.GetObject(id, maxAgeSec, True)
-		Return es.Value
+	Public Shared Function GetCachedEmailSmsItemState(id As Guid, Optional maxAgeSec As Integer = 10) As EmailSmsItemState
+		Return Cache.GetObject(id, maxAgeSec, True).Value
 	End Function
 
 	Public Shared Sub SaveDataTableChanges(dt As DataTable)

@@ -15,7 +15,7 @@ Public Class Lists(Of T As New)
     ''' </summary>
     Public Shared Function GetList(tableName As String, Optional where As String = Nothing, Optional orderBy As String = Nothing) As List(Of T)
         Dim sql = AddWhereAndOrderBy($"Select * from {tableName}", where, orderBy)
-        Dim dt = GetDataTable(sql.ToString, False, False, Nothing)
+        Dim dt = GetDataTable(sql, False, False, Nothing)
         Return (From c As DataRow In dt.Rows Select GetNew(c)).ToList
     End Function
 
@@ -23,7 +23,7 @@ Public Class Lists(Of T As New)
         ' With no orderBy, TOP(1) may return any matching row. The result is Nothing when no row
         ' matches.
         Dim sql = AddWhereAndOrderBy($"Select TOP(1) * from {tableName}", where, orderBy)
-        Dim dr = GetDataRow(sql.ToString)
+        Dim dr = GetDataRow(sql)
         If dr IsNot Nothing Then
             Return GetNew(dr)
         Else
@@ -48,20 +48,18 @@ Public Class Lists(Of T As New)
 
     Private Shared Function GetNew(dr As DataRow) As T
         If dr Is Nothing Then Return Nothing
-        Dim x As Object
-        x = Activator.CreateInstance(GetType(T), New Object() {dr})
-        Return CType(x, T)
+        Return CType(Activator.CreateInstance(GetType(T), New Object() {dr}), T)
     End Function
 
     Public Shared Async Function GetListAsync(tableName As String, Optional where As String = Nothing, Optional orderBy As String = Nothing) As Task(Of List(Of T))
         Dim sql = AddWhereAndOrderBy($"Select * from {tableName}", where, orderBy)
-        Dim dt = Await GetDataTableAsync(sql.ToString, False, False, Nothing)
+        Dim dt = Await GetDataTableAsync(sql, False, False, Nothing)
         Return (From c As DataRow In dt.Rows Select GetNew(c)).ToList
     End Function
 
     Public Shared Async Function GetOneAsync(tableName As String, Optional where As String = Nothing, Optional orderBy As String = Nothing) As Task(Of T)
         Dim sql = AddWhereAndOrderBy($"Select TOP(1) * from {tableName}", where, orderBy)
-        Dim dr = Await GetDataRowAsync(sql.ToString)
+        Dim dr = Await GetDataRowAsync(sql)
         If dr IsNot Nothing Then
             Return GetNew(dr)
         Else

@@ -29,8 +29,7 @@ Public Class Microtic
     ''' The cached entry may be up to maxAgeSec seconds old, 10 by default.
     ''' </summary>
     Public Shared Function GetCachedMicrotic(id As Guid, Optional maxAgeSec As Integer = 10) As Microtic
-        Dim r = _cache.GetObject(id, maxAgeSec, True)
-        Return r.Value
+        Return _cache.GetObject(id, maxAgeSec, True).Value
     End Function
 
 End Class

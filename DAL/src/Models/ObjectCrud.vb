@@ -187,14 +187,8 @@ Public Class ObjectCrud(Of T As New)
             End If
         Next
 
-        Dim pstr As String
-        pstr = String.Join(", ", params.ToArray)
-
-        Dim [cstr] As String
-        [cstr] = String.Join(", ", cols.ToArray)
-
         s.CommandText = String.Format("INSERT INTO {0} ({1}) VALUES ({2})",
-                                      _tableName, [cstr], pstr)
+                                      _tableName, String.Join(", ", cols), String.Join(", ", params))
 
         Return s
     End Function

@@ -361,8 +361,7 @@ Namespace Models
     ''' <returns>Patient record.</returns>
     Public Shared Function GetCachedPatient(id As Guid, Optional maxAgeSec As Integer = 10) As Patient
         ' An entry older than maxAgeSec (default 10) is not used.
-        Dim resp As Cache(Of Patient).ResponseObject = Cache.GetObject(id, maxAgeSec)
-        Return resp.Value
+        Return Cache.GetObject(id, maxAgeSec).Value
     End Function
 
     ''' <summary>

@@ -93,8 +93,7 @@ Public Class Product
 
 	Private Shared ReadOnly _cache As New Cache(Of Product)()
 	Public Shared Function GetCachedProduct(id As System.Guid, Optional maxAgeSec As Integer = 10) As Product
-		Dim result = _cache.GetObject(id, maxAgeSec, True)
-		Return result.Value
+		Return _cache.GetObject(id, maxAgeSec, True).Value
 	End Function
 	Public Shared Sub SaveDataTableChanges(dt As System.Data.DataTable)
         ChangeSet.SaveDataTableChanges(Of Product)(dt, TableName)

@@ -128,8 +128,7 @@ Public Class Table
     Private Shared ReadOnly _cache As New Crud.Cache(Of Table)
     Public Shared Function GetCachedTable(id As Guid, Optional maxAgeSec As Integer = 10) As Table
         ' The returned table may be up to maxAgeSec seconds old.
-        Dim ro = _cache.GetObject(id, maxAgeSec, True)
-        Return ro.Value
+        Return _cache.GetObject(id, maxAgeSec, True).Value
     End Function
 
     Public Shared Sub SaveDataTableChanges(dt As DataTable)
