@@ -304,7 +304,7 @@ Public Class ZTPayments
         Dim useRetries = SystemSettings.GetCachedSystemSettings(10).ZtUseRetries
         ' At most three retries. Counts 0, 1 and 2 may schedule a retry, giving newRetryCount 1 to
         ' 3. A failure while the count is 3 goes to the final-failure path below.
-        Dim canRetry = useRetries AndAlso gatewayRes.IsRetryableFailure() AndAlso ntp.ZtRetryCount < 3
+        Dim canRetry = useRetries AndAlso gatewayRes.IsRetryableFailure() AndAlso ntp.ZtRetryCount < NeedsToPay.MaxDayRetries
 
         RetryOk = canRetry
 
@@ -315,7 +315,7 @@ Public Class ZTPayments
             ' on day D+2 at 08:00.
             Dim nextRetryAt = Date.Today.AddDays(newRetryCount).AddHours(8)
             ' The SMS that schedules the third and last retry carries the final warning.
-            Dim isFinalSmsWarning = (newRetryCount = 3)
+            Dim isFinalSmsWarning = (newRetryCount = NeedsToPay.MaxDayRetries)
             ZTEmail.SendRetryableSms(ntp, failureReason, CInt(newRetryCount), isFinalSmsWarning)
             ' Old notices are removed before a new one is added, so the patient carries only the
             ' latest failure. The "ZT payment failed" prefix must match what RemoveZtStops
@@ -336,9 +336,9 @@ Public Class ZTPayments
         ' Reached either after the third retry fails or on a failure the gateway marks as not
         ' retryable. Only this final path creates a departure stop; retryable failures leave an
         ' arrival message instead.
-        Dim isRetryExhaustion = ntp.ZtRetryCount >= 3
+        Dim isRetryExhaustion = ntp.ZtRetryCount >= NeedsToPay.MaxDayRetries
         Dim cause = If(isRetryExhaustion, "retries exhausted", "permanent failure")
-        ZTEmail.SendPermanentFailureSms(ntp, failureReason, isRetryExhaustion, 3)
+        ZTEmail.SendPermanentFailureSms(ntp, failureReason, isRetryExhaustion, NeedsToPay.MaxDayRetries)
         RemoveZtStops(ntp.PatientID)
         CreateDepartureStop(ntp.PatientID, $"ZT payment failed (final): {failureReason}")
 
