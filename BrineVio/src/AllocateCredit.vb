@@ -122,9 +122,9 @@ Public Class AllocateCredit
             pmCMD.Dispose()
 
             If pmRS.Read Then
-                Dim status As Guid = pmRS("PaymentMethodID")
+                Dim paymentMethodId As Guid = pmRS("PaymentMethodID")
                 pmRS.Close()
-                Return status
+                Return paymentMethodId
             Else
                 pmRS.Close()
                 ' Returns an empty Guid when no pre-paid method row exists.

@@ -149,15 +149,15 @@ Public Class ClsRenvodex
                 ' Any failure here, including an empty table making Rows.Item(0) throw, returns
                 ' Nothing, and CheckForPayments then exits without checking.
                 da.Fill(dt)
-                Dim settingsTable = dt.Rows.Item(0)
+                Dim settingsRow = dt.Rows.Item(0)
 
                 With result
-                    .ClientId = clsMiscClasses.CleanInteger(settingsTable("RenvodexClientId"))
-                    .AccountId = clsMiscClasses.CleanInteger(settingsTable("RenvodexAccountId"))
-                    .Password = CleanString(settingsTable("RenvodexPassword"))
+                    .ClientId = clsMiscClasses.CleanInteger(settingsRow("RenvodexClientId"))
+                    .AccountId = clsMiscClasses.CleanInteger(settingsRow("RenvodexAccountId"))
+                    .Password = CleanString(settingsRow("RenvodexPassword"))
                     ' A practice that has never checked starts from today, so only the last two days
                     ' are read (an empty date would start the walk in 1753).
-                    .LastCheckDate = If(IsDBNull(settingsTable("RenvodexLastCheckDate")), Date.Today, CleanDate(settingsTable("RenvodexLastCheckDate")))
+                    .LastCheckDate = If(IsDBNull(settingsRow("RenvodexLastCheckDate")), Date.Today, CleanDate(settingsRow("RenvodexLastCheckDate")))
                 End With
             Catch ex As Exception
                 Return Nothing

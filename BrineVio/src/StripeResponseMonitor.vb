@@ -16,7 +16,7 @@ Public Class StripeResponseMonitor
         If SubSession Is Nothing Then
             SubSession = New PubnubSl.Subscription(Of StripeSl.Session)
             SubSession.Init()
-            AddHandler SubSession.MessageReceived, AddressOf _pubnubSub_MessageReceived
+            AddHandler SubSession.MessageReceived, AddressOf SubSession_MessageReceived
         End If
         If SubFail Is Nothing Then
             SubFail = New PubnubSl.Subscription(Of CardCaptureFailResponse)
@@ -25,7 +25,7 @@ Public Class StripeResponseMonitor
         End If
     End Sub
 
-    Private Sub _pubnubSub_MessageReceived(session As StripeSl.Session)
+    Private Sub SubSession_MessageReceived(session As StripeSl.Session)
         ' Errors are caught and reported here, so a bad message does not escape into the
         ' subscription.
         Try

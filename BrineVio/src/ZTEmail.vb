@@ -172,11 +172,10 @@ Public Class ZTEmail
             Dim retryDateStr As String = If(daysToRetry = 1, "tomorrow at 8am", $"in {daysToRetry} days at 8am")
 
             ' Determine message based on retry stage
-            Dim isFinal = isFinalRetry
             ' For example, daysToRetry 1 gives "We'll retry tomorrow at 8am." and daysToRetry 3
             ' with isFinalRetry gives "Final retry in 3 days at 8am." The 8am is fixed text, not
             ' read from any schedule.
-            Dim retryMessage = If(isFinal, $"Final retry {retryDateStr}.", $"We'll retry {retryDateStr}.")
+            Dim retryMessage = If(isFinalRetry, $"Final retry {retryDateStr}.", $"We'll retry {retryDateStr}.")
 
             ' Format due date
             Dim dueDateStr = modLocalSettings.FormatLocalDate(ntp.Date)

@@ -391,14 +391,12 @@ Public Class ZTPService
     End Sub
 
     Private Function VersionOkForSrm() As Boolean
-        Dim isEnabled As Boolean
         Dim minVersion = "3.2.0.157"
         Dim sst = SystemSettings.GetCachedSystemSettings()
         Dim practiceVersion = sst.UnpackedVersion
         ' The monitor is enabled only when VersionGreater reports the practice version above the
         ' minimum.
-        isEnabled = VersionGreater(practiceVersion, minVersion)
-        Return isEnabled
+        Return VersionGreater(practiceVersion, minVersion)
     End Function
 
     Sub CreateDbUpdateFailedTables()
@@ -593,9 +591,9 @@ Public Class ZTPService
     Private Function FormatCardDescriptor(cardNumber As String, expiryMonth As Integer, expiryYear As Integer)
         If String.IsNullOrWhiteSpace(cardNumber) OrElse cardNumber.Trim.Length < 4 Then Return Nothing
         If expiryYear < 2000 Then expiryYear += 2000
-        Dim cd1 = cardNumber.Trim.Substring(cardNumber.Trim.Length - 4)
+        Dim lastFour = cardNumber.Trim.Substring(cardNumber.Trim.Length - 4)
 
-        Return $"{cd1} {expiryMonth:D2}/{expiryYear:D2}"
+        Return $"{lastFour} {expiryMonth:D2}/{expiryYear:D2}"
     End Function
 
     Private Sub RemoveOldThrottleItems()
@@ -617,8 +615,8 @@ Public Class ZTPService
                                   item.Save()
                                   ' Errors containing "is too old" are saved without creating a
                                   ' departure stop.
-                                  Dim notTooOld = item.Error.Contains("is too old")
-                                  If Not notTooOld Then
+                                  Dim tooOld = item.Error.Contains("is too old")
+                                  If Not tooOld Then
                                       Dim spztPcp = Pcp.GetOneByIds(item.PCPID, item.PatientID)
                                       Dim msg = $"Scheduled-Pay VelbeDex Item Skipped for {spztPcp?.GetDescription}: {item.Error}"
                                       ZTPayments.CreateDepartureStop(item.PatientID, msg)

@@ -129,8 +129,7 @@ Public Class ZTPayments
     Private Shared Function LedgerAlreadyPaid(ntp As NeedsToPay) As Boolean
         Dim ledgers = ObjectCrud(Of Ledger).GetList($"NeedsToPayID = '{ntp.NeedstoPayID}'")
         ' Any single paid ledger counts, including a part-paid one.
-        Dim alreadyPaid = ledgers.Any(Function(l) l.Paid)
-        Return alreadyPaid
+        Return ledgers.Any(Function(l) l.Paid)
     End Function
 
     Private Sub PlaceNewOrder(ntp As NeedsToPay, order As OrderDetails, provider As PaymentProviders.IPaymentProvider, bankAccount As BankAccount)
@@ -316,13 +315,13 @@ Public Class ZTPayments
             Dim nextRetryAt = Date.Today.AddDays(newRetryCount).AddHours(8)
             ' The SMS that schedules the third and last retry carries the final warning.
             Dim isFinalSmsWarning = (newRetryCount = NeedsToPay.MaxDayRetries)
-            ZTEmail.SendRetryableSms(ntp, failureReason, CInt(newRetryCount), isFinalSmsWarning)
+            ZTEmail.SendRetryableSms(ntp, failureReason, newRetryCount, isFinalSmsWarning)
             ' Old notices are removed before a new one is added, so the patient carries only the
             ' latest failure. The "ZT payment failed" prefix must match what RemoveZtStops
             ' searches for.
             RemoveZtStops(ntp.PatientID)
-            CreateArrivalMessage(ntp.PatientID, $"ZT payment failed ({newRetryCount} of 3): {failureReason}")
-            Dim msgRetry = $"Transaction {statusCode} (retryable). Retry {newRetryCount} of 3 scheduled for {modLocalSettings.FormatLocalDateTime(nextRetryAt)}. Amount: {ntp.Amount:c}"
+            CreateArrivalMessage(ntp.PatientID, $"ZT payment failed ({newRetryCount} of {NeedsToPay.MaxDayRetries}): {failureReason}")
+            Dim msgRetry = $"Transaction {statusCode} (retryable). Retry {newRetryCount} of {NeedsToPay.MaxDayRetries} scheduled for {modLocalSettings.FormatLocalDateTime(nextRetryAt)}. Amount: {ntp.Amount:c}"
             LogInVelbeDexTrials(ntp.NeedstoPayID, msgRetry, ZtMessageTypes.Payment)
             ' If the retry state cannot be saved, the record is forced to Failed and RetryOk is
             ' cleared. This keeps an unsaved retry count from being acted on.
@@ -360,7 +359,7 @@ Public Class ZTPayments
                 .NoOfAttempts = 0
                 .ReceiptNumber = res.ReceiptNo
                 .TransactionDate = res.TransactionDate
-                .DetailedStatus = StringProcessing.MyTrim($"Retry {newRetryCount} of 3 scheduled for {modLocalSettings.FormatLocalDateTime(nextRetryAt)}. Last: {res.GenerateDetailedStatus()}", 1500)
+                .DetailedStatus = StringProcessing.MyTrim($"Retry {newRetryCount} of {NeedsToPay.MaxDayRetries} scheduled for {modLocalSettings.FormatLocalDateTime(nextRetryAt)}. Last: {res.GenerateDetailedStatus()}", 1500)
                 .SetStatus(NeedsToPay.Statuses.Pending)
                 .Save()
             End With
@@ -410,8 +409,7 @@ Public Class ZTPayments
         Dim x1 = $"{y1}/{m1}/01" ' e.g. 21/04
         Dim d1 As DateTime
         If Not Date.TryParse(x1, d1) Then Return New DateTime(2001, 1, 1)
-        d1 = d1.AddMonths(1)
-        Return d1
+        Return d1.AddMonths(1)
 
     End Function
 
@@ -457,7 +455,7 @@ Public Class ZTPayments
     Private Shared Sub InternetGetConnectedState(ByRef Flags As UInteger, ByVal Reserved As UInteger)
     End Sub
 
-    Enum EigCInternetConnectionState As Integer
+    Enum InternetConnectionState As Integer
         INTERNET_CONNECTION_MODEM = 1
         INTERNET_CONNECTION_LAN = 2
         INTERNET_CONNECTION_PROXY = 4
@@ -474,7 +472,7 @@ Public Class ZTPayments
 
         ' Only the OFFLINE bit (32) decides. If the call sets no flags, Desc stays 0 and the
         ' service counts itself online.
-        Return (Desc And EigCInternetConnectionState.INTERNET_CONNECTION_OFFLINE) = 0
+        Return (Desc And InternetConnectionState.INTERNET_CONNECTION_OFFLINE) = 0
     End Function
 
     Public Shared Sub LogInVelbeDexTrials(needsToPayId As Guid, message As String, messageType As ZtMessageTypes, Optional affectedTables As String = "", Optional affectedRow As String = "")

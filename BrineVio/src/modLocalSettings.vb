@@ -118,21 +118,18 @@ Public Module modLocalSettings
 #End Region
 
     Sub InitErrorSender()
-        Dim zt = GetZtVersion()
-        ErrorReporter.ErrorReporterSingleton.Initialize("VelbeDexService", zt.ToString)
+        ErrorReporter.ErrorReporterSingleton.Initialize("VelbeDexService", GetZtVersion().ToString)
         ErrorSender = ErrorReporter.ErrorReporterSingleton.GetInstance
     End Sub
 
 #Region " Assembly related declarations "
     Function GetZtVersion() As Version
-        Dim an = GetZtAssemblyName()
-        Return an.Version
+        Return GetZtAssemblyName().Version
     End Function
 
     Function GetZtAssemblyName() As Reflection.AssemblyName
         Dim zt As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly()
-        Dim zta As Reflection.AssemblyName = zt.GetName
-        Return zta
+        Return zt.GetName
     End Function
 #End Region
 

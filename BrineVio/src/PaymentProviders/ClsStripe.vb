@@ -32,7 +32,7 @@ Public Class ClsStripe
     End Sub
 
 #Region "Interface Implementation"
-    Public Function Initialise(p1 As String, p2 As String) As Boolean Implements IPaymentProvider.Initialise
+    Public Function Initialise(certificatePath As String, logPath As String) As Boolean Implements IPaymentProvider.Initialise
         Return True ' Not used
     End Function
     Public Function ProcessPayment() As GatewayResponse Implements IPaymentProvider.ProcessPayment

@@ -216,9 +216,8 @@ Namespace PaymentProviders
         Public Function IsRetryableFailure() As Boolean
             Dim lowerText As String = If(Text, "").ToLower
 
-            Dim strResponseCode As String = CStr(ResponseCode)
             Dim result As Integer
-            If Int32.TryParse(strResponseCode, result) Then
+            If Int32.TryParse(ResponseCode, result) Then
                 lowerText &= " " & ConvertPayWayCodeToMessage().ToLower
             End If
 
@@ -232,8 +231,7 @@ Namespace PaymentProviders
         ''' </summary>
         Public Function GetFailureReasonText() As String
             Dim intResult As Integer
-            Dim strResponseCode As String = CStr(ResponseCode)
-            If (Int32.TryParse(strResponseCode, intResult)) Then
+            If (Int32.TryParse(ResponseCode, intResult)) Then
                 Dim failText As String = ConvertPayWayCodeToMessage()
                 If Not IsNullOrWhiteSpace(failText) Then Return failText
             End If

@@ -13,7 +13,7 @@ Public Interface IPaymentProvider
     Property CcNumber() As String
     Property Cvn() As String
 
-    Function Initialise(p1 As String, p2 As String) As Boolean
+    Function Initialise(certificatePath As String, logPath As String) As Boolean
     Function ProcessPayment() As GatewayResponse
     Function GetOrderStatus() As GatewayResponse
     Function GenerateLogText() As String

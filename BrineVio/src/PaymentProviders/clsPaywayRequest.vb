@@ -7,15 +7,15 @@ Imports BrineVio.PaymentProviders
 Namespace PaymentProviders
     ''' <summary>
     ''' Adapter for the PayWay card API. Both tables carry the same account credentials.
-    ''' _ReqParameters serves charges and ReqParameters serves status queries, so each clears only
+    ''' _chargeParameters serves charges and _queryParameters serves status queries, so each clears only
     ''' its own per-call keys.
     ''' </summary>
     Public Class clsPaywayRequest
         Implements IPaymentProvider
 
         Private _payWayApi As Qvalent.PayWay.PayWayAPI
-        Private ReadOnly _ReqParameters As Hashtable
-        Private ReadOnly ReqParameters As Hashtable
+        Private ReadOnly _chargeParameters As Hashtable
+        Private ReadOnly _queryParameters As Hashtable
         Private _custRef As String = ""
         Private _ccNumber As String = ""
         Private _cvn As String = ""
@@ -116,20 +116,18 @@ Namespace PaymentProviders
         ''' so these entries stay in place for the life of the instance.
         ''' </summary>
         Public Sub New(ba As BankAccount)
-            _ReqParameters = New Hashtable
-            ReqParameters = New Hashtable
+            _chargeParameters = New Hashtable
+            _queryParameters = New Hashtable
 
-            _ReqParameters.Add("customer.username", ba.ZTUserName)
-            _ReqParameters.Add("customer.password", ba.ZTPassword)
-            _ReqParameters.Add("customer.merchant", ba.ZTMerchantID)
+            _chargeParameters.Add("customer.username", ba.ZTUserName)
+            _chargeParameters.Add("customer.password", ba.ZTPassword)
+            _chargeParameters.Add("customer.merchant", ba.ZTMerchantID)
 
-            ReqParameters.Add("customer.username", ba.ZTUserName)
-            ReqParameters.Add("customer.password", ba.ZTPassword)
-            ReqParameters.Add("customer.merchant", ba.ZTMerchantID)
+            _queryParameters.Add("customer.username", ba.ZTUserName)
+            _queryParameters.Add("customer.password", ba.ZTPassword)
+            _queryParameters.Add("customer.merchant", ba.ZTMerchantID)
 
-            Dim myString As String = ""
-            myString = "UserName " & ba.ZTUserName
-            _initMessage = myString
+            _initMessage = "UserName " & ba.ZTUserName
         End Sub
 
 
@@ -182,24 +180,24 @@ Namespace PaymentProviders
             ' Hashtable.Add throws on a duplicate key, so the keys from a previous charge are
             ' cleared first. Because order.type is the first key added, it stands in for the whole
             ' set.
-            If _ReqParameters.ContainsKey("order.type") Then
+            If _chargeParameters.ContainsKey("order.type") Then
                 Finalise()
             End If
 
             Try
-                _ReqParameters.Add("order.type", "capture")
-                _ReqParameters.Add("card.PAN", _ccNumber)
-                _ReqParameters.Add("card.expiryYear", _expiryYear)
-                _ReqParameters.Add("card.expiryMonth", _expiryMonth)
+                _chargeParameters.Add("order.type", "capture")
+                _chargeParameters.Add("card.PAN", _ccNumber)
+                _chargeParameters.Add("card.expiryYear", _expiryYear)
+                _chargeParameters.Add("card.expiryMonth", _expiryMonth)
                 ' Sent in cents, so 10.08 goes out as "1008".
-                _ReqParameters.Add("order.amount", FormatAmount(_amount))
-                _ReqParameters.Add("customer.orderNumber", _orderNumber)
+                _chargeParameters.Add("order.amount", FormatAmount(_amount))
+                _chargeParameters.Add("customer.orderNumber", _orderNumber)
 
-                _ReqParameters.Add("card.currency", "AUD")
-                _ReqParameters.Add("order.ECI", "SSL")
-                _ReqParameters.Add("customer.customerReferenceNumber", _custRef)
+                _chargeParameters.Add("card.currency", "AUD")
+                _chargeParameters.Add("order.ECI", "SSL")
+                _chargeParameters.Add("customer.customerReferenceNumber", _custRef)
 
-                Dim PayWayRequestString As String = _payWayApi.FormatRequestParameters(_ReqParameters)
+                Dim PayWayRequestString As String = _payWayApi.FormatRequestParameters(_chargeParameters)
                 ' The masked summary is logged, not the request string, which holds the full card
                 ' number.
                 ztpEventLog.WriteToFileLog(GenerateLogText())
@@ -222,17 +220,17 @@ Namespace PaymentProviders
         ''' the credential keys in place. Hashtable.Remove ignores keys that are absent.
         ''' </summary>
         Private Sub Finalise()
-            _ReqParameters.Remove("order.type")
-            _ReqParameters.Remove("card.PAN")
-            _ReqParameters.Remove("card.CVN")
-            _ReqParameters.Remove("card.expiryYear")
-            _ReqParameters.Remove("card.expiryMonth")
-            _ReqParameters.Remove("order.amount")
-            _ReqParameters.Remove("customer.orderNumber")
+            _chargeParameters.Remove("order.type")
+            _chargeParameters.Remove("card.PAN")
+            _chargeParameters.Remove("card.CVN")
+            _chargeParameters.Remove("card.expiryYear")
+            _chargeParameters.Remove("card.expiryMonth")
+            _chargeParameters.Remove("order.amount")
+            _chargeParameters.Remove("customer.orderNumber")
 
-            _ReqParameters.Remove("card.currency")
-            _ReqParameters.Remove("order.ECI")
-            _ReqParameters.Remove("customer.customerReferenceNumber")
+            _chargeParameters.Remove("card.currency")
+            _chargeParameters.Remove("order.ECI")
+            _chargeParameters.Remove("customer.customerReferenceNumber")
         End Sub
 
         ''' <summary>
@@ -275,8 +273,7 @@ Namespace PaymentProviders
                 reqParameters.Add("order.ECI", "SSL")
 
                 Dim payWayRequestString As String = payWayApi.FormatRequestParameters(reqParameters)
-                Dim payWayRespString As String = payWayApi.ProcessCreditCard(payWayRequestString)
-                result = payWayRespString
+                result = payWayApi.ProcessCreditCard(payWayRequestString)
             Catch ex As Exception
                 result = "FAILED"
             End Try
@@ -295,15 +292,15 @@ Namespace PaymentProviders
             ' not initialise gives Nothing.
             If Not _payWayApi.IsInitialised Then Return Nothing
 
-            If ReqParameters.ContainsKey("order.type") Then
-                _Finalise()
+            If _queryParameters.ContainsKey("order.type") Then
+                FinaliseQuery()
             End If
 
             Try
-                ReqParameters.Add("order.type", "query")
-                ReqParameters.Add("customer.orderNumber", _orderNumber.ToString)
+                _queryParameters.Add("order.type", "query")
+                _queryParameters.Add("customer.orderNumber", _orderNumber.ToString)
 
-                Dim PayWayRequestString As String = _payWayApi.FormatRequestParameters(ReqParameters)
+                Dim PayWayRequestString As String = _payWayApi.FormatRequestParameters(_queryParameters)
 
                 gatewayResponse = New GatewayResponse
                 gatewayResponse.BuildResponse(_payWayApi.ProcessCreditCard(PayWayRequestString))
@@ -314,9 +311,9 @@ Namespace PaymentProviders
             Return gatewayResponse
         End Function
 
-        Private Sub _Finalise()
-            ReqParameters.Remove("order.type")
-            ReqParameters.Remove("customer.orderNumber")
+        Private Sub FinaliseQuery()
+            _queryParameters.Remove("order.type")
+            _queryParameters.Remove("customer.orderNumber")
         End Sub
 
         ''' <summary>
