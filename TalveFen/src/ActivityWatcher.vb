@@ -59,10 +59,10 @@ Public Class ActivityWatcher
         Dim exceeded As Boolean = msSinceLastActivity > InactivityThreshold
         ' True only from 22:00 until midnight, so an idle restart needs a check that runs in that
         ' window.
-        Dim pastMidnight As Boolean = Now.Hour >= 22
+        Dim lateEvening As Boolean = Now.Hour >= 22
 
         ' Have we had enough inactivity and is it late in the evening?
-        If exceeded And pastMidnight Then
+        If exceeded And lateEvening Then
             RaiseEvent RestartIxmenex()
         End If
     End Sub

@@ -44,7 +44,7 @@ Public Class DgvSafe
         Try
             If isDisposing Then
                 ' The handler is attached through Handles and detached here, before base disposal.
-                RemoveHandler CurrentCellChanged, AddressOf CustomDataGridView_CurrentCellChanged
+                RemoveHandler CurrentCellChanged, AddressOf DgvSafe_CurrentCellChanged
             End If
 
             MyBase.Dispose(isDisposing)
@@ -170,7 +170,7 @@ Public Class DgvSafe
     End Sub
 
 #Region "PreventingInvisibleCellSelection"
-    Private Sub CustomDataGridView_CurrentCellChanged(sender As Object, e As EventArgs) Handles Me.CurrentCellChanged
+    Private Sub DgvSafe_CurrentCellChanged(sender As Object, e As EventArgs) Handles Me.CurrentCellChanged
         ' Ensure the current cell is not on an invisible column
         If CurrentCell IsNot Nothing AndAlso Not CurrentCell.Visible Then
             MoveToNextVisibleCell()
@@ -228,7 +228,7 @@ Public Class DgvSafe
                                                 Optional dpn As String = Nothing,
                                                 Optional asm As DataGridViewAutoSizeColumnMode = DataGridViewAutoSizeColumnMode.DisplayedCells) As DataGridViewLinkColumn
         dpn = If(dpn, headerText)
-        Dim linkCol As DataGridViewLinkColumn = New DataGridViewLinkColumn With {
+        Return New DataGridViewLinkColumn With {
                 .HeaderText = headerText,
                 .DataPropertyName = dpn,
                 .AutoSizeMode = asm,
@@ -237,8 +237,6 @@ Public Class DgvSafe
                 .LinkColor = SystemColors.HotTrack,
                 .TrackVisitedState = False
             }
-
-        Return linkCol
     End Function
 
     Public Overloads Shared Function GetCbCol(headerText As String,
@@ -246,14 +244,12 @@ Public Class DgvSafe
                                               Optional asm As DataGridViewAutoSizeColumnMode = DataGridViewAutoSizeColumnMode.DisplayedCells,
                                               Optional isReadOnly As Boolean = False) As DataGridViewCheckBoxColumn
         dpn = If(dpn, headerText)
-        Dim linkCol As DataGridViewCheckBoxColumn = New DataGridViewCheckBoxColumn With {
+        Return New DataGridViewCheckBoxColumn With {
                 .HeaderText = headerText,
                 .DataPropertyName = dpn,
                 .AutoSizeMode = asm,
                 .ReadOnly = isReadOnly
             }
-
-        Return linkCol
     End Function
 
     Private Sub DgvSafe_DataBindingComplete(sender As Object, dbce As DataGridViewBindingCompleteEventArgs) Handles Me.DataBindingComplete

@@ -133,8 +133,8 @@ Public Module Misc
         End With
     End Sub
 
-    Public Function GetDefaultMessageBox(title1 As String) As Func(Of String, MsgBoxStyle, MsgBoxResult)
-        Return Function(msg, mbs) MsgBox(msg, mbs, $"Ixmenex : {title1}")
+    Public Function GetDefaultMessageBox(title As String) As Func(Of String, MsgBoxStyle, MsgBoxResult)
+        Return Function(msg, mbs) MsgBox(msg, mbs, $"Ixmenex : {title}")
     End Function
 
     Public Sub CloseOnEsc(frm As Form, keyData As Keys)
@@ -352,8 +352,7 @@ Public Module Misc
     Public Function NewTimer(ByVal interval As TimeSpan) As Timer
         ' The interval goes to the timer in whole milliseconds. For example, 1.5 s gives 1500. A
         ' Windows Forms timer rejects anything below 1.
-        Dim i = interval.TotalMilliseconds
-        Return New Timer With {.Interval = CInt(i), .Enabled = True}
+        Return New Timer With {.Interval = CInt(interval.TotalMilliseconds), .Enabled = True}
     End Function
 
     Public Enum ReportAction
@@ -378,7 +377,7 @@ Public Module Misc
     ''' <param name="action"></param>
     ''' <remarks></remarks>
     Public Function RenderReport(reportFile As String, ds As DataSet, action As ReportAction, ps As PrinterSettings, Optional showReport As ReportPreviewMode = ReportPreviewMode.Show, Optional showSplash As Boolean = True, Optional showProgress As Boolean = True) As Stimulsoft.Report.StiReport
-        Dim sub1 = Sub(rpt As Stimulsoft.Report.StiReport, showDialog As Boolean)
+        Dim showPreview = Sub(rpt As Stimulsoft.Report.StiReport, showDialog As Boolean)
                        Dim f As New CustomPreviewForm(rpt)
                        If showDialog Then
                            f.ShowDialog()
@@ -419,9 +418,9 @@ Public Module Misc
                     Case ReportPreviewMode.DoNotShow ' takes care of itself
 
                     Case ReportPreviewMode.Show
-                        sub1(report, False)
+                        showPreview(report, False)
                     Case ReportPreviewMode.ShowDialog
-                        sub1(report, True)
+                        showPreview(report, True)
                 End Select
 
             Case ReportAction.Print
@@ -456,7 +455,7 @@ Public Module Misc
     Private Sub SaveReportChanges(reportFile As String)
         ' Each iteration goes to the parent. Starting from the file, 5 iterations give the
         ' directory four levels above the file's folder. For X\p\q\r\s\t\f.mrt that is X\p.
-        Dim MoveUpItreetory = Function(filename As String, iterations As Integer) As String
+        Dim MoveUpDirectory = Function(filename As String, iterations As Integer) As String
                                   Dim dir = filename
                                   For n = 0 To iterations - 1
                                       dir = Directory.GetParent(dir).FullName
@@ -475,7 +474,7 @@ Public Module Misc
             ' A file already under the common reports directory is never copied onto itself.
             If Not reportFile.Contains(FileUtils.GetSpecialDir(FileUtils.SpecialDirs.CommonReports)) Then
                 ' if we are running from the DEV location then copy the report file to the live location
-                Dim prjectDir = MoveUpItreetory(reportFile, 5)
+                Dim prjectDir = MoveUpDirectory(reportFile, 5)
                 Dim newFileName = Path.Combine(prjectDir,
                                    "Ixmenex.Reports",
                                    "Reports",
@@ -525,13 +524,11 @@ Public Module Misc
     Public Function DeBounceWrapWithInvoke(src As Control, a As Action, Optional delay As Integer = 200) As Action
         ' Each call that comes through the debounce goes through InvokeSub, so it lands on src's
         ' thread or is dropped if src is gone.
-        Dim debounced = Retries.Debounce(Sub() InvokeSub(src, a), delay)
-        Return debounced
+        Return Retries.Debounce(Sub() InvokeSub(src, a), delay)
     End Function
 
     Public Function DeBounceWrap(a As Action, Optional delay As Integer = 200) As Action
-        Dim debounced = Retries.Debounce(a, delay)
-        Return debounced
+        Return Retries.Debounce(a, delay)
     End Function
 
     Public Class CustomPreviewForm
