@@ -74,11 +74,11 @@ ORDER BY l.LedgerDate ASC"
     End Sub
 
     Private Sub SetRunningBalance()
-        Dim RunningBalance As Decimal = 0
+        Dim runningTotal As Decimal = 0
         ' OrderBy is stable, so lines sharing a date keep the query's order.
         Me.SubItems.OrderBy(Function(si) si.LedgerDate).ToList.ForEach(Sub(si)
-                                                                           RunningBalance += si.NetBalance
-                                                                           si.RunningBalance = RunningBalance
+                                                                           runningTotal += si.NetBalance
+                                                                           si.RunningBalance = runningTotal
                                                                        End Sub)
     End Sub
 

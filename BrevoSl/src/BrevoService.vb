@@ -293,16 +293,16 @@ Public Class BrevoService
                         Http.PostTypes.Post)
     End Sub
 
-    Private Function GetAttributes() As List(Of GetAttributesRes.Attributes1)
+    Private Function GetAttributes() As List(Of GetAttributesRes.Attribute)
         Dim url = $"{ApiRoot}/contacts/attributes"
         Dim res = GetObject(Of GetAttributesRes)(url)
         Return res.attributes
     End Function
 
     Private Class GetAttributesRes
-        Public Property attributes As List(Of Attributes1)
+        Public Property attributes As List(Of Attribute)
 
-        Class Attributes1
+        Class Attribute
             Public Property name As String
             Public Property category As String
             Public Property type As String

@@ -41,15 +41,15 @@ Public Class CreditCard
         Me.InitFromPcp(Me.Pcp)
     End Sub
 
-    Private Sub InitFromPcp(pcp1 As Pcp)
+    Private Sub InitFromPcp(pcp As Pcp)
         '' Create a list to store errors
         Me.Errors = New List(Of String)
 
         '' Read card info from pcp and validate
-        Me.SetCardName(pcp1.CreditCardName)
-        Me.SetCardNumber(pcp1.CreditCardNumber)
-        Me.SetExpiryMonth(pcp1.CreditCardExpiryMonth)
-        Me.SetExpiryYear(pcp1.CreditCardExpiryYear)
+        Me.SetCardName(pcp.CreditCardName)
+        Me.SetCardNumber(pcp.CreditCardNumber)
+        Me.SetExpiryMonth(pcp.CreditCardExpiryMonth)
+        Me.SetExpiryYear(pcp.CreditCardExpiryYear)
 
         Me.ValidateAllCardDetails()
     End Sub
@@ -259,22 +259,22 @@ Public Class CreditCard
         '' If date is valid the ExpiryDateString property will hold the expiry date
         ExpiryDateString = Nothing
 
-        Dim valid As Boolean = False
+        Dim invalid As Boolean = False
 
         '' Check month in range 1-12
         If ExpiryMonth <= 0 OrElse ExpiryMonth > 12 Then
             AddError("Expiry month invalid")
-            valid = True
+            invalid = True
         End If
 
         '' Make sure year is in valid range
         If ExpiryYear < 1980 Then
             AddError("Expiry year is invalid")
-            valid = True
+            invalid = True
         End If
 
         '' Exit on validation issue
-        If valid Then Exit Sub
+        If invalid Then Exit Sub
 
         '' Try to see if card is expired
         Try

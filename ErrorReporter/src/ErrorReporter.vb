@@ -175,16 +175,16 @@ Public Class ErrorReporter
         Return False
     End Function
 
-    ''' <summary>Returns the matched notification pattern (for Sentry fingerprint), or Nothing if neither s1 nor s2 matches.</summary>
-    Private Shared Function MatchedNotification(s1 As String, s2 As String) As String
+    ''' <summary>Returns the matched notification pattern (for Sentry fingerprint), or Nothing if neither subject nor message matches.</summary>
+    Private Shared Function MatchedNotification(subject As String, message As String) As String
         ' The subject is tried before the message, so a match in the subject decides the
         ' fingerprint.
         Dim matchNotif = Function(s As String) NotificationMessages.FirstOrDefault(Function(nm) s.ToLower.Contains(nm.ToLower))
-        Return If(matchNotif(s1), matchNotif(s2))
+        Return If(matchNotif(subject), matchNotif(message))
     End Function
 
-    Private Shared Function IsNotification(s1 As String, s2 As String) As Boolean
-        Return MatchedNotification(s1, s2) IsNot Nothing
+    Private Shared Function IsNotification(subject As String, message As String) As Boolean
+        Return MatchedNotification(subject, message) IsNot Nothing
     End Function
 
     Public Sub SendMessage(message As String, Optional additionalInfo() As String = Nothing, Optional skipFrames As Integer = 3)

@@ -830,9 +830,9 @@ Public Class MqttWsClient
                 ' One WebSocket message may hold several MQTT packets. Decoding stops at the first
                 ' one ProcessPacket cannot take.
                 While pos < totalFrameLen
-                    Dim kn = ProcessPacket(buffer, pos, totalFrameLen)
-                    If kn <= 0 Then Exit While
-                    pos += kn
+                    Dim packetLen = ProcessPacket(buffer, pos, totalFrameLen)
+                    If packetLen <= 0 Then Exit While
+                    pos += packetLen
                 End While
             End While
         Catch ex As OperationCanceledException

@@ -121,8 +121,8 @@ Public Class Payment
     Dim cs As New ChargeService()
 
     Dim myOptions = New ChargeListOptions With {.Customer = _sc.CurrentPatientStripeConfig.Settings.Id}
-    Dim carges = cs.List(myOptions, _sc.RequestOptions)
-    Dim c As Charge = carges.FirstOrDefault(Function(item) _
+    Dim charges = cs.List(myOptions, _sc.RequestOptions)
+    Dim c As Charge = charges.FirstOrDefault(Function(item) _
         item.Metadata.ContainsKey("OrderNumber") AndAlso item.Metadata("OrderNumber") = orderNumber)
 
 
@@ -135,7 +135,7 @@ Public Class Payment
       Dim datePaid As Date = DatabaseUtils.ExecuteScalarAsDate($"select top(1) Date from VelbeDexTrials where message like '%{safeOrderNumber}%' order by date desc")
 
       Dim interval = New TimeSpan(0, 5, 0)
-      c = carges.FirstOrDefault(Function(item) item.Created.ToLocalTime > datePaid - interval _
+      c = charges.FirstOrDefault(Function(item) item.Created.ToLocalTime > datePaid - interval _
           AndAlso item.Created.ToLocalTime < datePaid + interval _
           AndAlso item.Amount = amount)
     End If

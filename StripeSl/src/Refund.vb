@@ -14,16 +14,16 @@ Public Class Refund
   End Sub
 
   Public Function RefundCharge(chargeId As String, amount As Decimal) As String
-    Dim myDService As New Stripe.RefundService()
-    Dim myDCreate As New Stripe.RefundCreateOptions() With {.Charge = chargeId, .Amount = GetCentAmount(amount)}
-    Dim dResponse As Stripe.Refund
-    dResponse = myDService.Create(myDCreate, _sc.RequestOptions)
+    Dim refundService As New Stripe.RefundService()
+    Dim refundOptions As New Stripe.RefundCreateOptions() With {.Charge = chargeId, .Amount = GetCentAmount(amount)}
+    Dim result As Stripe.Refund
+    result = refundService.Create(refundOptions, _sc.RequestOptions)
     ' Any status other than succeeded, including pending, is raised as an exception.
-    If dResponse.Status <> "succeeded" Then
-      Throw New Exception($"Stripe refund failed: {dResponse.Status} - {dResponse.FailureReason}")
+    If result.Status <> "succeeded" Then
+      Throw New Exception($"Stripe refund failed: {result.Status} - {result.FailureReason}")
     End If
 
-    Return dResponse.Id
+    Return result.Id
   End Function
 
   ''' <summary>

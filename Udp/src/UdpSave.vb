@@ -148,18 +148,18 @@ Public Module UdpSave
     ''' </summary>
     Public Class OcdQueue
         Private ReadOnly _queue As Queue(Of ObjectChangeDetails)
-        Private ReadOnly _a As Action(Of ObjectChangeDetails)
+        Private ReadOnly _process As Action(Of ObjectChangeDetails)
         Private _queueProcessing As Boolean
         Private _lastEnqueued As ObjectChangeDetails
 
-        Public Sub New(a As Action(Of ObjectChangeDetails))
+        Public Sub New(process As Action(Of ObjectChangeDetails))
             _queue = New Queue(Of ObjectChangeDetails)
-            _a = a
+            _process = process
         End Sub
 
-        Public Sub Enqueue(uco As SlEventArgs)
-            If uco Is Nothing Then Return
-            Dim ocd = ParamsToObjectChangeDetails(uco.Parameters)
+        Public Sub Enqueue(args As SlEventArgs)
+            If args Is Nothing Then Return
+            Dim ocd = ParamsToObjectChangeDetails(args.Parameters)
             Enqueue(ocd)
         End Sub
 
@@ -190,7 +190,7 @@ Public Module UdpSave
             _queueProcessing = True
             While _queue.Count > 0
                 Dim ocd = _queue.Dequeue()
-                _a(ocd)
+                _process(ocd)
             End While
             _queueProcessing = False
         End Sub

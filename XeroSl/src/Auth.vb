@@ -30,8 +30,8 @@ Public Class Auth
     Shared _minTimeRemaining = New TimeSpan(0, 2, 0)
     Public Shared Function GetToken(clientId As String, clientSecret As String) As String
 
-        Dim tc As TokenCacheItem = (From tci1 In _tokenCache
-                                    Where tci1.ClientId = clientId AndAlso tci1.ClientSecret = clientSecret).FirstOrDefault()
+        Dim tc As TokenCacheItem = (From tci In _tokenCache
+                                    Where tci.ClientId = clientId AndAlso tci.ClientSecret = clientSecret).FirstOrDefault()
 
         If tc Is Nothing OrElse tc.TimeRemaining() < _minTimeRemaining Then
             Dim config = New XeroConfiguration() With {

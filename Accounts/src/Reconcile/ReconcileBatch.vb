@@ -111,13 +111,13 @@ Public Class ReconcileBatch
         ' Each period starts where the previous one ended. A period whose end is not before toDate
         ' is never generated.
         Do While toDateU < toDate And Not _cancelPending
-            Dim rec2 As Reconcile.Response = rec.Generate(_paymentMethod, fromDateU, toDateU, asAtMidnight)
-            If Not rec2 Is Nothing Then
-                If rec2.LineEntries.Count > 0 Then
-                    Reconciles.Add(rec2)
+            Dim response As Reconcile.Response = rec.Generate(_paymentMethod, fromDateU, toDateU, asAtMidnight)
+            If Not response Is Nothing Then
+                If response.LineEntries.Count > 0 Then
+                    Reconciles.Add(response)
                     ' Generate may return a period that ends on a different date than requested,
                     ' and the next period starts from that ToDate.
-                    toDateU = rec2.ToDate
+                    toDateU = response.ToDate
                 End If
             End If
             UpdateProgress(toDateU)
