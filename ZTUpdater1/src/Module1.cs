@@ -40,20 +40,20 @@ namespace ZTUpdater1
             ZTUpdater1.My.MyProject.Computer.FileSystem.SpecialDirectories.ProgramFiles,
             "Ixmenex");
 
-        private static readonly object _logFilename = Path.Combine(_slInstallPath, "ZTUpdaterLog.txt");
+        private static readonly string _logFilename = Path.Combine(_slInstallPath, "ZTUpdaterLog.txt");
 
         [STAThread]
         public static void Main()
         {
             // Each run starts a fresh log, so only the most recent update attempt is kept.
-            if (File.Exists(Conversions.ToString(_logFilename)))
-                File.Delete(Conversions.ToString(_logFilename));
+            if (File.Exists(_logFilename))
+                File.Delete(_logFilename);
             string[] commandLineArgs = Environment.GetCommandLineArgs();
             List<string> stringList = new List<string>();
             stringList.Add("args:");
-            int num1 = checked(commandLineArgs.Length - 1);
-            for (int index = 0; index <= num1; ++index)
-                stringList.Add(string.Format("{0}{1} {2}", (object)"\r\n", (object)index, (object)commandLineArgs[index]));
+            int lastIndex = checked(commandLineArgs.Length - 1);
+            for (int index = 0; index <= lastIndex; ++index)
+                stringList.Add(string.Format("{0}{1} {2}", "\r\n", index, commandLineArgs[index]));
             WriteToLog(string.Join("", stringList));
             try
             {
@@ -61,7 +61,7 @@ namespace ZTUpdater1
                 // current package path, then the new package path.
                 if (commandLineArgs.Length != 3)
                 {
-                    WriteToLog(string.Format("{0}: args.length <> 3", (object)FailedMarker));
+                    WriteToLog(string.Format("{0}: args.length <> 3", FailedMarker));
                 }
                 else
                 {
@@ -74,8 +74,7 @@ namespace ZTUpdater1
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception exception = ex;
-                WriteToLog(string.Format("{0}: {1}", (object)FailedMarker, (object)exception));
+                WriteToLog(string.Format("{0}: {1}", FailedMarker, ex));
                 ProjectData.ClearProjectError();
             }
             finally
@@ -102,20 +101,19 @@ namespace ZTUpdater1
             }
 
             Process[] remaining = ZtServiceProcesses();
-            WriteToLog(string.Format("ZT Service Process Count after {0}s: {1}", (object)waitedSeconds, (object)remaining.Length));
+            WriteToLog(string.Format("ZT Service Process Count after {0}s: {1}", waitedSeconds, remaining.Length));
             foreach (Process process in remaining)
             {
                 try
                 {
-                    WriteToLog(string.Format("Killing lingering service process {0}", (object)process.Id));
+                    WriteToLog(string.Format("Killing lingering service process {0}", process.Id));
                     process.Kill();
                     process.WaitForExit(30000);
                 }
                 catch (Exception ex)
                 {
                     ProjectData.SetProjectError(ex);
-                    Exception exception = ex;
-                    WriteToLog(string.Format("Error killing process {0}: {1}", (object)process.Id, (object)exception.Message));
+                    WriteToLog(string.Format("Error killing process {0}: {1}", process.Id, ex.Message));
                     ProjectData.ClearProjectError();
                 }
             }
@@ -128,24 +126,24 @@ namespace ZTUpdater1
 
         private static void MainEvent()
         {
-            int exitCode = RunMsiExec(string.Format("/i \"{0}\"", (object)_msiPathNew), "ZTSetup-NewLog.txt");
+            int exitCode = RunMsiExec(string.Format("/i \"{0}\"", _msiPathNew), "ZTSetup-NewLog.txt");
             // 3010 means the install worked but wants a reboot; it counts as success so the
             // package file is still swapped.
-            if (exitCode == 0 || exitCode == MsiSuccessRebootRequired)
+            if (exitCode == MsiSuccess || exitCode == MsiSuccessRebootRequired)
             {
                 WriteToLog("Installed");
                 ReplaceMsi();
                 return;
             }
 
-            WriteToLog(string.Format("{0}: installing '{1}' returned {2}. See ZTSetup-NewLog.txt", (object)FailedMarker, (object)_msiPathNew, (object)exitCode));
+            WriteToLog(string.Format("{0}: installing '{1}' returned {2}. See ZTSetup-NewLog.txt", FailedMarker, _msiPathNew, exitCode));
             // If the install failed and the service is no longer installed, put the
             // previous version back so the machine is not left without the service.
             if (!ServiceIsInstalled() && File.Exists(_msiPath))
             {
                 WriteToLog("Service no longer installed - reinstalling the previous version");
-                int restoreExitCode = RunMsiExec(string.Format("/i \"{0}\"", (object)_msiPath), "ZTSetup-RestoreLog.txt");
-                WriteToLog(string.Format("Reinstall of previous version returned {0}", (object)restoreExitCode));
+                int restoreExitCode = RunMsiExec(string.Format("/i \"{0}\"", _msiPath), "ZTSetup-RestoreLog.txt");
+                WriteToLog(string.Format("Reinstall of previous version returned {0}", restoreExitCode));
             }
         }
 
@@ -154,12 +152,12 @@ namespace ZTUpdater1
             // /qn runs with no UI and REBOOT=ReallySuppress stops msiexec from restarting the
             // machine, so a result of 3010 is reported back here instead of triggering a reboot.
             // Each install writes its own verbose log under the install folder.
-            string arguments = string.Format("{0} /qn /lv*x \"{1}\" REBOOT=ReallySuppress", (object)firstArg, (object)Path.Combine(_slInstallPath, logName));
+            string arguments = string.Format("{0} /qn /lv*x \"{1}\" REBOOT=ReallySuppress", firstArg, Path.Combine(_slInstallPath, logName));
             int exitCode = -1;
             int attempt = 1;
             do
             {
-                WriteToLog(string.Format("msiexec {0} (attempt {1})", (object)arguments, (object)attempt));
+                WriteToLog(string.Format("msiexec {0} (attempt {1})", arguments, attempt));
                 ProcessStartInfo startInfo = new ProcessStartInfo();
                 startInfo.WorkingDirectory = Environment.SystemDirectory;
                 startInfo.FileName = "msiexec.exe";
@@ -171,7 +169,7 @@ namespace ZTUpdater1
                     exitCode = process.ExitCode;
                 }
 
-                WriteToLog(string.Format("msiexec exit code {0}", (object)exitCode));
+                WriteToLog(string.Format("msiexec exit code {0}", exitCode));
                 // Only 1618 (another installation in progress) is retried; every other code,
                 // including 0 and 3010, is returned at once. At most 5 attempts with 60 seconds
                 // between them, so a busy installer can add up to about four minutes.
@@ -188,7 +186,7 @@ namespace ZTUpdater1
         {
             try
             {
-                WriteToLog(string.Format("Replacing '{0}' with '{1}'", (object)_msiPath, (object)_msiPathNew));
+                WriteToLog(string.Format("Replacing '{0}' with '{1}'", _msiPath, _msiPathNew));
                 // Delete first because File.Move throws if the target already exists. If the move
                 // then fails, the old package is already gone; the error is only logged.
                 if (File.Exists(_msiPath))
@@ -200,8 +198,7 @@ namespace ZTUpdater1
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception exception = ex;
-                WriteToLog(string.Format("Error replacing msi: {0}", (object)exception.Message));
+                WriteToLog(string.Format("Error replacing msi: {0}", ex.Message));
                 ProjectData.ClearProjectError();
             }
         }
@@ -220,7 +217,7 @@ namespace ZTUpdater1
             {
                 if (!ServiceIsInstalled())
                 {
-                    WriteToLog(string.Format("{0}: service '{1}' is not installed", (object)FailedMarker, (object)ZtServiceName));
+                    WriteToLog(string.Format("{0}: service '{1}' is not installed", FailedMarker, ZtServiceName));
                     return;
                 }
 
@@ -240,14 +237,13 @@ namespace ZTUpdater1
                     // Throws a timeout if the service is not Running within 60 seconds; the catch
                     // below logs it as a failure.
                     controller.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(60.0));
-                    WriteToLog(string.Format("Service status: {0}", (object)controller.Status));
+                    WriteToLog(string.Format("Service status: {0}", controller.Status));
                 }
             }
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception exception = ex;
-                WriteToLog(string.Format("{0}: could not start service: {1}", (object)FailedMarker, (object)exception.Message));
+                WriteToLog(string.Format("{0}: could not start service: {1}", FailedMarker, ex.Message));
                 ProjectData.ClearProjectError();
             }
         }
@@ -255,12 +251,12 @@ namespace ZTUpdater1
         public static void WriteToLog(string text)
         {
             StringBuilder stringBuilder = new StringBuilder();
-            stringBuilder.Append((object)DateAndTime.Now);
+            stringBuilder.Append(DateAndTime.Now);
             stringBuilder.Append(" - ");
             stringBuilder.Append(text);
             // The file is opened and closed for every line so each entry is on disk even if the
             // process ends suddenly. Writing throws if the install folder does not exist.
-            using (StreamWriter streamWriter = new StreamWriter(Conversions.ToString(_logFilename), true))
+            using (StreamWriter streamWriter = new StreamWriter(_logFilename, true))
             {
                 streamWriter.WriteLine(stringBuilder.ToString());
                 streamWriter.Flush();
