@@ -565,15 +565,13 @@ Public Class BrevoService
         Dim url = $"{ApiRoot}/contacts/lists?limit=50"
         Dim res = GetObject(Of GetListsRes)(url)
 
-        Dim items = res.lists.Select(
+        Return res.lists.Select(
             Function(bli)
                 Return New ListItem With {
                     .Id = bli.id,
                     .Name = bli.name
                   }
             End Function).ToList
-
-        Return items
     End Function
 
     Private Class GetListsRes

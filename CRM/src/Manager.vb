@@ -62,9 +62,8 @@ AND COALESCE(LTRIM(RTRIM(Email)), '') NOT IN (SELECT Email FROM CrmPatients)"
             ' only appointments from the last 30 days count.
             Dim coreLookback = $"(Select top(1) Date from PatientsAppointments where patientid = patients.patientid and status = 'fulfilled' and date > {DatabaseUtils.ToSqlQueryDate(minDate)} order by date desc)"
             Dim whereLookback = $"exists{coreLookback} {whereNotYetStarted}"
-            Dim orderLookback = coreLookback
 
-            Dim sql = $"SELECT PatientID, {coreLookback} as LastActivity, DOB, Email FROM Patients WHERE {whereLookback} ORDER BY {orderLookback}"
+            Dim sql = $"SELECT PatientID, {coreLookback} as LastActivity, DOB, Email FROM Patients WHERE {whereLookback} ORDER BY {coreLookback}"
             Dim dt = DAL.DatabaseUtils.GetDataTable(sql, False, False, Nothing)
             Dim lbpDateApp = dt.Rows.Cast(Of DataRow).Select(Function(dr) New LookbackPatient(dr)).ToList
 

@@ -62,7 +62,7 @@ Public Class MqttWsClient
     ''' </summary>
     Private ReadOnly _publishQueue As New BlockingCollection(Of PublishItem)(1000)
 
-    ' Level 3: PublishLoop blocks on this until a CONNACK is received.
+    ' PublishLoop blocks on this until a CONNACK is received.
     ' On connection loss (Cleanup) it is reset so PublishLoop idles instead of
     ' dequeuing and failing. Wait includes a timeout so items don't rot forever
     ' if the process is in a bad state (e.g. disposed without the event set).
@@ -215,10 +215,10 @@ Public Class MqttWsClient
 
             ' _dispatchThread / _publishThread are pre-started in the constructor.
 
-            ' Level 2: pass the exact _ws / _cts references.
+            ' Pass the exact _ws / _cts references.
             ' The loops can then tell whether THIS generation is stale
             ' without colliding with the next ConnectAsync() that sets the new _cts.
-            ' Level 5: reconnect lives in Cleanup() → ReconnectLoopAsync, not here.
+            ' Reconnect lives in Cleanup() → ReconnectLoopAsync, not here.
             Dim myWs = _ws, myCts = _cts
             ' The loops get the locals, not the fields. ReconnectLoopAsync replaces _ws and _cts,
             ' and the loops compare _ws Is myWs to tell whether they are stale.
@@ -370,14 +370,13 @@ Public Class MqttWsClient
     '------------------------------------------------------------------
     Public Sub QueuePublish(topic As String, payload As String)
 
-        ' Level 3: drop silently if disposed
+        ' Drop silently if disposed
         If _disposed Then Return
         Try
             ' The queue stops accepting items once Dispose has called CompleteAdding.
             If _publishQueue.IsAddingCompleted Then Return
 
-            Dim item As PublishItem = New PublishItem(topic, payload)
-            EnqueuePublishItem(item)
+            EnqueuePublishItem(New PublishItem(topic, payload))
         Catch ex As ObjectDisposedException
             ' Queue was disposed between our check and the call — safe to ignore.
         Catch ex As InvalidOperationException
@@ -425,14 +424,13 @@ Public Class MqttWsClient
                 ' After Dispose the loop exits even if items are left in the queue.
                 If _disposed Then Exit Sub
 
-                Dim itm = item
 
                 Try
 
                     ' Wait until a connection is established (or dispose).
                     ' Items still waiting after 60 s are dropped.
                     If Not _connectedEvent.Wait(60000) Then
-                        Config.WriteToLog("PublishLoop", $"Dropping item after 60s with no connection (topic={itm.Topic})")
+                        Config.WriteToLog("PublishLoop", $"Dropping item after 60s with no connection (topic={item.Topic})")
                         Continue For
                     End If
 
@@ -444,7 +442,7 @@ Public Class MqttWsClient
                 ' before sending.
                 If _disposed Then Exit Sub
 
-                ' itm is the same object as item. The count is raised before the send, so the
+                ' The count is raised before the send, so the
                 ' first attempt is 1.
                 item.Attempts += 1
                 Try
@@ -457,15 +455,15 @@ Public Class MqttWsClient
                     ' With MaxPublishAttempts = 3 an item is sent at most three times. A re-queued
                     ' item goes to the tail, so items queued after it may be delivered first. If
                     ' the queue is full, the re-queue counts as a drop.
-                    If itm.Attempts < MaxPublishAttempts Then
+                    If item.Attempts < MaxPublishAttempts Then
                         Config.WriteToLog("PublishLoop",
-                                   $"Publish attempt {itm.Attempts} failed ({ex.Message}), re-queueing" &
-                                   $" (topic={itm.Topic})")
-                        EnqueuePublishItem(itm)
+                                   $"Publish attempt {item.Attempts} failed ({ex.Message}), re-queueing" &
+                                   $" (topic={item.Topic})")
+                        EnqueuePublishItem(item)
                     Else
                         Config.WriteToLog("PublishLoop",
-                                   $"Dropping item after {itm.Attempts} attempts ({ex.Message})" &
-                                   $" topic={itm.Topic}")
+                                   $"Dropping item after {item.Attempts} attempts ({ex.Message})" &
+                                   $" topic={item.Topic}")
                     End If
 
                 End Try
@@ -636,8 +634,8 @@ Public Class MqttWsClient
     '----------------------------------------------------------------
     Public Async Function PublishAsync(topic As String, payload As String) As Task
 
-        ' Level 2: never attempt to send on a dead socket.
-        ' Level 3: caller (PublishLoop) blocks; direct callers must guard themselves.
+        ' Never attempt to send on a dead socket.
+        ' Caller (PublishLoop) blocks; direct callers must guard themselves.
 
         Dim packetId = GetNextPacketId()
 
@@ -784,7 +782,7 @@ Public Class MqttWsClient
     '----------------------------------------------------------------
     ' Private helper: read packets until cancellation or disconnect
     '----------------------------------------------------------------
-    ' Level 2: The parameters capture the exact _ws/_cts references that this
+    ' The parameters capture the exact _ws/_cts references that this
     ' loop was started with, so a stale loop from a previous connection can
     ' tell that it is stale and must not clean up the current connection.
     Private Async Function ReceiveLoopAsync(myWs As ClientWebSocket, myCts As CancellationTokenSource) As Task
@@ -807,7 +805,7 @@ Public Class MqttWsClient
                 Dim gotClose = False
                 Dim frame As WebSocketReceiveResult
 
-                ' Level 1: accumulate message fragments until the end of the message
+                ' Accumulate message fragments until the end of the message
                 Do
                     ' Each fragment is appended after the previous ones, so the whole message has
                     ' to fit in the 64 KiB buffer.
@@ -859,7 +857,6 @@ Public Class MqttWsClient
     '   • A proxy silently killing inactive connections despite KeepAliveInterval.
     '   • Half-open socket / full network outage: the bridge only sends a
     '       PINGRESP when it is actually alive and responsive — PINGRESP is the true keep-alive.
-    ' Level 2: pass myWs and myCts
     Private Async Function KeepAliveLoopAsync(myWs As ClientWebSocket, myCts As CancellationTokenSource) As Task
 
         Dim pingPkt = New Byte() {&HC0, 0}
@@ -908,8 +905,8 @@ Public Class MqttWsClient
     '----------------------------------------------------------------
     ' Writes out a given frame with async WebSocket.SendAsync
     '----------------------------------------------------------------
-    ' Level 2: no longer silently swallows errors - per-loop server death must use exceptions.
-    ' Level 3: SemaphoreSlim guards concurrent WebSocketSend calls from
+    ' Errors from SendAsync are not caught here: a loop whose server has died sees the exception.
+    ' SemaphoreSlim guards concurrent WebSocketSend calls from
     '          publisher thread + keepalive thread + receive/response packages,
     '          which violates the ClientWebSocket contract (can't send two frames in parallel).
     Private Async Function SendFrameAsync(data As Byte()) As Task

@@ -41,8 +41,7 @@ Public Class RenvodexLive
 
         ' WCF looks up the client endpoint by this name in the application configuration, so the
         ' string must match an endpoint element there.
-        Dim service As New DataServiceEXSoapClient("RenvodexLive")
-        _service = service
+        _service = New DataServiceEXSoapClient("RenvodexLive")
     End Sub
 
     Public Function TestConnection() As Boolean Implements IRenvodex.TestConnection
@@ -97,8 +96,7 @@ Public Class RenvodexLive
         Dim listDdrByReferenceRequest As New List_DDRByReferenceRequest(_creds, customerReference)
         Dim listDdrByReferenceResponse As List_DDRByReferenceResponse = _service.List_DDRByReference(listDdrByReferenceRequest)
         Dim psDdrs As stDDR() = listDdrByReferenceResponse.List_DDRByReferenceResult
-        Dim ddrs As List(Of Ddr) = PsDdrsToDdrs(psDdrs)
-        Return ddrs
+        Return PsDdrsToDdrs(psDdrs)
     End Function
 
     ''' <summary>
@@ -162,8 +160,7 @@ Public Class RenvodexLive
     Public Function GetAllDdrs() As List(Of Ddr) Implements IRenvodex.GetAllDdrs
         Dim request As New List_DDRByAccountRequest(_creds)
         Dim response As List_DDRByAccountResponse = _service.List_DDRByAccount(request)
-        Dim ddrs As List(Of Ddr) = PsDdrsToDdrs(response.List_DDRByAccountResult)
-        Return ddrs
+        Return PsDdrsToDdrs(response.List_DDRByAccountResult)
     End Function
 
     Public Function GetCustomer(customerReference As String) As Customer Implements IRenvodex.GetCustomer

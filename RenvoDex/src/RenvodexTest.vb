@@ -30,8 +30,7 @@ Public Class RenvodexTest
         }
 
         ' Must match a client endpoint name in the application configuration.
-        Dim service As New DataServiceEXSoapClient("RenvodexTest")
-        _service = service
+        _service = New DataServiceEXSoapClient("RenvodexTest")
     End Sub
 
     Public Function TestConnection() As Boolean Implements IRenvodex.TestConnection

@@ -20,9 +20,7 @@ Public Class PaymentMethod
     Dim sis As New SetupIntentService
     Dim si = sis.Get(id:=setupIntentId, options:=Nothing, requestOptions:=_sc.RequestOptions)
     Dim pms As New PaymentMethodService
-    Dim pm = pms.Get(si.PaymentMethodId, Nothing, _sc.RequestOptions)
-
-    Return pm
+    Return pms.Get(si.PaymentMethodId, Nothing, _sc.RequestOptions)
   End Function
 
   Public Function GetFromPaymentIntentId(paymentIntentId As String) As PiPm
@@ -41,9 +39,7 @@ Public Class PaymentMethod
 
   Public Function GetFromId(paymentMethodId As String) As Stripe.PaymentMethod
     Dim pms As New PaymentMethodService
-    Dim pm = pms.Get(id:=paymentMethodId, options:=Nothing, requestOptions:=_sc.RequestOptions)
-
-    Return pm
+    Return pms.Get(id:=paymentMethodId, options:=Nothing, requestOptions:=_sc.RequestOptions)
   End Function
 
   Public Function GetCards() As List(Of PatientStripeSettings.CardDetails)

@@ -38,12 +38,11 @@ Public Module UdpSave
                                 Return SaveTypes.Unknown
                         End Select
                     End Function
-        Dim o = New ObjectChangeDetails With {
+        Return New ObjectChangeDetails With {
             .Id = Clean.CleanGuid(arg.GetId()),
             .SaveType = state(),
             .ChangedFields = fields
         }
-        Return o
     End Function
 
     Public Sub DoUdpSaveDataTable(Of T As {New, ObjectCrud(Of T)})(dt As DataTable, Optional tableName As String = Nothing)

@@ -73,9 +73,7 @@ Public Class ContactsSl
                                                                                    summarizeErrors))
 
         ' Only the first created contact is returned. An empty result throws here.
-        Dim res As New ContactSl(xrCreated._Contacts(0))
-
-        Return res
+        Return New ContactSl(xrCreated._Contacts(0))
 
     End Function
 End Class

@@ -19,8 +19,7 @@ Public Class OrganizationSl
     Public Shared Function GetOrganizations(token As String) As List(Of OrganizationItem)
         Dim xeroApi = New AccountingApi()
         Dim orgList = AsyncHelper.RunSync(Function() xeroApi.GetOrganisationsAsync(token, ""))
-        Dim res = (From xOrg In orgList._Organisations
-                   Select New OrganizationItem(xOrg)).ToList()
-        Return res
+        Return (From xOrg In orgList._Organisations
+                Select New OrganizationItem(xOrg)).ToList()
     End Function
 End Class

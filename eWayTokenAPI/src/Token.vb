@@ -392,7 +392,7 @@ Public Class Token
 
             ' An empty result array leaves the list empty. A missing array throws and ends up as
             ' an error entry via the catch below.
-            For i = 0 To CInt(resp.QueryPaymentResult.Length - 1)
+            For i = 0 To resp.QueryPaymentResult.Length - 1
                 result.Add(New QueryPaymentResponse(resp.QueryPaymentResult(i).Result,
                             resp.QueryPaymentResult(i).TotalAmount,
                             resp.QueryPaymentResult(i).ResponseText,
@@ -424,9 +424,7 @@ Public Class Token
 
         ' Returns Nothing when no entry matches. An empty eWayTrxnNumber also matches error
         ' entries, because they carry an empty number.
-        Dim result = list.FirstOrDefault(Function(r) r.eWayTrxnNumber = eWayTrxnNumber)
-
-        Return result
+        Return list.FirstOrDefault(Function(r) r.eWayTrxnNumber = eWayTrxnNumber)
 
     End Function
 
@@ -447,11 +445,9 @@ Public Class Token
 
         ' Takes the first payment on that date whose amount is within one cent. When several
         ' same-day payments have the same amount, list order decides which one is returned.
-        Dim result = list.FirstOrDefault(Function(item As QueryPaymentResponse) (
+        Return list.FirstOrDefault(Function(item As QueryPaymentResponse) (
            item.TransactionDate = date1.Date AndAlso
            Math.Abs(item.Amount - amount1) < 1.0))
-
-        Return result
 
     End Function
 

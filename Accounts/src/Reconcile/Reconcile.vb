@@ -161,8 +161,7 @@ inner join Users u on u.UserID = l.DoctorID
                 ' Nothing in a Date function returns Date.MinValue, which callers get when there
                 ' is no later payout.
                 If payout Is Nothing Then Return Nothing
-                Dim result = ssl.GetDataFrameEnd(payout.Created).AddDays(-1)
-                Return result.ToLocalTime()
+                Return ssl.GetDataFrameEnd(payout.Created).AddDays(-1).ToLocalTime()
             Case Else
                 ' GetItems orders by pay.Date, so TOP(1) gives the earliest payment from fd up to
                 ' now.
@@ -229,14 +228,14 @@ ORDER BY pay.Date"
         End Function
 
         Friend Sub AddLineEntries(amt1 As Decimal, gst1 As Decimal, description As String, Optional dte As Date = Nothing)
-            Dim ddd = New ResultFactory(Of Date)(Function()
-                                                     _lineEntryDate = _lineEntryDate.AddMinutes(1)
-                                                     Return _lineEntryDate
-                                                 End Function)
-            ' The VB If operator only evaluates ddd.Invoke when no date is passed. Each undated
+            Dim nextLineEntryDate As Func(Of Date) = Function()
+                                                         _lineEntryDate = _lineEntryDate.AddMinutes(1)
+                                                         Return _lineEntryDate
+                                                     End Function
+            ' The VB If operator only evaluates nextLineEntryDate.Invoke when no date is passed. Each undated
             ' entry therefore advances the shared clock by one minute, and dated entries leave it
             ' alone.
-            Dim dt = If(dte = Nothing, ddd.Invoke, dte.ToLocalTime())
+            Dim dt = If(dte = Nothing, nextLineEntryDate.Invoke, dte.ToLocalTime())
             Dim tags As New List(Of String) From {description}
             Select Case GetGstStatus(amt1, gst1)
                 Case GstStatuses.NoGst
