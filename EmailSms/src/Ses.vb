@@ -140,8 +140,8 @@ Public Class Ses
         ' Need to disable any Parent that is set to receive emails with bad address.
         ' ... and any Patient.
         For Each bouncedEmail In bouncedEmails
-            ' The families of these patients are messaged
-            ' below. The list is rebuilt for each bounced address.
+            ' The families of these patients are messaged below. The list is rebuilt for each
+            ' bounced address.
             Dim changedPatientIds As New List(Of Guid)
 
             ' First Patients

@@ -232,9 +232,9 @@ ORDER BY pay.Date"
                                                          _lineEntryDate = _lineEntryDate.AddMinutes(1)
                                                          Return _lineEntryDate
                                                      End Function
-            ' The VB If operator only evaluates nextLineEntryDate.Invoke when no date is passed. Each undated
-            ' entry therefore advances the shared clock by one minute, and dated entries leave it
-            ' alone.
+            ' The VB If operator only evaluates nextLineEntryDate.Invoke when no date is passed.
+            ' Each undated entry therefore advances the shared clock by one minute, and dated
+            ' entries leave it alone.
             Dim dt = If(dte = Nothing, nextLineEntryDate.Invoke, dte.ToLocalTime())
             Dim tags As New List(Of String) From {description}
             Select Case GetGstStatus(amt1, gst1)

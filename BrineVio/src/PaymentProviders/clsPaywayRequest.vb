@@ -7,8 +7,8 @@ Imports BrineVio.PaymentProviders
 Namespace PaymentProviders
     ''' <summary>
     ''' Adapter for the PayWay card API. Both tables carry the same account credentials.
-    ''' _chargeParameters serves charges and _queryParameters serves status queries, so each clears only
-    ''' its own per-call keys.
+    ''' _chargeParameters serves charges and _queryParameters serves status queries, so each
+    ''' clears only its own per-call keys.
     ''' </summary>
     Public Class clsPaywayRequest
         Implements IPaymentProvider
