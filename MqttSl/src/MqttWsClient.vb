@@ -191,9 +191,14 @@ Public Class MqttWsClient
 
             ' Receive CONNACK (0x20)
             Dim ackBuf = New Byte(1023) {}
-            ' The CONNACK must arrive in the first WebSocket message. This read is bounded only by
-            ' _cts, not by the 15 s connect timeout.
-            Dim ackResult = Await _ws.ReceiveAsync(New ArraySegment(Of Byte)(ackBuf), _cts.Token)
+            ' The CONNACK must arrive in the first WebSocket message. This read is bounded by
+            ' _cts and by its own 15 s timeout.
+            Dim ackResult As WebSocketReceiveResult
+            Using ackTimeoutCts = New CancellationTokenSource(TimeSpan.FromSeconds(15))
+                Using ackCts = CancellationTokenSource.CreateLinkedTokenSource(_cts.Token, ackTimeoutCts.Token)
+                    ackResult = Await _ws.ReceiveAsync(New ArraySegment(Of Byte)(ackBuf), ackCts.Token)
+                End Using
+            End Using
 
             ' CONNACK = 0x20 0x02 0xXX 0xYY; only treat as success if YY == 0x00.
             If ackResult.Count < 4 OrElse (ackBuf(0) <> &H20) Then
@@ -807,8 +812,9 @@ Public Class MqttWsClient
 
                 ' Accumulate message fragments until the end of the message
                 Do
-                    ' Each fragment is appended after the previous ones, so the whole message has
-                    ' to fit in the 64 KiB buffer.
+                    ' Each fragment is appended after the previous ones. The buffer starts at
+                    ' 64 KiB and doubles whenever a message fills it.
+                    If totalFrameLen = buffer.Length Then Array.Resize(buffer, buffer.Length * 2)
                     frame = Await myWs.ReceiveAsync(New ArraySegment(Of Byte)(buffer, totalFrameLen, buffer.Length - totalFrameLen),
                                                     myCts.Token)
                     If frame.MessageType = WebSocketMessageType.Close Then
