@@ -82,31 +82,30 @@ left join ledgerpaymentjunction on ledgerpaymentjunction.ledgerid = Ledgers.ledg
 left join payments on ledgerpaymentjunction.paymentid = payments.paymentid 
 left join PaymentMethods on payments.paymentmethodid = PaymentMethods.paymentmethodid 
 left join NeedsToPay on Ledgers.NeedsToPayID = NeedsToPay.NeedsToPayID 
-WHERE Ledgers.PatientID = '{patientId}' AND Ledgers.PatientsCareProgramID = '{pcpId}' order by ledgers.ledgerDate", False, True, Nothing)
+WHERE Ledgers.PatientID = '{patientId}' AND Ledgers.PatientsCareProgramID = '{pcpId}' order by ledgers.ledgerDate, ledgers.ledgerid", False, True, Nothing)
 
-            ' Starts as 1/1/0001, below CleanDate's 1753 floor, so the first row always opens
-            ' a new date.
-            Dim currenttDate As Date
+            ' Starts at Guid.Empty, so the first row always opens a new ledger.
+            Dim currtLedgerId As Guid = Nothing
             Dim ptTotal = 0D, ptLpjTotal = 0D, ledgerTotal = 0D
             For Each r As DataRow In dt.Rows
-                Dim currentledgerDate = Clean.CleanDate(r("LedgerDate"), #1/1/1753#, #12/31/9999#)
                 Dim ledgerProductType = Clean.CleanString(r("ProductType"), "", False)
+                Dim currentLedgerId = Clean.CleanGuid(r("ledgerid"))
 
                 ' Each joined row repeats its ledger's Total once per allocation. Totals are
-                ' added only when LedgerDate changes, so the query must stay ordered by
-                ' ledgerDate.
-                If currentledgerDate <> currenttDate Then
-                    'if this is a new date, then we know there will be no more allocations, so add the total to the pt total
+                ' added only when LedgerID changes, so the query must keep each ledger's rows
+                ' together.
+                If currentLedgerId <> currtLedgerId Then
+                    'if this is a new ledger, then we know there will be no more allocations, so add the total to the pt total
                     If exclude.ToString <> ledgerProductType Then
                         ' Payment ledgers carry no charge. Only their allocations count.
                         ptTotal = ptTotal + If(ledgerProductType = "Payment", 0, Clean.CleanNumber(r("Total")))
                     End If
-                    'and add the previous days lpj total to the pt total
+                    'and add the previous ledger's lpj total to the pt total
                     ledgerTotal = ledgerTotal + ptLpjTotal
-                    'clear the daily total
+                    'clear the ledger's lpj total
                     ptLpjTotal = 0D
-                    'set the new date
-                    currenttDate = currentledgerDate
+                    'set the new ledger
+                    currtLedgerId = currentLedgerId
                 End If
                 'now count only the LPJs - the paid amounts
                 If ledgerProductType = "Payment" Then
@@ -128,7 +127,7 @@ WHERE Ledgers.PatientID = '{patientId}' AND Ledgers.PatientsCareProgramID = '{pc
                     End If
                 End If
             Next
-            'now add the final days total
+            'now add the final ledger's total
             ledgerTotal = ledgerTotal + ptLpjTotal
 
             Return RoundMoney(ledgerTotal - ptTotal)
@@ -164,7 +163,7 @@ WHERE Ledgers.PatientID = '{patientId}'", False, False, Nothing)
             For Each rv As DataRowView In dv
                 If Clean.CleanGuid(rv("LedgerID")) <> currtLedgerId Then
                     If exclude.ToString <> rv("ProductType").ToString Then
-                        ptTotal = ptTotal + If(rv("ProductType") = "Payment", 0, rv("Total"))
+                        ptTotal = ptTotal + If(rv("ProductType").ToString = "Payment", 0, rv("Total"))
                     End If
                     grandTotal = grandTotal + ledgerTotal
                     ledgerTotal = 0D
@@ -172,7 +171,7 @@ WHERE Ledgers.PatientID = '{patientId}'", False, False, Nothing)
                 End If
                 'now count only the LPJs - the paid amounts
                 If rv("ProductType").ToString = "Payment" Then
-                    If includeVirtualCredit AndAlso rv("Paid") = 0 Then
+                    If includeVirtualCredit AndAlso Clean.CleanNumber(rv("Paid")) = 0 Then
                         'whatever amount of the payment wasn't allocated to perscriptoins etc
                         ledgerTotal = ledgerTotal + Clean.CleanNumber(rv("NTPAmount"))
                     Else
