@@ -124,7 +124,7 @@ inner join Users u on u.UserID = l.DoctorID
         result.Count = items.Count
 
         If dontGroup Then
-            Dim dt = items.Max(Function(item) item.Date)
+            Dim dt = If(items.Any(), Date.SpecifyKind(items.Max(Function(item) item.Date), DateTimeKind.Local), Nothing)
             items.ForEach(Sub(item)
                               ' In ungrouped mode every entry takes the latest payment date rather
                               ' than its own.
