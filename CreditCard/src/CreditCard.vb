@@ -29,6 +29,7 @@ Public Class CreditCard
 
         '' Sort out the PCP
         If pcpId = Guid.Empty Then
+            If Me.Patient Is Nothing Then Throw New Exception("Invalid PatientID")
             Me.Pcp = Me.Patient.OffProgramPcp
         Else
             Dim foundPcp = ObjectCrud(Of Pcp).GetOneById(pcpId)
@@ -81,9 +82,9 @@ Public Class CreditCard
 
             If cn Is Nothing Then Exit Sub
 
-            '' Decrypt the card number if necessary. Validate length so we don't throw an exception on decode
+            '' Decrypt the card number if necessary. Validate length and format so we don't throw an exception on decode
             Dim n As String
-            n = If(RawCardNumber.Length > 16, Encryption.Encryption.TripleDesDecode(RawCardNumber), RawCardNumber)
+            n = If(RawCardNumber.Length > 16 AndAlso Not Regex.IsMatch(RawCardNumber, "^[\d -]+$"), Encryption.Encryption.TripleDesDecode(RawCardNumber), RawCardNumber)
             Me.CardNumber = StringProcessing.ToDigitsOnly(n)
         Catch ex As Exception
             Me.CardNumber = Nothing
@@ -147,6 +148,7 @@ Public Class CreditCard
         Amex
         [Switch]
         Solo
+        DinersClub
     End Enum
     Private _cardType As CardTypes
 
@@ -305,10 +307,10 @@ Public Class CreditCard
 
         Select Case Me.CardType
             Case CardTypes.Amex
-                regex = New Regex("[0-9]{4}")
+                regex = New Regex("^[0-9]{4}$")
 
             Case Else
-                regex = New Regex("[0-9]{3}")
+                regex = New Regex("^[0-9]{3}$")
         End Select
 
         '' Now check it
@@ -383,6 +385,8 @@ Public Class CreditCard
                     Me.CardType = CardTypes.Visa
                 ElseIf .Item(CardTypes.Discover.ToString).Success Then
                     Me.CardType = CardTypes.Discover
+                ElseIf .Item(CardTypes.DinersClub.ToString).Success Then
+                    Me.CardType = CardTypes.DinersClub
                 Else
                     Me.CardType = CardTypes.Unknown
                 End If
