@@ -64,7 +64,7 @@ Public Class AllocateCredit
 
                         ' PaidAmount is incremented in SQL rather than written from the row read
                         ' earlier.
-                        Dim ledgerCMD As New SqlCommand("UPDATE Ledgers SET PaidAmount = PaidAmount + @LineCredit, Paid = 1 WHERE LedgerID = @LedgerID", conn, myTransaction)
+                        Dim ledgerCMD As New SqlCommand("UPDATE Ledgers SET Paid = CASE WHEN PaidAmount + @LineCredit >= Total THEN 1 ELSE Paid END, PaidAmount = PaidAmount + @LineCredit WHERE LedgerID = @LedgerID", conn, myTransaction)
                         ledgerCMD.Parameters.Add("@LineCredit", SqlDbType.Money).Value = availableLineCredit
                         ledgerCMD.Parameters.Add("@LedgerID", SqlDbType.UniqueIdentifier).Value = r.Item("LedgerID")
                         ledgerCMD.ExecuteNonQuery()
