@@ -10,6 +10,7 @@ Public Class AsyncTimer
     Private _timerTask As Task
     Private ReadOnly _lock As New Object()
     Private _triggerImmediateTick As Boolean
+    Private ReadOnly _tickSignal As New SemaphoreSlim(0)
 
     Public Sub New(intervalMs As Double)
         _intervalMs = intervalMs
@@ -59,12 +60,14 @@ Public Class AsyncTimer
 
     Public Async Function [Stop]() As Task
         Dim taskToAwait As Task = Nothing
+        Dim stoppedCts As CancellationTokenSource = Nothing
 
         SyncLock _lock
             If Not _isRunning Then Return
             _isRunning = False
             _triggerImmediateTick = False
             _cts.Cancel()
+            stoppedCts = _cts
 
             ' Awaited outside the lock, because Await is not allowed inside SyncLock.
             taskToAwait = _timerTask
@@ -82,9 +85,11 @@ Public Class AsyncTimer
         End If
 
         SyncLock _lock
-            _cts?.Dispose()
-            ' Replaced only after the loop has finished with the old token.
-            _cts = New CancellationTokenSource()
+            If _cts Is stoppedCts Then
+                _cts?.Dispose()
+                ' Replaced only after the loop has finished with the old token.
+                _cts = New CancellationTokenSource()
+            End If
         End SyncLock
     End Function
 
@@ -105,7 +110,7 @@ Public Class AsyncTimer
                     ' it waits 700 ms. Past the interval, it waits 0.
                     Dim elapsed = CInt((DateTime.UtcNow - _lastWaitStart).TotalMilliseconds)
                     Dim remainingDelay = Math.Max(0, CInt(_intervalMs) - elapsed)
-                    Await Task.Delay(remainingDelay, token).ConfigureAwait(False)
+                    If Await _tickSignal.WaitAsync(remainingDelay, token).ConfigureAwait(False) Then Continue While
 
                     If _isRunning AndAlso Not token.IsCancellationRequested Then
                         Await ProcessTickAsync(token).ConfigureAwait(False)
@@ -156,7 +161,7 @@ Public Class AsyncTimer
             If Not _isRunning Then
                 ' SyncLock is re-entrant on the same thread, so Start can take _lock again here.
                 Start()
-                _timerTask = Task.Run(Async Function()
+                _timerTask = Task.WhenAll(_timerTask, Task.Run(Async Function()
                                           Await ProcessTickAsync(_cts.Token).ConfigureAwait(False)
                                           _lastWaitStart = DateTime.UtcNow
                                       End Function) _
@@ -164,9 +169,10 @@ Public Class AsyncTimer
                                       If t.IsFaulted Then
                                           Debug.WriteLine($"Immediate tick faulted: {t.Exception?.InnerException?.Message}")
                                       End If
-                                  End Sub)
+                                  End Sub))
             Else
                 _triggerImmediateTick = True
+                If _tickSignal.CurrentCount = 0 Then _tickSignal.Release()
             End If
         End SyncLock
     End Sub
