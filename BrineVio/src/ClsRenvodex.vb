@@ -39,8 +39,8 @@ Public Class ClsRenvodex
                 ' their day.
                 If PaymentIsNew(psPayment, conn) AndAlso
                   psPayment.PaymentReceived > 0 Then
-                    ' Ledger and payment dates come from DateSettled. A settlement date with year
-                    ' 0 is replaced by the day being checked.
+                    ' Ledger and payment dates come from DateSettled. An unset settlement date
+                    ' (Date.MinValue) is replaced by the day being checked.
                     FixPsPaymentSettlementDate(psPayment, currentCheckDate)
 
                     Dim patient = GetPatientForPayment(psPayment, conn)
@@ -89,7 +89,7 @@ Public Class ClsRenvodex
     End Function
 
     Private Sub FixPsPaymentSettlementDate(ByRef psPayment As Payment, currentCheckDate As Date)
-        If psPayment.DateSettled.Year = 0 Then
+        If psPayment.DateSettled = Date.MinValue Then
             psPayment.DateSettled = currentCheckDate
         End If
     End Sub
