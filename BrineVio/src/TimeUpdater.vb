@@ -24,6 +24,7 @@ Module TimeUpdater
 
         ' The module field keeps this timer referenced; an unreferenced timer could be garbage
         ' collected and stop firing.
+        _nistTimer?.Dispose()
         _nistTimer = New Timer(cb, Nothing, initialTime, recheckTime)
     End Sub
 

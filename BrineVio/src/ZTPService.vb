@@ -342,6 +342,7 @@ Public Class ZTPService
     End Sub
 
     Private Sub InitCrms()
+        StopCrms()
         _crmHost = New Host
         _crmHost.Start()
     End Sub
@@ -352,6 +353,7 @@ Public Class ZTPService
     Public Sub InitEmailStatusProcessing()
         ' The first email status check runs 24 hours after initialisation, then every 24 hours.
         ' The subscription handles pushed updates between checks.
+        DisposeObjects(_tmrEmailStatusCheck, _subSes)
         _tmrEmailStatusCheck = New Timers.Timer(_tmrEmailStatusCheckInterval.TotalMilliseconds)
         With _tmrEmailStatusCheck
             .AutoReset = True
@@ -1036,6 +1038,9 @@ Public Class ZTPService
                                        Try
                                            processNtp(nextNtp)
                                        Catch ex As Exception
+                                           ' The failed record is held out of queries for a few
+                                           ' minutes so the rest of the batch can proceed.
+                                           _throttleItems.Add(New ThrottleItem(nextNtp.NeedstoPayID.ToString, nextNtp.NeedstoPayID))
                                            ' A record left in Processing by the exception is put
                                            ' back to Pending so a later query can pick it up.
                                            ' Records in any other status are left as they are.

@@ -102,6 +102,7 @@ Public Module modLocalSettings
     Public Sub InitUnhandledExceptionHandling()
         ' The handler reports through ErrorSender, so InitErrorSender must run first. Reporting
         ' does not stop the process from terminating.
+        RemoveHandler currentDomain.UnhandledException, AddressOf MyExceptionHandler
         AddHandler currentDomain.UnhandledException, AddressOf MyExceptionHandler
     End Sub
 
@@ -142,6 +143,7 @@ Public Module modLocalSettings
             ' handled.
             ErrorSender.SendMessage("modLocalSettings - InitUdp", "SharedSlEventsService missing :(", Nothing)
         Else
+            RemoveHandler SlEventsService.SharedSlEventsService.SlEventReceived, AddressOf ProcessReceivedSlEvent
             AddHandler SlEventsService.SharedSlEventsService.SlEventReceived, AddressOf ProcessReceivedSlEvent
         End If
     End Sub
