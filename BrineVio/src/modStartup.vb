@@ -263,13 +263,18 @@ Public Module modStartup
         AddColumn("SmtpServers", "IsSystem", "Bit", defaultValue:="0")
         'override if not there
         Dim superAU = SmtpServer.GetOne("IsSystem = 1", Nothing)
-        ' Everything below runs only while no IsSystem server exists. After the first successful
-        ' start, the choice of SmtpServerTransID is never revisited here.
-        If superAU IsNot Nothing Then Return
-        Dim sah = New SmtpServer With {.Description = "Ixmenex Transactional Server AU", .ServerName = "APSoutheast2", .Username = "<SMTP_ACCESS_KEY_ID>", .Password = "<SMTP_SECRET_ACCESS_KEY>", .IsSystem = True}
-        sah.Save(True)
-        Dim superIE = New SmtpServer With {.Description = "Ixmenex Transactional Server IE", .ServerName = "EUWest1", .Username = "<SMTP_ACCESS_KEY_ID>", .Password = "<SMTP_SECRET_ACCESS_KEY>", .IsSystem = True}
-        superIE.Save(True)
+        Dim ss = SystemSettings.GetCachedSystemSettings(10)
+        ' Everything below runs only while no IsSystem server exists or SmtpServerTransID is not
+        ' yet set. After the first successful start, the choice of SmtpServerTransID is never
+        ' revisited here.
+        If superAU IsNot Nothing AndAlso ss.SmtpServerTransID <> Guid.Empty Then Return
+        Dim sah = superAU
+        If sah Is Nothing Then
+            sah = New SmtpServer With {.Description = "Ixmenex Transactional Server AU", .ServerName = "APSoutheast2", .Username = "<SMTP_ACCESS_KEY_ID>", .Password = "<SMTP_SECRET_ACCESS_KEY>", .IsSystem = True}
+            sah.Save(True)
+            Dim superIE = New SmtpServer With {.Description = "Ixmenex Transactional Server IE", .ServerName = "EUWest1", .Username = "<SMTP_ACCESS_KEY_ID>", .Password = "<SMTP_SECRET_ACCESS_KEY>", .IsSystem = True}
+            superIE.Save(True)
+        End If
 
         ' if it is a trusted server, overrdie
         Dim transSvr = SmtpServer.GetCurrent(SmtpServer.EmailTypes.Marketing, 10)
@@ -278,11 +283,10 @@ Public Module modStartup
         ' "mail.awsapps.com.example" both pass. A missing marketing server counts as not
         ' acceptable.
         Dim transServerOk = transSvr IsNot Nothing AndAlso acceptableServers.Any(Function(name) transSvr.ServerName.ToLower.Contains(name))
-        Dim ss = SystemSettings.GetCachedSystemSettings(10)
-        ' When the marketing server is not acceptable, the new AU system server becomes the
+        ' When the marketing server is not acceptable, the system server becomes the
         ' transactional server.
         ss.SmtpServerTransID = If(transServerOk, transSvr.SmtpServerID, sah.SmtpServerID)
-        ' CCEmailandSMS is reset to False on this first-time path.
+        ' CCEmailandSMS is reset to False on this first-time or repair path.
         ss.CCEmailandSMS = False 'default to false
         ss.Save(True)
         ' A notice is sent only when the marketing server was rejected or missing.
