@@ -58,9 +58,10 @@ Public Class ztpEventLog
             If (Not (EventLog.SourceExists(source))) Then
                 EventLog.CreateEventSource(source, logName)
             End If
-            Dim objLog As EventLog = New EventLog
-            objLog.Source = source
-            objLog.WriteEntry(entry, eventType, eventID, categoryID)
+            Using objLog As EventLog = New EventLog
+                objLog.Source = source
+                objLog.WriteEntry(entry, eventType, eventID, categoryID)
+            End Using
         Catch ex As Exception
             'Do nothing
         End Try
