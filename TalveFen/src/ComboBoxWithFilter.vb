@@ -67,9 +67,9 @@ Public Class ComboBoxWithFilter
             If view IsNot Nothing Then bs.DataSource = New DataView(view.Table, "", view.Sort, DataViewRowState.CurrentRows)
 
             If Not String.IsNullOrEmpty(existingFilter) Then
-                ' For example, "Active = 1" and "Region = 'N'" become "Active = 1 AND Region =
-                ' 'N'".
-                bs.Filter = existingFilter & " AND " & _dropDownFilter
+                ' For example, "Active = 1" and "Region = 'N'" become "(Active = 1) AND (Region =
+                ' 'N')".
+                bs.Filter = "(" & existingFilter & ") AND (" & _dropDownFilter & ")"
             Else
                 bs.Filter = _dropDownFilter
             End If
