@@ -82,7 +82,7 @@ Public Class ComboBoxWithFilterEditingControl
             ' empty original, and close must still restore it.
             _savedFilter = If(bs.Filter, "")
             If Not String.IsNullOrEmpty(_savedFilter) Then
-                bs.Filter = _savedFilter & " AND " & _dropDownFilter
+                bs.Filter = "(" & _savedFilter & ") AND (" & _dropDownFilter & ")"
             Else
                 bs.Filter = _dropDownFilter
             End If
