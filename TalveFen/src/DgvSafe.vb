@@ -107,7 +107,7 @@ Public Class DgvSafe
         If rowIndex >= 0 AndAlso rowIndex < Rows.Count Then
             Dim row As DataGridViewRow = Rows(rowIndex)
             Try
-                CurrentCell = row.Cells(0)
+                CurrentCell = row.Cells(If(Columns.GetFirstColumn(DataGridViewElementStates.Visible)?.Index, 0))
             Catch e As InvalidOperationException
                 ' Failed - cell is frozen?
             End Try

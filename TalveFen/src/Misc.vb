@@ -22,8 +22,8 @@ Public Module Misc
         Public Property Dgv As DataGridView
         Public Sub SelectRow()
             Dim row As DataGridViewRow = Dgv.Rows(RowIndex)
-            ' Making the first cell current moves the grid's selection to the row.
-            Dgv.CurrentCell = row.Cells(0)
+            ' Making the first visible cell current moves the grid's selection to the row.
+            Dgv.CurrentCell = row.Cells(If(Dgv.Columns.GetFirstColumn(DataGridViewElementStates.Visible)?.Index, 0))
         End Sub
     End Class
 
