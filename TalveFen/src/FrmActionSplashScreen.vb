@@ -77,23 +77,24 @@ Public Class FrmActionSplashScreen
             Dim h As Integer = CInt(Height - _width)
             Dim d As Integer = _radius * 2
 
-            Dim path As GraphicsPath = GetPath(x, y, w, h, d)
+            Using path As GraphicsPath = GetPath(x, y, w, h, d)
 
-            Using br As New SolidBrush(Color.White)
-                e.Graphics.FillPath(br, path)
-            End Using
+                Using br As New SolidBrush(Color.White)
+                    e.Graphics.FillPath(br, path)
+                End Using
 
-            If BackgroundImage IsNot Nothing Then
+                If BackgroundImage IsNot Nothing Then
 
-                Dim imgx As Integer = CInt((ClientSize.Width - BackgroundImage.Width) / 2)
-                Dim imgy As Integer = 4 'Spacing off the top
+                    Dim imgx As Integer = CInt((ClientSize.Width - BackgroundImage.Width) / 2)
+                    Dim imgy As Integer = 4 'Spacing off the top
 
-                e.Graphics.DrawImage(BackgroundImage, imgx, imgy, BackgroundImage.Width, BackgroundImage.Height)
-            End If
+                    e.Graphics.DrawImage(BackgroundImage, imgx, imgy, BackgroundImage.Width, BackgroundImage.Height)
+                End If
 
-            Using p As New Pen(_borderColour, _width)
-                e.Graphics.SmoothingMode = SmoothingMode.AntiAlias
-                e.Graphics.DrawPath(p, path)
+                Using p As New Pen(_borderColour, _width)
+                    e.Graphics.SmoothingMode = SmoothingMode.AntiAlias
+                    e.Graphics.DrawPath(p, path)
+                End Using
             End Using
 
         Catch ex As Exception
