@@ -53,7 +53,7 @@ Public Class MemWatcher
     Public Property Gen2Collections As Integer
     Private ReadOnly _loadTime As Date
     Private Function UpTime() As TimeSpan
-      Return MyDateAndTime.GetServerTime().Subtract(_loadTime)
+      Return Now.Subtract(_loadTime)
     End Function
     Public Function UptimeStr() As String
       Return $"{UpTime().TotalHours:F1}h"
