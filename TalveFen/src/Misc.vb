@@ -311,11 +311,13 @@ Public Module Misc
             ' The picture box is sized to ctrl when it is created and is brought in front of
             ' ctrl's other children.
             pb2.BringToFront()
-        Else
+        ElseIf Not state Then
             For Each ctrl2 In pb
+                Dim img = TryCast(ctrl2, PictureBox)?.Image
                 ctrl2.Visible = False
                 ctrl.Controls.Remove(ctrl2)
                 ctrl2.Dispose()
+                img?.Dispose()
             Next
         End If
     End Sub
@@ -381,6 +383,7 @@ Public Module Misc
                        Dim f As New CustomPreviewForm(rpt)
                        If showDialog Then
                            f.ShowDialog()
+                           f.Dispose()
                        Else
                            f.Show()
                        End If
@@ -466,7 +469,7 @@ Public Module Misc
         Dim SimpleCopy = Sub(src As String, dest As String)
                              ' A read-only destination would make File.Copy fail, so its attribute
                              ' is reset first.
-                             If (File.GetAttributes(dest) And FileAttributes.ReadOnly) = FileAttributes.ReadOnly Then File.SetAttributes(dest, FileAttributes.Normal)
+                             If File.Exists(dest) AndAlso (File.GetAttributes(dest) And FileAttributes.ReadOnly) = FileAttributes.ReadOnly Then File.SetAttributes(dest, FileAttributes.Normal)
                              File.Copy(src, dest, True)
                          End Sub
 
