@@ -428,6 +428,8 @@ ORDER BY GroupName, ExpertName"
 		If tsmiName.StartsWith("Mobile number") Then tsmiName = "Mobile number"
 		Dim result As New CtxArgs With {
 			.PatientId = _patientId,
+			.AppointmentId = _appointmentId,
+			.ArrivalId = _arrivalId,
 			.Name = tsmiName
 		}
 		RaiseEvent xContextSelected(result)
