@@ -52,7 +52,7 @@ Public Class Token
             .FirstName = "firstname",
             .LastName = "lastname",
             .CCExpiryMonth = 1,
-            .CCExpiryYear = 25,
+            .CCExpiryYear = (Date.Today.Year + 1) Mod 100,
             .CCNameOnCard = "firstname lastname",
             .CCNumber = "4242424242424242",
             .Country = "au",
@@ -101,7 +101,8 @@ Public Class Token
             Return New CreateUpdateCustomerResponse(False, "You do not have the required version of Ixmenex")
         End If
 
-        InitContextAndHeader(bankAccountId)
+        Dim errorMessage = InitContextAndHeader(bankAccountId)
+        If errorMessage IsNot Nothing Then Return New CreateUpdateCustomerResponse(False, errorMessage)
 
         Dim patient = ObjectCrud(Of Patient).GetOneById(patientId)
         Dim parent = patient.GetParent()
@@ -177,23 +178,13 @@ Public Class Token
             Return New CreateUpdateCustomerResponse(False, "Card Details not specified")
         End If
 
-        InitContextAndHeader(bankAccountId)
+        Dim errorMessage = InitContextAndHeader(bankAccountId)
+        If errorMessage IsNot Nothing Then Return New CreateUpdateCustomerResponse(False, errorMessage)
 
         Dim patient = ObjectCrud(Of Patient).GetOneById(patientId)
         Dim parent = patient.GetParent()
         Dim country = parent.Country
         Dim settings = PatientEwaySettings.GetOne(patientId, bankAccountId)
-
-        ' save masked card number and expiry date in the database
-        With settings
-            ' The local masked details are saved before the gateway update. If the update then
-            ' fails, the database already shows the new card.
-            .Number = cardDetails.MaskedNumber()
-            .ExpiryMonth = cardDetails.ExpiryMonth
-            .ExpiryYear = cardDetails.ExpiryYear
-            .Name = cardDetails.Name
-            .Save()
-        End With
 
         ' Update customer object
         Dim req As New UpdateCustomerRequest With {
@@ -227,6 +218,16 @@ Public Class Token
         Try
             ' Update customer
             Dim resp As UpdateCustomerResponse = client.UpdateCustomer(req)
+
+            ' save masked card number and expiry date in the database
+            With settings
+                ' The local masked details are saved only after the gateway update succeeds.
+                .Number = cardDetails.MaskedNumber()
+                .ExpiryMonth = cardDetails.ExpiryMonth
+                .ExpiryYear = cardDetails.ExpiryYear
+                .Name = cardDetails.Name
+                .Save()
+            End With
 
             Return New CreateUpdateCustomerResponse(True, "")
 
