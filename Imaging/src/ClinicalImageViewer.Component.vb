@@ -571,6 +571,9 @@ Partial Public Class ClinicalImageViewer
             ' image when saving throws.
             If DataManager Is Nothing = False Then DataManager.Save()
         Catch ex As Exception
+            ErrorSender.SendError("ClinicalImageViewer - SaveChanges", ex)
+            ' Dispose also saves, so the message shows only on the control's own thread.
+            If IsHandleCreated AndAlso Not InvokeRequired Then MsgBox("The image changes could not be saved: " & ex.Message, MsgBoxStyle.Exclamation, "Ixmenex : Save Image")
         End Try
     End Sub
 
