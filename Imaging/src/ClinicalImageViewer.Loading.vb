@@ -82,6 +82,7 @@ Partial Public Class ClinicalImageViewer
 			Dim req = _reLoadImagesReq
 			_reLoadImagesReq = Nothing
 			LoadImages(req)
+			Exit Sub
 		End If
 
 		SetUiStatus(If(DataManager.CurrentDto Is Nothing, UiStatuses.Empty, UiStatuses.Ready))
@@ -407,7 +408,10 @@ Partial Public Class ClinicalImageViewer
 			Invalidate()
 
 		Catch ex As Exception
-			Dim msg = ex.Message
+			_dragging = False
+			_shiftClicked = False
+			ErrorSender.SendError("ClinicalImageViewer - Panel1_MouseUp", ex)
+			Invalidate()
 		End Try
 
 	End Sub
