@@ -58,6 +58,7 @@ Partial Public Class ClinicalImageViewer
                                          g.DrawPath(pen, gp)
                                          If doPresentationTransform Then gp.Transform(g.Transform)
                                          If fileTransform IsNot Nothing Then gp.Transform(fileTransform)
+                                         gp.Dispose()
                                      End Sub
             ' OptimalLineState makes the optimal (blue) and special (yellow) pens and the DPA plumb
             ' line paths. Each pen is disposed once its path is drawn.
@@ -502,7 +503,7 @@ Partial Public Class ClinicalImageViewer
 
             ' Optimal rows
             For i As Integer = 0 To DataManager.ImageTypeCalculatedValues.Count - 1
-                optimalTable.Rows(i)("Optimal") = $"{DataManager.ImageTypeCalculatedValues(i).Optimal} {itcvsSorted(i).Units}"
+                optimalTable.Rows(i)("Optimal") = $"{itcvsSorted(i).Optimal} {itcvsSorted(i).Units}"
             Next
 
             Dim rowIndex As Integer = 0
