@@ -384,7 +384,7 @@ Partial Public Class ClinicalImageViewer
         Dim p As New Process()
         With p
             .StartInfo.FileName = imgEditor
-            .StartInfo.Arguments = editFile.EditingFilename
+            .StartInfo.Arguments = $"""{editFile.EditingFilename}"""
             .StartInfo.Verb = "Open"
             .Start()
         End With
@@ -393,6 +393,7 @@ Partial Public Class ClinicalImageViewer
         Do While Not p.HasExited
             Threading.Thread.Sleep(100)
         Loop
+        p.Dispose()
         ' After the editor closes, wait at most 10 seconds for the upload. Execution continues and
         ' reloads the bitmap whether or not the upload finished.
         If Not uploadSuccess Then waitHandle.WaitOne(10000)
@@ -415,6 +416,7 @@ Partial Public Class ClinicalImageViewer
             ResetRoiContrasting()
         Catch ex As Exception
             Dim em = ex.Message
+            ErrorSender.SendError("ClinicalImageViewer - mnu_ResetROIContrast_Click", ex, Nothing)
         End Try
     End Sub
 
@@ -688,7 +690,9 @@ Partial Public Class ClinicalImageViewer
             Try
                 fileName = Image.GetFileName()
                 If fileName Is Nothing Then Exit Sub
+                Dim oldBm = Bm
                 Bm = ImageUtil.GetBitmapFromFile(fileName)
+                If oldBm IsNot Nothing AndAlso oldBm IsNot Bm Then ImageUtil.DisposeBitmap(oldBm)
                 If Bm Is Nothing Then Exit Sub
                 ' Zoom 0 means no zoom was stored. A zoom that is already set is kept, so a reload
                 ' keeps the user's view.
