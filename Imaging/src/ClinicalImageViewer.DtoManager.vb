@@ -52,9 +52,6 @@ Partial Public Class ClinicalImageViewer
 
         Public Sub InitImageDtos(req As ShowImageReq)
 
-            ' Reset first so that any move at the end counts as a change and raises
-            ' ImageChanged.
-            ImageIndex = -1
             ' build a list of the dtos
             Dim dt = DatabaseUtils.GetDataTable(req.Sql, False, False, Nothing)
             ' Sorted by date ascending, so index 0 is the oldest image and the last index the
@@ -66,6 +63,9 @@ Partial Public Class ClinicalImageViewer
             ' rebuilt: the current list, selection, display-image flag and calculated values
             ' are kept, and no move or ImageChanged follows.
             If ImagesAreSame(lstPis, Dtos) Then Return
+            ' Reset before rebuilding so that any move at the end counts as a change and raises
+            ' ImageChanged.
+            ImageIndex = -1
             Dtos = (From pi In lstPis Select New ImageDto(pi, _panel)).ToList()
 
             If Dtos.Count = 0 Then
@@ -110,7 +110,13 @@ Partial Public Class ClinicalImageViewer
 
         Private Sub MoveToSpecificImage(ByVal firstImageId As Guid)
             Dim index = Dtos.FindIndex(Function(dto) dto.Image.ImageID = firstImageId)
-            If (index = -1) Then Return
+            If (index = -1) Then
+                If CurrentDto IsNot Nothing Then
+                    CurrentDto = Nothing
+                    RaiseEvent ImageChanged()
+                End If
+                Return
+            End If
             MoveToNew(index)
         End Sub
 
@@ -162,8 +168,8 @@ Partial Public Class ClinicalImageViewer
             ' Every loaded image is saved, not just the one shown.
             Dtos.ForEach(Sub(dto) dto.Image.Save(True))
 
-            ' Insert only when the flag was switched on after loading found no row; the IF NOT
-            ' EXISTS also skips the insert if a row was added since.
+            ' Insert only when the flag was switched on after loading or the last save found no
+            ' row; the IF NOT EXISTS also skips the insert if a row was added since.
             If IsDisplayImage AndAlso _patientsDisplayImageTypeId = Guid.Empty Then
                 Dim savePdit = String.Format(vbCrLf + "BEGIN" + vbCrLf +
 "   IF NOT EXISTS (SELECT * FROM PatientsDisplayImageTypes " + vbCrLf +
@@ -173,14 +179,20 @@ Partial Public Class ClinicalImageViewer
 "       INSERT INTO PatientsDisplayImageTypes" + vbCrLf +
 "       VALUES(NewID(), '{2}', '{3}')" + vbCrLf +
 "   END" + vbCrLf +
-"END", CurrentDto.Image.PatientID, ImageType.ImageTypeID, CurrentDto.Image.PatientID, ImageType.ImageTypeID)
+"END", Dtos(0).Image.PatientID, ImageType.ImageTypeID, Dtos(0).Image.PatientID, ImageType.ImageTypeID)
                 DatabaseUtils.ExecuteNonQuery(savePdit, 30, False)
+                Using cmd As New SqlCommand("select PatientsDisplayImageTypeID from PatientsDisplayImageTypes where PatientID = @PatientID and ImageTypeID = @ImageTypeID")
+                    cmd.Parameters.AddWithValue("@PatientID", Dtos(0).Image.PatientID)
+                    cmd.Parameters.AddWithValue("@ImageTypeID", ImageType.ImageTypeID)
+                    _patientsDisplayImageTypeId = Clean.CleanGuid(DatabaseUtils.ExecuteScalar(cmd))
+                End Using
             End If
 
-            ' Delete only when the flag was switched off after loading found a row.
+            ' Delete only when the flag was switched off after loading or the last save found a row.
             If Not IsDisplayImage AndAlso _patientsDisplayImageTypeId <> Guid.Empty Then
-                Dim sql = String.Format("DELETE FROM PatientsDisplayImageTypes WHERE PatientID = '{0}' AND ImageTypeID = '{1}'", CurrentDto.Image.PatientID, ImageType.ImageTypeID)
+                Dim sql = String.Format("DELETE FROM PatientsDisplayImageTypes WHERE PatientID = '{0}' AND ImageTypeID = '{1}'", Dtos(0).Image.PatientID, ImageType.ImageTypeID)
                 DatabaseUtils.ExecuteNonQuery(sql, 30, False)
+                _patientsDisplayImageTypeId = Guid.Empty
             End If
         End Sub
 
