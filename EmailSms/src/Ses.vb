@@ -36,10 +36,11 @@ Public Class Ses
             Dim ss = SystemSettings.GetCachedSystemSettings(10)
             Dim url = String.Format(UrlGetList, ss.PracticeID)
             Dim itemsFromServer As List(Of SesItem)
-            ' Each pass fetches again, and the loop ends only when a fetch returns no items. This
-            ' depends on each processed item being deleted on the server.
+            Dim processedKeys As New HashSet(Of String)
+            ' Each pass fetches again, and the loop ends when a fetch returns no items that were not
+            ' already processed in this call. Items still on the server are skipped on later passes.
             Do
-                itemsFromServer = Http.GetList(Of SesItem)(url)
+                itemsFromServer = Http.GetList(Of SesItem)(url).Where(Function(fetched) processedKeys.Add($"{fetched.PracticeId}|{fetched.Timestamp}|{fetched.MessageId}|{fetched.EventType}")).ToList
                 ' The reporter is rebuilt for each fetched batch, so progress restarts at each
                 ' pass. Because the field is WithEvents, the handler follows the new instance.
                 _progressReporter = New Reporter(itemsFromServer.Count)
