@@ -1043,7 +1043,13 @@ Partial Public Class WordInterop
     ''' </summary>
     Public Sub CreateMergedDocumentOnStaThread(documentTemplateFilename As String, destination As String, docId As Long)
         MergeError = Nothing
-        Dim t As New System.Threading.Thread(Sub() CreateMergedDocument(documentTemplateFilename, destination, docId))
+        Dim t As New System.Threading.Thread(Sub()
+                                                 Try
+                                                     CreateMergedDocument(documentTemplateFilename, destination, docId)
+                                                 Catch ex As Exception
+                                                     MergeError = ex
+                                                 End Try
+                                             End Sub)
         With t
             .SetApartmentState(System.Threading.ApartmentState.STA)
             .Start()
@@ -1150,7 +1156,7 @@ Partial Public Class WordInterop
 
         ' Re-link pictures embedded by image merge switches thru to local file system
         Try
-            For Each aShape In wrdDoc.Shapes
+            For Each aShape In wrdDoc.Shapes.Cast(Of Word.Shape)().ToList()
                 ' Web-hosted pictures keep their link. The original linked shape is deleted even
                 ' when the local file is missing, so an unresolved picture leaves no shape behind.
                 If Not IsNothing(aShape.LinkFormat) AndAlso Not aShape.LinkFormat.SourcePath.StartsWith("http:") Then
@@ -1187,7 +1193,7 @@ Partial Public Class WordInterop
 
         ' Re-link images placed inline (e.g. from ImageTypes tags)
         Try
-            For Each aInlineShape In wrdDoc.InlineShapes
+            For Each aInlineShape In wrdDoc.InlineShapes.Cast(Of Word.InlineShape)().ToList()
                 ' InlineShapes includes OLE embedded objects as well, and if one of those is a photo
                 ' then it doesn't have a link. To work around this, we check for a LinkFormat
                 ' instead of checking if it's an image or not.
@@ -1195,10 +1201,9 @@ Partial Public Class WordInterop
                     aInlineShape.Select()
                     sfn = aInlineShape.LinkFormat.SourceFullName
                     newSfn = sfn.Replace("%20", " ")
-                    ' Only links whose source contains %20 and resolves to an existing file are
-                    ' replaced. A link with no %20 in its name, or one that points nowhere, stays
-                    ' linked.
-                    If newSfn = sfn OrElse Not File.Exists(newSfn) Then
+                    ' Only links whose source resolves to an existing file are replaced. A link
+                    ' that points nowhere stays linked.
+                    If Not File.Exists(newSfn) Then
                         ' Links that don't resolve to a local picture (e.g. a
                         ' wdInlineShapeLinkedOLEObject) are left as they are.
                         Continue For
@@ -1275,7 +1280,7 @@ Partial Public Class WordInterop
 
     ''' <summary>
     ''' The output goes to the temp folder with 8 random hex characters appended. The caller owns
-    ''' the PDF file. The instance comes from TakeStandby and is not quit here.
+    ''' the PDF file. The instance comes from TakeStandby and is quit here when it has no documents.
     ''' </summary>
     Public Function ConvertDocToPdf(docPath As String) As String
         If Not File.Exists(docPath) Then Throw New FileNotFoundException("Document not found.", docPath)
@@ -1308,6 +1313,13 @@ Partial Public Class WordInterop
             ' The original exception is rethrown. FriendlyWordError can turn it into a user
             ' message.
             Throw
+        Finally
+            If wrdApp IsNot Nothing AndAlso Not HasOpenDocuments(wrdApp) Then
+                Try
+                    wrdApp.Quit(Word.WdSaveOptions.wdDoNotSaveChanges)
+                Catch
+                End Try
+            End If
         End Try
 
         Return pdfPath
@@ -1461,6 +1473,11 @@ Partial Public Class WordInterop
             wrdDoc = wrdApp.Documents.Open(fn, AddToRecentFiles:=False)
             wrdDoc.PrintOut(False)
             RevertWordPrinter(wrdApp)
+            Try
+                wrdDoc.Close(Word.WdSaveOptions.wdDoNotSaveChanges)
+                If Not HasOpenDocuments(wrdApp) Then wrdApp.Quit(Word.WdSaveOptions.wdDoNotSaveChanges)
+            Catch
+            End Try
         Catch ex As Exception
             If ex.Message.Contains("The RPC server is unavailable") OrElse ex.Message.Contains("The remote procedure call failed") Then
                 Throw New Exception("Microsoft Word was not ready :( Please try again.")
