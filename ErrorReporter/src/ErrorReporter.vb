@@ -153,11 +153,13 @@ Public Class ErrorReporter
         Dim nowUtc = DateTime.UtcNow
 
         Dim firstSeen As DateTime
-        If _recentReports.TryGetValue(key, firstSeen) AndAlso nowUtc - firstSeen < _throttleWindow Then
-            Return True
-        End If
+        SyncLock _recentReports
+            If _recentReports.TryGetValue(key, firstSeen) AndAlso nowUtc - firstSeen < _throttleWindow Then
+                Return True
+            End If
 
-        _recentReports(key) = nowUtc
+            _recentReports(key) = nowUtc
+        End SyncLock
 
         ' The sweep runs at most every 30 minutes and only when an event gets past the throttle.
         ' Without it, every distinct key would stay in the dictionary for the life of the process.
