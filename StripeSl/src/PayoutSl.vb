@@ -44,7 +44,7 @@ Public Class PayoutSl
         p = ps.List(myOptions, _sc.RequestOptions())
       End While
 
-      _firstPo = p.Last
+      _firstPo = p.LastOrDefault()
     End If
 
     Return _firstPo
