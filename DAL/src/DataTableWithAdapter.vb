@@ -154,8 +154,10 @@ Public Class DataTableWithAdapter
     End Sub
 
     Private Shared Sub ProcessReaderIntoDataTable(dt As DataTable, getFullSchema As Boolean, reader As SqlDataReader)
+        dt.Clear()
         If getFullSchema Then
             Dim dtSchema = reader.GetSchemaTable()
+            Dim keyCols As New List(Of DataColumn)
 
             ' AutoIncrement property is not set automatically, so we copy from schema to dataTable, see https://stackoverflow.com/questions/17481212/auto-increment-in-datatable-copy
 
@@ -175,7 +177,7 @@ Public Class DataTableWithAdapter
                 Dim colKey = Clean.CleanBoolean(row("IsKey"), False)
                 Dim colAutoInc = Clean.CleanBoolean(row("IsAutoIncrement"), False)
 
-                Dim col = New DataColumn(colName, colType)
+                Dim col = If(dt.Columns.Contains(colName), dt.Columns(colName), New DataColumn(colName, colType))
 
                 With col
                     .AllowDBNull = colAllowDBNull
@@ -192,13 +194,13 @@ Public Class DataTableWithAdapter
                     End If
                 End With
 
-                dt.Columns.Add(col)
+                If col.Table Is Nothing Then dt.Columns.Add(col)
                 If colKey Then
-                    ' Each key column replaces the previous key, so with a composite key only
-                    ' the last column is kept.
-                    dt.PrimaryKey = {col}
+                    ' Key columns are collected, so a composite key keeps all its columns.
+                    keyCols.Add(col)
                 End If
             Next
+            If keyCols.Count > 0 Then dt.PrimaryKey = keyCols.ToArray()
 
             While reader.Read()
                 ' One value per column, in the reader's column order.
