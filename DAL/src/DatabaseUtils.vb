@@ -262,6 +262,7 @@ Public Module DatabaseUtils
                                      da.Fill(dt)
                                  Catch ex As ConstraintException
                                      dt = New DataTable
+                                     da.MissingSchemaAction = MissingSchemaAction.Add
                                      da.Fill(dt)
                                  End Try
                              End If
@@ -1082,7 +1083,7 @@ Public Module DatabaseUtils
             Else
                 valueString = param.Value.ToString()
             End If
-            commandText = commandText.Replace(param.ParameterName, valueString)
+            commandText = Regex.Replace(commandText, Regex.Escape(param.ParameterName) & "(?!\w)", Function(m) valueString)
         Next
         Return commandText
     End Function
@@ -1415,6 +1416,7 @@ IF @cn IS NOT NULL EXEC('ALTER TABLE [{tableName}] DROP CONSTRAINT [' + @cn + ']
                                  End Try
                                  If constraintFailed Then
                                      dt = New DataTable
+                                     da.MissingSchemaAction = MissingSchemaAction.Add
                                      Await Task.Run(Sub() da.Fill(dt)).ConfigureAwait(False)
                                  End If
                              End If
