@@ -348,6 +348,7 @@ Public Module FileUtils
                 delAct()
                 res.Success = True
             Catch ex As Exception
+                res.Success = False
                 'Don't throw until we reset the attributes.
                 Try
                     File.SetAttributes(filename, FileAttributes.Normal)
@@ -720,7 +721,7 @@ Public Module FileUtils
     End Sub
     Public Function BytesToString(b As Long) As String
         Dim binaryPrefix = 0
-        Dim c = b
+        Dim c As Double = b
         ' Each pass divides the original value by a larger power of 1024. For example, 1536 gives
         ' "1.5 KB", while exactly 1024 stays "1024.0 Bytes".
         Do Until c <= 1024
@@ -809,7 +810,7 @@ Public Module FileUtils
             Return $"Cannot add file to cache: {ex.Message}"
         End Try
         Try
-            GetCacheFilename(Nothing, KeyRoots.Root, filename)
+            If GetCacheFilename(Nothing, KeyRoots.Root, filename) Is Nothing Then Throw New Exception("No cache file was returned.")
         Catch ex As Exception
             Return $"Cannot get file from cache: {ex.Message}"
         End Try
@@ -850,13 +851,16 @@ Public Module FileUtils
     End Function
     Public Function GetExecutablePathForService(serviceName As String) As String
         Dim regView As RegistryView = RegistryView.Registry32
-        Dim key As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, regView)
-        Dim subKey As String = "SYSTEM\CurrentControlSet\Services\" & serviceName
-        Dim subKeyEntry As RegistryKey = key.OpenSubKey(subKey)
-        ' A service with no key under this view yields Nothing.
-        If subKeyEntry Is Nothing Then Return Nothing
-        Dim val = subKeyEntry.GetValue("ImagePath").ToString()
-        subKeyEntry.Close()
+        Dim val As String = Nothing
+        Using key As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, regView)
+            Dim subKey As String = "SYSTEM\CurrentControlSet\Services\" & serviceName
+            Using subKeyEntry As RegistryKey = key.OpenSubKey(subKey)
+                ' A service with no key under this view yields Nothing.
+                If subKeyEntry Is Nothing Then Return Nothing
+                val = subKeyEntry.GetValue("ImagePath").ToString()
+                subKeyEntry.Close()
+            End Using
+        End Using
         ' A quoted ImagePath keeps only the quoted executable and drops its arguments. For
         ' example, "\"C:\x\svc.exe\" -k" gives C:\x\svc.exe. An unquoted value is kept whole.
         If val.StartsWith("""") Then
@@ -890,7 +894,7 @@ Public Module FileUtils
         Dim versionArr = version.Split(".")
         Dim retVal As Long
         For i = 0 To 3
-            retVal += CLng(CInt(versionArr(i)) * Math.Pow(256, 3 - i))
+            If i < versionArr.Length Then retVal += CLng(CInt(versionArr(i)) * Math.Pow(65536, 3 - i))
         Next
         Return retVal
     End Function
