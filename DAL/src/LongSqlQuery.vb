@@ -15,8 +15,8 @@ Public Class LongSqlQuery
         ChunkSize = If(ChunkSize = 0, 100, ChunkSize)
 
         ' With no OldValue, every row whose Key differs from Value is targeted; otherwise only
-        ' rows holding OldValue. Updated rows leave this filter, so each batch picks fresh rows.
-        Dim whereClause As String = If(OldValue Is Nothing, String.Format("{0} <> '{1}'", Key, SqlEscape(Value)), String.Format("{0} = '{1}'", Key, SqlEscape(OldValue)))
+        ' rows holding OldValue that differ from Value. Updated rows leave this filter, so each batch picks fresh rows.
+        Dim whereClause As String = If(OldValue Is Nothing, String.Format("{0} <> '{1}'", Key, SqlEscape(Value)), String.Format("{0} = '{1}' AND {0} <> '{2}'", Key, SqlEscape(OldValue), SqlEscape(Value)))
 
         Dim allCount As Integer = DatabaseUtils.ExecuteScalarAsInteger(String.Format("SELECT COUNT(*) FROM {0} WHERE {1}", TableName, whereClause))
 
