@@ -109,7 +109,7 @@ Namespace Models
 
         ''' <summary>
         ''' Only a found arrival is cached. A missing arrival is queried again on every call, and a
-        ''' cached one is never refreshed.
+        ''' cached one is kept until RollBack deletes it.
         ''' </summary>
         Private _arrival As Arrival
         Public Function GetArrival() As Arrival
@@ -167,6 +167,7 @@ Namespace Models
             Dim arrival As Arrival = Me.GetArrival()
             If arrival IsNot Nothing Then
                 arrival.Delete()
+                _arrival = Nothing
             End If
 
             ' Cancel any pending needsToPay
@@ -194,6 +195,7 @@ Namespace Models
             Dim arrival As Arrival = Await Me.GetArrivalAsync()
             If arrival IsNot Nothing Then
                 arrival.Delete()
+                _arrival = Nothing
             End If
 
             ' Cancel any pending needsToPay
