@@ -201,8 +201,14 @@ Public Class ChangeSet
                                  Return False
                              End If
 
-                             ' Values are compared by their text, so Integer 1 and String "1"
-                             ' count as equal and produce no update.
+                             ' Binary and date values are compared by content. Other values are
+                             ' compared by their text, so Integer 1 and String "1" count as equal
+                             ' and produce no update.
+                             If TypeOf o1 Is Byte() AndAlso TypeOf o2 Is Byte() Then
+                                 Return DirectCast(o1, Byte()).SequenceEqual(DirectCast(o2, Byte()))
+                             ElseIf TypeOf o1 Is DateTime AndAlso TypeOf o2 Is DateTime Then
+                                 Return o1.Equals(o2)
+                             End If
                              Return (o1.ToString() = o2.ToString())
                          End Function
 
@@ -284,7 +290,7 @@ Public Class ChangeSet
                         paramSets.Add(String.Format("[{0}] = {1}", item.Key, paramName))
                         cmd.Parameters.AddWithValue(paramName, CleanValueForXml(item.Value))
                     Next
-                    ' An update runs only when at least one shared column differs by text.
+                    ' An update runs only when at least one shared column differs.
                     If modifiedFields.Count > 0 Then
                         ' The row is matched by its pre-edit values, not by its new ones.
                         Dim whereElems As DatabaseUtils.WhereElements = DatabaseUtils.WhereElements.GetWhereElements(cs.Original)
