@@ -125,7 +125,7 @@ Public Class NeedsToPay
 #Region "Shared"
 
     Public Shared Function GetOneWithStatus(originalStatus As Statuses, finalStatus As Statuses, ntpId As Guid) As NeedsToPay
-        Return GetOneWithStatus(originalStatus, finalStatus, $"NeedsToPayID = '{ntpId}'", Nothing)
+        Return GetOneWithStatus(originalStatus, finalStatus, $"NeedsToPayID = '{ntpId}' AND Status = '{originalStatus}'", Nothing)
     End Function
 
     Public Shared Function GetOneWithStatus(originalStatus As Statuses, finalStatus As Statuses, Optional [where] As String = Nothing, Optional orderBy As String = Nothing) As NeedsToPay
