@@ -100,8 +100,7 @@ Public Class Product
 	End Sub
 	''' <summary>
 	''' Built-in items are found by exact name and type text, so renaming those rows breaks the
-	''' lookup. A value without a case, such as InitialConsult, reaches the final GetOne call with
-	''' no filter text.
+	''' lookup. A value without a case, such as InitialConsult, returns Nothing.
 	''' </summary>
 	Public Shared Function GetSystemProduct(productType As Product.SystemProducts) As Product
 		Select Case productType
@@ -120,7 +119,7 @@ Public Class Product
 				Return ObjectCrud(Of Product).GetOne("ProductName = 'Unassigned' and ProductType = 'Payment'", Nothing)
 		End Select
 
-		Return ObjectCrud(Of Product).GetOne(Nothing, Nothing)
+		Return Nothing
 	End Function
 
 End Class
