@@ -83,7 +83,7 @@ Public Module MyDateAndTime
         Dim timeSpan = ts.Duration
         ' Exactly 365 days is not over this limit, so it falls to the week branch as 52 weeks, 1
         ' day.
-        If timeSpan.TotalDays > 365 Then
+        If timeSpan.TotalDays >= 365.242 Then
             v1 = Math.Floor(timeSpan.TotalDays / 365.242)
             ' Whole years use an average of 365.242 days, and the weeks come from what is left
             ' after them.
