@@ -30,9 +30,9 @@ Public Class PatientCareProgram
 		If Cancelled Then Return Statuses.Cancelled
 		' A program that ends today is not yet Complete. It reads as Active until the day after.
 		If EndDate.Date < Today Then Return Statuses.Complete
-		' A program that starts today is still Pending, so Active needs StartDate strictly before
+		' A program that starts today is Active, so Pending needs StartDate strictly after
 		' today.
-		If StartDate.Date >= Today Then Return Statuses.Pending
+		If StartDate.Date > Today Then Return Statuses.Pending
 		Return Statuses.Active
 	End Function
 
