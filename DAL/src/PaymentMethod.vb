@@ -57,6 +57,8 @@ Public Class PaymentMethod
                 Return Methods.PrePaidCredit
             Case "Write Off"
                 Return Methods.WriteOff
+            Case "Credit Card"
+                Return Methods.CreditCard
             Case "Other"
                 Return Methods.Other
             Case Else
