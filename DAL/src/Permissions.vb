@@ -65,15 +65,17 @@ Public Module Permissions
     ''' </summary>
     Dim _groups As DataTable
     Dim _lastCheck As DateTime
+    Dim _groupsUserId As String
     Private ReadOnly CacheTime As New TimeSpan(0, 0, 10)
     Private Function GetGroups() As DataTable
-        If _groups Is Nothing OrElse _lastCheck < (Now - CacheTime) Then
-            Dim userId = Convert.ToString(Properties.CurrentUserId)
+        Dim userId = Convert.ToString(Properties.CurrentUserId)
+        If _groups Is Nothing OrElse _lastCheck < (Now - CacheTime) OrElse userId <> _groupsUserId Then
             ' Single quotes in the user id are doubled before it is placed inside the SQL string
             ' literal.
             Dim sql = String.Format("select * from groups where groupid in (select groupid from GroupUsers where userid = '{0}')", If(userId, "").Replace("'", "''"))
             _groups = GetDataTable(sql, False, False, Nothing)
             _lastCheck = Now
+            _groupsUserId = userId
         End If
         Return _groups
     End Function
