@@ -9,6 +9,12 @@ Public Module Retries
 	Private Const MaxElapsedMs As Integer = 45 * 1000
 	Private ReadOnly Rnd As Random = New Random()
 
+	Private Function NextRandomDouble() As Double
+		SyncLock Rnd
+			Return Rnd.NextDouble()
+		End SyncLock
+	End Function
+
 	Private ReadOnly SqlExIgnorePhrases As New List(Of String) From {
 		"deadlocked",
 		"network-related",
@@ -169,7 +175,7 @@ Public Module Retries
 				' This fires only when another attempt may follow, although the 45 s limit can
 				' still end the loop afterwards.
 				If tries < MaxTries Then NotifyRetrying(lastEx, tries)
-				Dim minRandomness As Double = (1 - Variability * (1 + Rnd.NextDouble() * 2))
+				Dim minRandomness As Double = (1 - Variability * (1 + NextRandomDouble() * 2))
 				Dim decayFactor As Double = Math.Pow(Decay, (tries - 1))
 				' The delay is 1000 ms times a factor between 0.7 and 0.9 times 1.5^(tries-1).
 				' That gives roughly 700–900 ms after the first failure, 1050–1350 ms after the
@@ -447,7 +453,7 @@ Public Module Retries
 				Dim shouldIgnore As Boolean = ignorePhrases Is Nothing OrElse ignorePhrases.Any(Function(ip) lastEx.Message.Contains(ip))
 				If Not shouldIgnore Then Throw
 				If tries < MaxTries Then NotifyRetrying(lastEx, tries)
-				Dim minRandomness As Double = (1 - Variability * (1 + Rnd.NextDouble() * 2))
+				Dim minRandomness As Double = (1 - Variability * (1 + NextRandomDouble() * 2))
 				Dim decayFactor As Double = Math.Pow(Decay, (tries - 1))
 				ms = Convert.ToInt32(RetryInterval * minRandomness * decayFactor)
 				shouldDelay = True
