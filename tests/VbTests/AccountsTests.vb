@@ -167,6 +167,20 @@ Public Class AccountsTests
     End Sub
 
     <Fact>
+    Public Sub PrePayCalcs_CountsChargesOfTheSameDateAndChargesWithoutAProduct()
+        For Each l In {_f.Charge(50, 2), _f.Charge(30, 2)}
+            l.LedgerDate = Today.AddDays(-2)   ' a date without a time, as a write-off's
+            l.Save(True)
+        Next
+        Dim calcs As New PrePayCalcs()
+        Assert.Equal(-80D, calcs.ProgramBalance(_f.Patient.PatientID, _f.PcpId, PrePayCalcs.ProductTypes.None, False))
+        Dim noProduct = _f.Charge(20, 1)
+        noProduct.ProductID = Guid.Empty
+        noProduct.Save(True)
+        Assert.Equal(-100D, calcs.PatientBalance(_f.Patient.PatientID))
+    End Sub
+
+    <Fact>
     Public Sub WriteOff_SettlesWhatIsOwedWithoutMakingCredit()
         _f.Charge(50, 2)
 

@@ -30,6 +30,11 @@ Public Class CreditCardTests
         Assert.Equal(CreditCard.CreditCard.CardTypes.Amex, amex.CardType)
         Assert.Equal(CreditCard.CreditCard.CardTypes.MasterCard, New CreditCard.CreditCard("John Smith", "5555555555554444", 5, NextYear).CardType)
         Assert.Equal(CreditCard.CreditCard.CardTypes.Discover, New CreditCard.CreditCard("John Smith", "6011111111111117", 5, NextYear).CardType)
+        Dim diners As New CreditCard.CreditCard("John Smith", "30569309025904", 5, NextYear)
+        Assert.Empty(diners.Errors)
+        Assert.Equal(CreditCard.CreditCard.CardTypes.DinersClub, diners.CardType)
+        ' A number typed in groups is read as plain digits, not as an encrypted number.
+        Assert.Equal("4111111111111111", New CreditCard.CreditCard("John Smith", "4111 1111 1111 1111", 5, NextYear).CardNumber)
     End Sub
 
     <Fact>
@@ -41,6 +46,9 @@ Public Class CreditCardTests
         Dim visa As New CreditCard.CreditCard("John Smith", "4111111111111111", 5, NextYear) With {.Cvn = "123"}
         visa.ValidateAllCardDetails(True)
         Assert.Empty(visa.Errors)
+        visa.Cvn = "1234"
+        visa.ValidateAllCardDetails(True)
+        Assert.Contains("CVN invalid", visa.Errors)
     End Sub
 
     <Fact>

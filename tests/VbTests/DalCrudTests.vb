@@ -62,6 +62,7 @@ Public Class DalCrudTests
         Dim a = NewMethod(), b = NewMethod()
         Dim dt As New DataTableWithAdapter($"SELECT * FROM PaymentMethods WHERE {DatabaseUtils.CreateWhereInClause("PaymentMethodID", {a.PaymentMethodID, b.PaymentMethodID}.ToList())}", "PaymentMethods")
         dt.Fill()
+        dt.Fill()   ' filled again, as a retry does
         Assert.Equal(2, dt.Rows.Count)
         For Each r As DataRow In dt.Rows
             If r("PaymentMethodID").Equals(a.PaymentMethodID) Then r("Settings") = "via adapter" Else r.Delete()
@@ -82,6 +83,7 @@ Public Class DalCrudTests
         Assert.Equal(PaymentMethod.Methods.VelbeDex, PaymentMethod.GetOneByPrefixName(SystemSettings.PaymentPrefixes.ZER).GetMethod())
         Assert.Equal(PaymentMethod.Methods.WriteOff, PaymentMethod.GetOneByPrefixName(SystemSettings.PaymentPrefixes.WRI).GetMethod())
         Assert.Null(PaymentMethod.GetOneByMethod(PaymentMethod.Methods.Unknown))
+        Assert.Equal(PaymentMethod.Methods.CreditCard, PaymentMethod.GetOneByMethod(PaymentMethod.Methods.CreditCard).GetMethod())
     End Sub
 
     <Fact>

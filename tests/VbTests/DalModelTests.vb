@@ -68,6 +68,10 @@ Public Class DalModelTests
         claimers.ForEach(Sub(t) t.Join())
         Assert.Equal(1, winners)
         Assert.Equal(NeedsToPay.Statuses.Processing, NeedsToPay.GetOneById(ntp.NeedstoPayID).GetStatus())
+        ' Claimed by id once it has left Pending, it is not there to claim.
+        Dim byId = Task.Run(Function() NeedsToPay.GetOneWithStatus(NeedsToPay.Statuses.Pending, NeedsToPay.Statuses.Processing, ntp.NeedstoPayID))
+        Assert.True(byId.Wait(5000))
+        Assert.Null(byId.Result)
     End Sub
 
     <Fact>

@@ -27,6 +27,10 @@ Public Class MqttTests
             Dim payload As String = Nothing
             Assert.True(received.TryTake(payload, TimeSpan.FromSeconds(10)))
             Assert.Equal("before restart", payload)
+            Dim large = New String("x"c, 70000)   ' more than the first 64 KiB receive buffer
+            client.PublishAsync(topic, large).GetAwaiter().GetResult()
+            Assert.True(received.TryTake(payload, TimeSpan.FromSeconds(10)))
+            Assert.Equal(large, payload)
 
             Assert.True(connected.TryTake(Nothing, 0))
             RestartBroker()

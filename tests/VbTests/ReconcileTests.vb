@@ -106,4 +106,14 @@ Public Class ReconcileTests
         Assert.Equal(Today, ReconcileSetting.GetOneById(_settings.ReconcileSettingID).LastGeneratedDate)
         IO.File.Delete(file)
     End Sub
+
+    <Fact>
+    Public Sub Batch_PassesOverADayWithoutPayments()
+        PayByMethod(_f.Charge(110, 2), Today.AddDays(-2).AddHours(10))
+        Dim batch As New ReconcileBatch(_bank, _method)
+
+        batch.Process(Today.AddDays(-3), Today.AddDays(1))
+
+        Assert.Single(batch.Reconciles)
+    End Sub
 End Class

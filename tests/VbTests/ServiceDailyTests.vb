@@ -86,6 +86,9 @@ Public Class ServiceDailyTests
         Dim open As New Ledger With {.PatientID = patient.PatientID, .ParentID = patient.ParentID, .PatientsCareProgramID = pcp, .Total = 30, .Billed = 30,
                                      .ProductID = Product.GetSystemProduct(Product.SystemProducts.Unassigned).ProductID, .LedgerDate = Now.AddDays(-5)}
         open.Save()
+        Dim part As New Ledger With {.PatientID = patient.PatientID, .ParentID = patient.ParentID, .PatientsCareProgramID = pcp, .Total = 20, .Billed = 20,
+                                     .ProductID = open.ProductID, .LedgerDate = Now.AddDays(-4)}
+        part.Save()
         Global.RenvoDex.Renvodex.Initialize(New Creds With {.AccountId = 11, .ClientId = 22, .Password = "pw", .ConnectionType = Creds.CredsType.Live}, "")
         Dim settled = Date.Today.AddDays(-2)
         Global.RenvoDex.Renvodex.Proxy.SubmitDdr(New Ddr With {
@@ -105,6 +108,10 @@ Public Class ServiceDailyTests
         Dim paid = Ledger.GetOneById(open.LedgerID)
         Assert.True(paid.Paid)
         Assert.Equal(30D, paid.PaidAmount)
+        ' The 12.50 left over pays part of the newer ledger, which stays owing.
+        Dim partlyPaid = Ledger.GetOneById(part.LedgerID)
+        Assert.Equal(12.5D, partlyPaid.PaidAmount)
+        Assert.False(partlyPaid.Paid)
         Assert.Equal("Pre-Paid Credit", CStr(Scalar("SELECT m.Method FROM LedgerPaymentJunction j JOIN Payments p ON p.PaymentID = j.PaymentID " &
                                                      "JOIN PaymentMethods m ON m.PaymentMethodID = p.PaymentMethodID WHERE j.LedgerID = @l", "@l", open.LedgerID)))
         Assert.Equal(Date.Today.AddDays(-1), CDate(Scalar("SELECT RenvodexLastCheckDate FROM SystemSettings")))

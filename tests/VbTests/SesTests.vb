@@ -58,4 +58,18 @@ Public Class SesTests
         Assert.Equal(busy.Email, Patient.GetOneById(busy.PatientID).Email)
         Assert.Empty(JArray.Parse(WebCall("GET", $"{WebStandIn}/ses/{_ss.PracticeID}")))
     End Sub
+
+    <Fact>
+    Public Sub AnItemTheFeedKeepsIsAppliedAndTheRunEnds()
+        Dim item = SentItem(NewFamilyPatient(UniqueEmail("kept")))
+        ' Carrying another practice's id, the item is not found where the run deletes it, so the feed keeps it.
+        Dim stored = JArray.Parse(WebCall("POST", $"{WebStandIn}/ses/{_ss.PracticeID}",
+                                          $"{{""eventType"":""Delivery"",""practiceId"":""elsewhere"",""messageId"":""{item.MessageId}"",""info"":{{}}}}"))
+        Try
+            Assert.True(Task.Run(Sub() Call New Ses().CheckForAndApplyUpdates()).Wait(TimeSpan.FromSeconds(60)), "the run never ended")
+            Assert.Equal("Delivered", EmailSmsItem.GetOneById(item.EmailSmsItemID).Status)
+        Finally
+            WebCall("DELETE", $"{WebStandIn}/ses/{_ss.PracticeID}/{stored(0)("timestamp")}")
+        End Try
+    End Sub
 End Class

@@ -138,6 +138,7 @@ Public Class StripeTests
 
     <Fact>
     Public Sub PayoutsAreWalkedAcrossPages()
+        Assert.Null(New StripeSl.PayoutSl(_ba).GetFirst())
         PatientWithSavedCard("4242424242424242")
         Dim chargeId = New StripeSl.Payment(_patient.PatientID, _ba.BankAccountID).ChargeCurrentPatient(500D, "Ixmenex ZT Payment", Nothing)
         Dim payouts As New List(Of Payout)

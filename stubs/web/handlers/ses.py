@@ -4,10 +4,11 @@ setting SesUrlRoot is http://127.0.0.1:8765:
   GET    /ses/{practiceId}               the stored items of the practice, oldest first
   DELETE /ses/{practiceId}/{timestamp}   removes that item (404 when there is none)
   POST   /ses/{practiceId}               stores an item, or a list of them, the way the notification service
-                                         would: {eventType, messageId, info[, timestamp][, expires]}
+                                         would: {eventType, messageId, info[, timestamp][, expires][, practiceId]}
 
 eventType is kept in lower case and info as a JSON string (an object sent is serialised), as the feed gives them;
-timestamp (epoch ms) defaults to now, made unique within the practice; expires (epoch s) to 14 days later.
+timestamp (epoch ms) defaults to now, made unique within the practice; expires (epoch s) to 14 days later;
+practiceId, the id the item carries, to the one in the path.
 """
 import json, threading, time
 
@@ -50,7 +51,7 @@ def store(practice, items, sent):
     item = {'eventType': sent['eventType'].lower(),
             'info': info if isinstance(info, str) else json.dumps(info),
             'expires': int(sent.get('expires') or ts // 1000 + 14 * 86400),
-            'practiceId': practice,
+            'practiceId': sent.get('practiceId', practice),
             'messageId': sent['messageId'],
             'timestamp': ts}
     items[ts] = item
