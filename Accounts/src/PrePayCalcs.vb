@@ -85,7 +85,7 @@ left join NeedsToPay on Ledgers.NeedsToPayID = NeedsToPay.NeedsToPayID
 WHERE Ledgers.PatientID = '{patientId}' AND Ledgers.PatientsCareProgramID = '{pcpId}' order by ledgers.ledgerDate, ledgers.ledgerid", False, True, Nothing)
 
             ' Starts at Guid.Empty, so the first row always opens a new ledger.
-            Dim currtLedgerId As Guid = Nothing
+            Dim previousLedgerId As Guid = Nothing
             Dim ptTotal = 0D, ptLpjTotal = 0D, ledgerTotal = 0D
             For Each r As DataRow In dt.Rows
                 Dim ledgerProductType = Clean.CleanString(r("ProductType"), "", False)
@@ -94,7 +94,7 @@ WHERE Ledgers.PatientID = '{patientId}' AND Ledgers.PatientsCareProgramID = '{pc
                 ' Each joined row repeats its ledger's Total once per allocation. Totals are
                 ' added only when LedgerID changes, so the query must keep each ledger's rows
                 ' together.
-                If currentLedgerId <> currtLedgerId Then
+                If currentLedgerId <> previousLedgerId Then
                     'if this is a new ledger, then we know there will be no more allocations, so add the total to the pt total
                     If exclude.ToString <> ledgerProductType Then
                         ' Payment ledgers carry no charge. Only their allocations count.
@@ -105,7 +105,7 @@ WHERE Ledgers.PatientID = '{patientId}' AND Ledgers.PatientsCareProgramID = '{pc
                     'clear the ledger's lpj total
                     ptLpjTotal = 0D
                     'set the new ledger
-                    currtLedgerId = currentLedgerId
+                    previousLedgerId = currentLedgerId
                 End If
                 'now count only the LPJs - the paid amounts
                 If ledgerProductType = "Payment" Then
@@ -158,16 +158,16 @@ WHERE Ledgers.PatientID = '{patientId}'", False, False, Nothing)
             Dim dv As New DataView(dt, "", "LedgerID", DataViewRowState.CurrentRows)
 
             ' Starts at Guid.Empty, so the first row always opens a new ledger.
-            Dim currtLedgerId As Guid = Nothing
+            Dim previousLedgerId As Guid = Nothing
             Dim ledgerTotal As Decimal = 0, ptTotal As Decimal = 0, grandTotal As Decimal = 0
             For Each rv As DataRowView In dv
-                If Clean.CleanGuid(rv("LedgerID")) <> currtLedgerId Then
+                If Clean.CleanGuid(rv("LedgerID")) <> previousLedgerId Then
                     If exclude.ToString <> rv("ProductType").ToString Then
                         ptTotal = ptTotal + If(rv("ProductType").ToString = "Payment", 0, rv("Total"))
                     End If
                     grandTotal = grandTotal + ledgerTotal
                     ledgerTotal = 0D
-                    currtLedgerId = Clean.CleanGuid(rv("LedgerID"))
+                    previousLedgerId = Clean.CleanGuid(rv("LedgerID"))
                 End If
                 'now count only the LPJs - the paid amounts
                 If rv("ProductType").ToString = "Payment" Then
