@@ -858,7 +858,6 @@ Public Module FileUtils
                 ' A service with no key under this view yields Nothing.
                 If subKeyEntry Is Nothing Then Return Nothing
                 val = subKeyEntry.GetValue("ImagePath").ToString()
-                subKeyEntry.Close()
             End Using
         End Using
         ' A quoted ImagePath keeps only the quoted executable and drops its arguments. For
