@@ -482,8 +482,11 @@ Public Class clsPayPal
                 FeeToPay = Math.Round(Math.Min(FeesOwedInPPCurrency, AmountToPay), 2)
                 ' When the whole debt fits, the exact FeeCurrency figure is cleared, so no
                 ' conversion rounding is left behind. A partial fee is converted back to
-                ' FeeCurrency to work out how much of the debt it settled.
-                If FeeToPay = FeesOwedInPPCurrency Then
+                ' FeeCurrency to work out how much of the debt it settled. When ConvertCurrency
+                ' could get no rate (-1), no fee is sent and the whole debt is carried forward.
+                If FeeToPay < 0 Then
+                    FeeToPay = 0
+                ElseIf FeeToPay = FeesOwedInPPCurrency Then
                     FeesPaidDBCurrency = FeesOwed
                 Else
                     FeesPaidDBCurrency = ConvertCurrency(drBA("PPCurrency"), FeeCurrency, FeeToPay, drBA("ExchangeRate"))
@@ -1167,7 +1170,7 @@ Public Class clsPayPal
             If ds.Tables("Ledgers").Rows.Count = 1 Then
                 ActualTimeMax = 7
             Else
-                ActualTimeMax = DateDiff(DateInterval.Hour, ds.Tables("Ledgers").Rows(0)("LedgerDate"), ds.Tables("Ledgers").Rows(ds.Tables("Ledgers").Rows.Count - 1)("LedgerDate")) / 24
+                ActualTimeMax = DateDiff(DateInterval.Hour, ds.Tables("Ledgers").Rows(ds.Tables("Ledgers").Rows.Count - 1)("LedgerDate"), ds.Tables("Ledgers").Rows(0)("LedgerDate")) / 24
                 ActualTimeMax = ActualTimeMax / ds.Tables("Ledgers").Rows.Count
             End If
         End If
@@ -1211,7 +1214,7 @@ Public Class clsPayPal
     ''' <returns>The BankAccountID, or Guid.Empty if none can be determined</returns>
     Public Function GetPayPalBankAccount(ByVal PatientID As Guid) As Guid
         Dim ds As New DataSet
-        Dim BADA As New SqlClient.SqlDataAdapter("SELECT BankAccountID FROM BankAccounts WHERE ZTInactive = 1 AND AccountType = 'PayPal'", conSLDB)
+        Dim BADA As New SqlClient.SqlDataAdapter("SELECT BankAccountID FROM BankAccounts WHERE ZTInactive = 0 AND AccountType = 'PayPal'", conSLDB)
         BADA.Fill(ds, "BankAccounts")
 
         ' With a single PayPal account it is used for every patient. With several, the patient's

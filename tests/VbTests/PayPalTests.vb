@@ -101,6 +101,26 @@ Public Class PayPalTests
         Assert.Equal("COMPLETED", pp.PP_Payment(_patient.PatientID, _baId, 10, Guid.NewGuid().ToString("N")).Status)
         Assert.Equal(0F, CSng(owed()))
         Assert.Equal(2, CInt(PreApprovalRow(key, "CurrentPayments")))
+
+        ' With no exchange rate for the account's currency, no fee goes and the whole debt is kept.
+        Sql("UPDATE BankAccounts SET PPFeesOwed = @f, PPCurrency = 'XXX' WHERE BankAccountID = @id", "@f", pp.TripleDESEncode(0.9F.ToString()), "@id", _baId)
+        Assert.Equal("COMPLETED", pp.PP_Payment(_patient.PatientID, _baId, 10, Guid.NewGuid().ToString("N")).Status)
+        Assert.Equal(1.1F, CSng(owed()))
+    End Sub
+
+    <Fact>
+    Public Sub PreApproval_RenewedOnAnActiveAccountWhenItEndsWithinTwiceTheBillingInterval()
+        Dim key = ApprovedPreApproval("paula@example.com")
+        Dim pp As New clsPayPal()
+        ' Bills 40 days apart: 20 days a bill, so 40 days must be left, and 30 are.
+        For Each day In {Date.Today.AddDays(-40), Date.Today}
+            Sql("INSERT INTO Ledgers (LedgerID, PatientID, LedgerDate, Billed) VALUES (NEWID(), @p, @d, 10)", "@p", _patient.PatientID, "@d", day)
+        Next
+
+        Assert.Equal("", pp.CreateNewPAifNeeded(_patient.PatientID, False))
+        Dim renewal = pp.PendingPreApprovalKeyFromPatientID(_patient.PatientID)
+        Assert.NotEqual(key, renewal)
+        Assert.Equal(_baId, CType(PreApprovalRow(renewal, "BankAccountID"), Guid))
     End Sub
 
     <Fact>
