@@ -187,11 +187,15 @@ Public Module UdpSave
             If _queueProcessing Then Return
 
             _queueProcessing = True
-            While _queue.Count > 0
-                Dim ocd = _queue.Dequeue()
-                _process(ocd)
-            End While
-            _queueProcessing = False
+            Try
+                While _queue.Count > 0
+                    Dim ocd = _queue.Dequeue()
+                    _process(ocd)
+                End While
+            Finally
+                ' Cleared even when the action throws, so later notices are still handled.
+                _queueProcessing = False
+            End Try
         End Sub
     End Class
 End Module

@@ -63,6 +63,16 @@ Public Class UdpTests
             Dim ocd = UdpSave.ParamsToObjectChangeDetails(got.Parameters)
             Assert.Equal(UdpSave.SaveTypes.Create, ocd.SaveType)
             Assert.Equal(ledger.LedgerID, ocd.Id)
+
+            ' A notice whose handling throws does not stop the next from being handled.
+            Dim handled As New List(Of Guid)
+            Dim queue As New UdpSave.OcdQueue(Sub(o)
+                                                  handled.Add(o.Id)
+                                                  If handled.Count = 1 Then Throw New InvalidOperationException("first notice fails")
+                                              End Sub)
+            Assert.Throws(Of InvalidOperationException)(Sub() queue.Enqueue(got))
+            queue.Enqueue(got)
+            Assert.Equal(2, handled.Count)
         Finally
             RemoveHandler SlEventsService.SharedSlEventsService.SlEventReceived, handler
         End Try
