@@ -38,6 +38,10 @@ Public Class PayWayTests
         Dim declined = Order("A2", "4111111111111111").ProcessPayment()
         Assert.Equal(GatewayResponse.SummaryCodeStatus.PaymentDeclined, declined.SummaryCode)
         Assert.Equal("05", declined.ResponseCode)
+
+        Dim badCvn = Order("A3")
+        badCvn.Cvn = "12"
+        Assert.Equal("N7", badCvn.ProcessPayment().ResponseCode)
     End Sub
 
     <Fact>

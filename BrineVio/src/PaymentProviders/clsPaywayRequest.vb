@@ -187,6 +187,7 @@ Namespace PaymentProviders
             Try
                 _chargeParameters.Add("order.type", "capture")
                 _chargeParameters.Add("card.PAN", _ccNumber)
+                If _cvn <> "" Then _chargeParameters.Add("card.CVN", _cvn)
                 _chargeParameters.Add("card.expiryYear", _expiryYear)
                 _chargeParameters.Add("card.expiryMonth", _expiryMonth)
                 ' Sent in cents, so 10.08 goes out as "1008".

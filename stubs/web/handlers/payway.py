@@ -3,12 +3,12 @@ client's form-encoded parameters; answers "response.name=value&..." as the clien
 
 It keeps every capture per merchant and order number. order.type=capture charges the card: credentials
 (customer.username, .password, .merchant) must be given, else the request is rejected (summaryCode 3, QA);
-a card number failing the Luhn check gives 14, an expired card 54, a card ending in an odd digit is declined
-(05, Do Not Honour), any other card is approved (08) with a receipt number; an order number already captured
-is refused (summaryCode 3, QD). order.type=query answers the kept result of that order, or summaryCode 2
-"No matching payment" when the order was never captured.
+a card number failing the Luhn check gives 14, an expired card 54, a card.CVN given that is not 3 or 4 digits
+N7 (Invalid CVN), a card ending in an odd digit is declined (05, Do Not Honour), any other card is approved (08)
+with a receipt number; an order number already captured is refused (summaryCode 3, QD). order.type=query answers
+the kept result of that order, or summaryCode 2 "No matching payment" when the order was never captured.
 """
-import datetime, itertools, threading, time
+import datetime, itertools, re, threading, time
 from urllib.parse import parse_qsl
 
 PREFIX = '/payway'
@@ -42,6 +42,8 @@ def capture(p, now):
         code, text = '14', 'Invalid card number'
     elif expired:
         code, text = '54', 'Expired card'
+    elif not re.fullmatch(r'\d{3,4}', p.get('card.CVN', '000')):
+        code, text = 'N7', 'Invalid CVN'
     elif int(number[-1]) % 2 == 1:
         code, text = '05', 'Do Not Honour'
     else:
