@@ -51,7 +51,8 @@ Partial Public Class PatientPic : Inherits PictureBox
         If _reloadPatientId <> Guid.Empty Then
             _reloadPatientId = Guid.Empty
             Reload()
-        Else
+        ElseIf _patientId <> Guid.Empty Then
+            ' A patient cleared while loading keeps the control empty.
             If e.Error Is Nothing Then
                 SizeMode = PictureBoxSizeMode.Zoom
                 ' May be Nothing when the lookup failed and was reported.

@@ -158,6 +158,11 @@ Public Class TalveFenTests
             Dim placeholder = DirectCast(pic.Image, Bitmap)
             Assert.NotEqual(Color.Orange.ToArgb(), placeholder.GetPixel(placeholder.Width \ 2, placeholder.Height \ 2).ToArgb())
             Assert.Null(PatientPic.GetPatientImage(without.PatientID, 64, False))
+
+            ' Cleared while the photo loads: the control stays empty.
+            pic.SetPatient(withPhoto.PatientID)
+            pic.ClearPatient()
+            Assert.False(PumpUntil(Function() pic.Image IsNot Nothing, 3000))
         End Using
     End Sub
 
