@@ -17,10 +17,10 @@ Public Class BrevoService
     Private _tags As List(Of String)
     Private _allAttrNames As List(Of String)
     ''' <summary>
-    ''' Shared across instances, so the fixed attributes are checked and created once per process,
-    ''' while tag attributes are rechecked on every call.
+    ''' Kept per instance, as each may serve another account, so the fixed attributes are checked and
+    ''' created once per instance, while tag attributes are rechecked on every call.
     ''' </summary>
-    Private Shared _isIxmenexAttributesSet = False
+    Private _isIxmenexAttributesSet = False
 
     Private Shared ReadOnly ApiRoot As String = If(System.Configuration.ConfigurationManager.AppSettings("BrevoApiRoot"), "https://api.brevo.com/v3")
 
@@ -57,11 +57,8 @@ Public Class BrevoService
     End Function
 
     Private Sub InitSdk()
-        ' The SDK configuration is process-wide; once any key is present, later calls leave it
-        ' unchanged.
-        If Configuration.Default.ApiKey.Count > 0 Then Exit Sub
-
-        Configuration.Default.ApiKey.Add("api-key", _credentials)
+        ' The SDK configuration is process-wide, so each call sets this instance's key.
+        Configuration.Default.ApiKey("api-key") = _credentials
     End Sub
 
     Private Function GetApiHeader() As List(Of String)

@@ -37,6 +37,13 @@ Public Class BrevoTests
         Dim names = BrevoGet("/contacts/attributes")("attributes").Select(Function(a) CStr(a("name"))).ToList()
         Assert.Subset(names.ToHashSet(), {"IXMENEX", "DOB", "DECEASED", "FULFILLEDAPPTCOUNT", "LASTACTIVITY"}.ToHashSet())
         Assert.ThrowsAny(Of Exception)(Function() New BrevoService(New CrmInterfaces.Crm With {.Credentials = "no-such-key"}))
+
+        ' A second account in the same process is tested with its own key and gets its own attributes.
+        Dim key = $"brevo-{Guid.NewGuid:N}"
+        WebCall("POST", $"{WebStandIn}/brevo/standin/accounts", $"{{""apiKey"":""{key}"",""companyName"":""Bay Clinic"",""email"":""bay@example.test""}}")
+        Assert.Equal("Bay Clinic, bay@example.test", New BrevoService(New CrmInterfaces.Crm With {.Credentials = key}).TestConnection().AccountDescription)
+        Dim second = JObject.Parse(WebCall("GET", $"{WebStandIn}/brevo/v3/contacts/attributes", header:=$"api-key: {key}"))
+        Assert.Contains("IXMENEX", second("attributes").Select(Function(a) CStr(a("name"))))
     End Sub
 
     <Fact>
