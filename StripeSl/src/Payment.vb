@@ -121,7 +121,8 @@ Public Class Payment
     Dim cs As New ChargeService()
 
     Dim myOptions = New ChargeListOptions With {.Customer = _sc.CurrentPatientStripeConfig.Settings.Id}
-    Dim charges = cs.List(myOptions, _sc.RequestOptions)
+    ' Every page of the customer's charges is walked, not only the newest.
+    Dim charges = cs.ListAutoPaging(myOptions, _sc.RequestOptions)
     Dim c As Charge = charges.FirstOrDefault(Function(item) _
         item.Metadata.ContainsKey("OrderNumber") AndAlso item.Metadata("OrderNumber") = orderNumber)
 

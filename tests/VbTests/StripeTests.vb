@@ -81,6 +81,12 @@ Public Class StripeTests
         Assert.Equal("aud", charge.Currency)
         Assert.True(charge.Paid)
         Assert.Null(payment.GetChargeByOrderNumber(NewOrder()))
+
+        ' Still found once newer charges fill more than a page of the list.
+        For i = 1 To 10
+            payment.ChargeCurrentPatient(1D, "Ixmenex ZT Payment", New Dictionary(Of String, String) From {{"OrderNumber", NewOrder()}})
+        Next
+        Assert.Equal(chargeId, payment.GetChargeByOrderNumber(order).Id)
     End Sub
 
     <Fact>
