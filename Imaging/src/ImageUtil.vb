@@ -294,12 +294,12 @@ Public Module ImageUtil
         If (destSize.Width < 1 OrElse destSize.Height < 1) Then Return Nothing
         If sourceBm Is Nothing Then Return Nothing
         Dim aspectRatio As Double = destSize.Height / destSize.Width
-        ' A square target counts as landscape. Only one side of destSize is kept, and the other
-        ' follows the source aspect ratio.
-        If aspectRatio > 1 Then ' portrait format, so make the height bigger
+        ' Only one side of destSize is kept, and the other follows the source aspect ratio, so the
+        ' result fits inside destSize.
+        If sourceBm.Height / sourceBm.Width > aspectRatio Then ' taller than the target, so keep the height
             Return ResizeBitmap(sourceBm, 0, destSize.Height)
         End If
-        ' Landscape format, so make the width bigger
+        ' As wide as the target or wider, so keep the width
         Return ResizeBitmap(sourceBm, destSize.Width, 0)
     End Function
 
@@ -472,6 +472,11 @@ Public Module ImageUtil
                 GC.RemoveMemoryPressure(_bytes)
                 GC.SuppressFinalize(Me)
             End If
+        End Sub
+        ' A bitmap collected without DisposeBitmap drops its table entry, and this then releases
+        ' its pressure.
+        Protected Overrides Sub Finalize()
+            Release()
         End Sub
     End Class
 End Module

@@ -152,9 +152,12 @@ Public Class ImagingTests
             Using c = ImageUtil.ConstrainBitmap(wide, 1000, 750)
                 Assert.Equal(New Size(1000, 500), c.Size)
             End Using
-            ' A portrait target keeps its height; the width follows the source.
+            ' The side kept is the one that makes the result fit the target.
             Using r = ImageUtil.ResizeBitmap(wide, New Size(300, 600))
-                Assert.Equal(New Size(1200, 600), r.Size)
+                Assert.Equal(New Size(300, 150), r.Size)
+            End Using
+            Using tall As New Bitmap(1000, 2000), r = ImageUtil.ResizeBitmap(tall, New Size(600, 300))
+                Assert.Equal(New Size(150, 300), r.Size)
             End Using
             Assert.Null(ImageUtil.ResizeBitmap(wide, New Size(0, 600)))
         End Using
