@@ -170,7 +170,8 @@ Public Class RenvodexLive
         Try
             response = _service.Get_Customer(request)
         Catch ex As Exception
-
+            ' A failed call is not an unknown customer, so it reaches the caller.
+            Throw
         End Try
 
         If response Is Nothing OrElse response.Get_CustomerResult Is Nothing Then

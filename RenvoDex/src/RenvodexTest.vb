@@ -156,6 +156,8 @@ Public Class RenvodexTest
             response = _service.Get_Customer(request)
         Catch ex As Exception
             MsgBox(ex.Message)
+            ' A failed call is not an unknown customer, so it reaches the caller.
+            Throw
         End Try
 
         If response Is Nothing OrElse response.Get_CustomerResult Is Nothing Then

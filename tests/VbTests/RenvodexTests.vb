@@ -96,5 +96,6 @@ Public Class RenvodexTests
         Assert.Equal(Date.Today.AddDays(3), customer.NextDebit)
         Assert.Equal(42.5D, customer.Payment)
         Assert.Null(proxy.GetCustomer("no-such-customer"))
+        Assert.ThrowsAny(Of Exception)(Function() Connect(Creds.CredsType.Live, password:="").GetCustomer(ddr.CustomerReference))
     End Sub
 End Class

@@ -8,7 +8,7 @@ end when Term is 0) falls on the asked date. Approve/decline rule: an authority 
 ends in an odd digit is dishonoured and settles nothing. Submit_DDR refuses an authority without a
 CustomerReference, FirstName or LastName, or whose BSB/AccountNumber is not digits (Pointer 0 with errors).
 Test_Connection answers from the InterLinkCredentials header: true for a client id and account id above 0 and a
-password, else false.
+password, else false; Get_Customer with such credentials answers a SOAP fault.
 """
 import calendar, datetime, itertools, threading, time
 from xml.sax.saxutils import escape
@@ -97,14 +97,16 @@ def handle(req):
         inner = dispatch(endpoint, op, args, creds)
     if inner is None:
         return _soap.fault('%s is not served by the stand-in' % op)
+    if inner is False:
+        return _soap.fault('Invalid credentials')
     return _soap.answer(op, ns, inner)
 
 
 def dispatch(endpoint, op, a, creds):
+    # Mono's WCF writes the header with the data contract's field names (client_IDField, ...).
+    cred = lambda n: creds.get(n) or creds.get(n[0].lower() + n[1:] + 'Field') or ''
+    ok = int(cred('Client_ID') or 0) > 0 and int(cred('Account_ID') or 0) > 0 and bool(cred('Password').strip())
     if op == 'Test_Connection':
-        # Mono's WCF writes the header with the data contract's field names (client_IDField, ...).
-        cred = lambda n: creds.get(n) or creds.get(n[0].lower() + n[1:] + 'Field') or ''
-        ok = int(cred('Client_ID') or 0) > 0 and int(cred('Account_ID') or 0) > 0 and bool(cred('Password').strip())
         return '<Test_ConnectionResult>%s</Test_ConnectionResult>' % ('true' if ok else 'false')
     if op == 'Submit_DDR':
         ddr = a.get('oDDR') or {}
@@ -130,6 +132,8 @@ def dispatch(endpoint, op, a, creds):
         xs = ''.join(ddr_xml(d) for (e, _), d in sorted(DDRS.items()) if e == endpoint)
         return '<List_DDRByAccountResult>%s</List_DDRByAccountResult>' % xs
     if op == 'Get_Customer':
+        if not ok:
+            return False
         ddr = DDRS.get((endpoint, a.get('sCustomerReference') or ''))
         if not ddr:
             return ''
