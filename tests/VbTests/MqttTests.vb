@@ -37,8 +37,12 @@ Public Class MqttTests
             Assert.True(connected.TryTake(Nothing, TimeSpan.FromSeconds(40)), "no reconnect after the broker restarted")
             Assert.True(client.IsConnected)
 
-            client.QueuePublish(topic, "after restart")
-            Assert.True(received.TryTake(payload, TimeSpan.FromSeconds(15)))
+            ' Connected comes before the client subscribes again, so a message sent in between is not
+            ' delivered back to it: the message goes again each second until one arrives.
+            Dim deadline = Date.UtcNow.AddSeconds(15)
+            Do
+                client.QueuePublish(topic, "after restart")
+            Loop Until received.TryTake(payload, TimeSpan.FromSeconds(1)) OrElse Date.UtcNow > deadline
             Assert.Equal("after restart", payload)
         End Using
     End Sub
