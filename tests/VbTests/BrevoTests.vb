@@ -18,8 +18,8 @@ Public Class BrevoTests
         _crm.Save()
     End Sub
 
-    Private Function BrevoGet(path As String) As JObject
-        Return JObject.Parse(WebCall("GET", $"{WebStandIn}/brevo/v3{path}", header:=$"api-key: {BrevoKey()}"))
+    Private Function BrevoGet(path As String, Optional key As String = Nothing) As JObject
+        Return JObject.Parse(WebCall("GET", $"{WebStandIn}/brevo/v3{path}", header:=$"api-key: {If(key, BrevoKey())}"))
     End Function
 
     Private Function LocalContact(email As String, phone As String) As Contact
@@ -42,8 +42,7 @@ Public Class BrevoTests
         Dim key = $"brevo-{Guid.NewGuid:N}"
         WebCall("POST", $"{WebStandIn}/brevo/standin/accounts", $"{{""apiKey"":""{key}"",""companyName"":""Bay Clinic"",""email"":""bay@example.test""}}")
         Assert.Equal("Bay Clinic, bay@example.test", New BrevoService(New CrmInterfaces.Crm With {.Credentials = key}).TestConnection().AccountDescription)
-        Dim second = JObject.Parse(WebCall("GET", $"{WebStandIn}/brevo/v3/contacts/attributes", header:=$"api-key: {key}"))
-        Assert.Contains("IXMENEX", second("attributes").Select(Function(a) CStr(a("name"))))
+        Assert.Contains("IXMENEX", BrevoGet("/contacts/attributes", key)("attributes").Select(Function(a) CStr(a("name"))))
     End Sub
 
     <Fact>
